@@ -38,12 +38,12 @@ Partial Module EscalationModule
                 If esk1Step = "" Then
                     esk1Step = "1"
                 End If
-                getStartDate_Worktime = DateAdd("n", esk1Step, desireDate)
+                getStartDate_Worktime = DateAdd("n", CDbl(esk1Step), desireDate)
             Else
                 If esk2Step = "" Then
                     esk2Step = "2"
                 End If
-                getStartDate_Worktime = DateAdd("n", esk2Step, desireDate)
+                getStartDate_Worktime = DateAdd("n", CDbl(esk2Step), desireDate)
 
             End If
             Exit Function

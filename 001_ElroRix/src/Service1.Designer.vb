@@ -22,6 +22,11 @@ Partial Class Service1
         System.ServiceProcess.ServiceBase.Run(ServicesToRun)
     End Sub
 
+    Public Sub New()
+        MyBase.New()
+        InitializeComponent()
+    End Sub
+
     Private components As System.ComponentModel.IContainer
 
     'Hinweis: Die folgende Prozedur ist für den Komponenten-Designer erforderlich.
@@ -40,6 +45,7 @@ Partial Class Service1
         '
         'Service1
         '
+        Me.ServiceName = "ElroRix"
         CType(Me.mainTimer, System.ComponentModel.ISupportInitialize).EndInit()
 
     End Sub

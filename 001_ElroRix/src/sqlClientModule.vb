@@ -9,8 +9,6 @@ Partial Module sqlClientModule
 
     Dim contactNotFound As Boolean
 
-    Friend Const SERVICE_TOKEN_KEY As String = "YOUR_SERVICE_TOKEN_KEY"
-
     Private _accessTokenKlartextGemeldet As Boolean
 
     Public Function createHMTicket(ByVal newTicket As newTicketClass) As Boolean

@@ -10,7 +10,9 @@ namespace Office365TokenGenerator
             Application.EnableVisualStyles();
             // Must run before the first window is created, or it throws.
             Application.SetCompatibleTextRenderingDefault(false);
+#if NET5_0_OR_GREATER
             Application.SetHighDpiMode(HighDpiMode.SystemAware);
+#endif
         }
     }
 }

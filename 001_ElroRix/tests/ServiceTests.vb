@@ -1,0 +1,49 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>The service's start, stop and timer round against the database (J1, J9).</summary>
+<Collection("service")>
+Public Class ServiceTests
+
+    <Fact>
+    Public Sub StartLogsAndRecordsStartAndStop()
+        Configure()
+        Dim mark As Integer = LogText().Length
+        Dim before As Long = CLng(Sql("SELECT COUNT(*) FROM hm_ServicesData"))
+        Dim service = StartService()
+        Dim log As String = LogText().Substring(mark)
+        Assert.Contains("ElroRix [v6.54] wird gestartet ...", log)
+        Assert.Contains(" -> DB_NAME:" & vbTab & vbTab & vbTab & "[elrorix]", log)
+        Assert.Contains("Lizenz-Status:" & vbTab & "[NoLicense]", log)
+        Assert.Contains("Fälligkeitstest bestanden", log)
+        Assert.Equal("1", CStr(Sql("SELECT ServiceActive FROM hm_ServicesData ORDER BY ID DESC LIMIT 1")))
+        StopService(service)
+        Assert.Contains("ElroRix wurde beendet.", LogText().Substring(mark))
+        Assert.Equal("0", CStr(Sql("SELECT ServiceActive FROM hm_ServicesData ORDER BY ID DESC LIMIT 1")))
+        Assert.Equal(before + 2, CLng(Sql("SELECT COUNT(*) FROM hm_ServicesData")))
+    End Sub
+
+    <Fact>
+    Public Sub RoundDeletesTicketListCacheOlderThanADay()
+        Configure()
+        Dim unixNow As Long = CLng((DateTime.UtcNow - New DateTime(1970, 1, 1)).TotalSeconds)
+        Sql("DELETE FROM hm_TicketListCache")
+        Sql("INSERT INTO hm_TicketListCache (Timestamp) VALUES (@p0), (@p1)", unixNow - 90000, unixNow - 3600)
+        Dim service = StartService()
+        RunRound(service)
+        Assert.Equal(CLng(unixNow - 3600), CLng(Sql("SELECT Timestamp FROM hm_TicketListCache")))
+        Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM hm_TicketListCache")))
+    End Sub
+
+    <Fact>
+    Public Sub WrongDatabasePasswordIsLoggedAndTheRoundGoesOn()
+        Configure("DBPASS", "wrong")
+        Dim mark As Integer = LogText().Length
+        Dim service = StartService()
+        RunRound(service)
+        Dim log As String = LogText().Substring(mark)
+        Assert.Contains("Fehler in <CreateSQLConnection>", log)
+        Assert.Contains("Fälligkeitstest bestanden", log)
+    End Sub
+
+End Class

@@ -1,0 +1,12 @@
+#!/usr/bin/env bash
+# Builds the service, starts the servers it talks to and runs ElroRix under mono-service in the
+# foreground (Ctrl+C ends it and runs OnStop). Logs/ lies next to ElroRix.exe.
+set -e
+here=$(cd "$(dirname "$0")/.." && pwd)
+bash "$here/scripts/install.sh"
+bash "$here/scripts/servers.sh"
+dotnet build "$here/001_ElroRix/src/ElroRix.vbproj" -c Release
+mkdir -p "$here/001_ElroRix/config/upload"
+export MONO_IOMAP=all LANG=de_DE.UTF-8
+exec mono-service --no-daemon -l:/var/tmp/elrorix/service.lock -d:"$here/001_ElroRix" \
+  "$here/001_ElroRix/src/bin/Release/net48/ElroRix.exe"
