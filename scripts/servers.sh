@@ -34,3 +34,6 @@ if ! pgrep -f WebApp.exe >/dev/null; then
   dotnet build "$here/stubs/WebApp/WebApp.vbproj" -c Release -v q -nologo >/dev/null
   nohup mono "$here/stubs/WebApp/bin/Release/net48/WebApp.exe" "$(setting HTTPURL)" "$run/webapp.log" >/dev/null 2>&1 &
 fi
+
+# dovecot (POP3/IMAP mailboxes) and the SMTP server for notifications
+bash "$here/scripts/mail.sh"
