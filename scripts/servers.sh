@@ -15,7 +15,7 @@ if ! mariadb-admin --socket="$run/mariadb.sock" ping >/dev/null 2>&1; then
     mariadb-install-db --no-defaults --datadir="$db" --user=root --lower-case-table-names=1 >/dev/null
   fi
   mariadbd --no-defaults --datadir="$db" --user=root --bind-address=127.0.0.1 --port="$(setting DBPORT)" \
-    --socket="$run/mariadb.sock" --lower-case-table-names=1 --log-error="$run/mariadb.err" &
+    --socket="$run/mariadb.sock" --lower-case-table-names=1 --log-error="$run/mariadb.err" >/dev/null 2>&1 &
   for i in $(seq 60); do mariadb-admin --socket="$run/mariadb.sock" ping >/dev/null 2>&1 && break; sleep 1; done
 fi
 name=$(setting DBNAME) user=$(setting DBUSER) pass=$(setting DBPASS)
@@ -37,3 +37,6 @@ fi
 
 # dovecot (POP3/IMAP mailboxes) and the SMTP server for notifications
 bash "$here/scripts/mail.sh"
+
+# slapd with a few people for the directory sync, reset on every run
+bash "$here/scripts/ldap.sh"

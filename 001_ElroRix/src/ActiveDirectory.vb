@@ -908,9 +908,9 @@ Module ActiveDirectory
             tmpserverFilter = "(" & ServerFilter & ")"
         End If
         If LDAPType = 1 Then
-            Return "(&(objectCategory=person)(objectClass=user)(sn=*)(mail=*) " & tmpserverFilter & " )"
+            Return "(&(objectCategory=person)(objectClass=user)(sn=*)(mail=*)" & tmpserverFilter & ")"
         Else
-            Return "(&(cn=*)(mail=*)(uid=*) " & tmpserverFilter & " )"
+            Return "(&(cn=*)(mail=*)(uid=*)" & tmpserverFilter & ")"
         End If
     End Function
     Private Function isUserAcountPublished(Flags As Integer) As Integer

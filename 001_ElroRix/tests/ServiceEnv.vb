@@ -11,7 +11,7 @@ Public Module ServiceEnv
 
     Public ReadOnly BaseDir As String = AppDomain.CurrentDomain.BaseDirectory
     Public ReadOnly ConfigDir As String = Path.Combine(BaseDir, "config")
-    Private ReadOnly Shipped As String = File.ReadAllText(Path.Combine(ConfigDir, "configuration.php"))
+    Private ReadOnly Shipped As String = File.ReadAllText(Path.Combine(BaseDir, "shipped", "configuration.php"))
 
     Public Sub Configure(ParamArray settings() As String)
         Dim lines As New List(Of String)

@@ -9,18 +9,18 @@ Public Class ServiceTests
     Public Sub StartLogsAndRecordsStartAndStop()
         Configure()
         Dim mark As Integer = LogText().Length
-        Dim before As Long = CLng(Sql("SELECT COUNT(*) FROM hm_ServicesData"))
+        Dim started As Long = CLng(Sql("SELECT COUNT(*) FROM hm_ServicesData WHERE ServiceActive = 1"))
+        Dim stopped As Long = CLng(Sql("SELECT COUNT(*) FROM hm_ServicesData WHERE ServiceActive = 0"))
         Dim service = StartService()
         Dim log As String = LogText().Substring(mark)
         Assert.Contains("ElroRix [v6.54] wird gestartet ...", log)
         Assert.Contains(" -> DB_NAME:" & vbTab & vbTab & vbTab & "[elrorix]", log)
         Assert.Contains("Lizenz-Status:" & vbTab & "[NoLicense]", log)
         Assert.Contains("Fälligkeitstest bestanden", log)
-        Assert.Equal("1", CStr(Sql("SELECT ServiceActive FROM hm_ServicesData ORDER BY ID DESC LIMIT 1")))
+        Assert.Equal(started + 1, CLng(Sql("SELECT COUNT(*) FROM hm_ServicesData WHERE ServiceActive = 1")))
         StopService(service)
         Assert.Contains("ElroRix wurde beendet.", LogText().Substring(mark))
-        Assert.Equal("0", CStr(Sql("SELECT ServiceActive FROM hm_ServicesData ORDER BY ID DESC LIMIT 1")))
-        Assert.Equal(before + 2, CLng(Sql("SELECT COUNT(*) FROM hm_ServicesData")))
+        Assert.Equal(stopped + 1, CLng(Sql("SELECT COUNT(*) FROM hm_ServicesData WHERE ServiceActive = 0")))
     End Sub
 
     <Fact>
