@@ -50,9 +50,14 @@ Public Module ServiceEnv
         Return If(File.Exists(logFile), File.ReadAllText(logFile), "")
     End Function
 
+    ''' <summary>A value of the shipped configuration.php.</summary>
+    Public Function Setting(ByVal key As String) As String
+        Return Text.RegularExpressions.Regex.Match(Shipped, "define\('" & key & "', '([^']*)'\)").Groups(1).Value
+    End Function
+
     ''' <summary>Runs SQL against the service's database and gives the first column of the first row.</summary>
     Public Function Sql(ByVal text As String, ParamArray values() As Object) As Object
-        Using conn As New MySqlConnection("Server=127.0.0.1;Port=3306;Database=elrorix;User ID=elrorix;Password=elrorix;Treat Tiny As Boolean=false")
+        Using conn As New MySqlConnection("Server=127.0.0.1;Port=" & Setting("DBPORT") & ";Database=" & Setting("DBNAME") & ";User ID=" & Setting("DBUSER") & ";Password=" & Setting("DBPASS") & ";Treat Tiny As Boolean=false")
             conn.Open()
             Using cmd As New MySqlCommand(text, conn)
                 For i As Integer = 0 To values.Length - 1

@@ -58,9 +58,10 @@ Namespace Limilabs.Mail
             End Get
         End Property
 
+        ' Lines end in CRLF, as in a mail on the wire, whatever the parser kept.
         Public ReadOnly Property Text As String Implements IMail.Text
             Get
-                Return If(Message.TextBody, "")
+                Return Regex.Replace(If(Message.TextBody, ""), "\r?\n", vbCrLf)
             End Get
         End Property
 
