@@ -6,7 +6,10 @@ here=$(cd "$(dirname "$0")/.." && pwd)
 bash "$here/scripts/install.sh"
 bash "$here/scripts/servers.sh"
 dotnet build "$here/001_ElroRix/src/ElroRix.vbproj" -c Release
-mkdir -p "$here/001_ElroRix/config/upload"
+bin="$here/001_ElroRix/src/bin/Release/net48"
+mkdir -p "$bin/config/upload"
+# mono-service makes the folder of -d the service's BaseDirectory without the trailing slash that
+# Windows gives it; the code appends "elrorix.ini" to it, so that name is linked to the ini.
+ln -sfn net48/elrorix.ini "${bin}elrorix.ini"
 export MONO_IOMAP=all LANG=de_DE.UTF-8
-exec mono-service --no-daemon -l:/var/tmp/elrorix/service.lock -d:"$here/001_ElroRix" \
-  "$here/001_ElroRix/src/bin/Release/net48/ElroRix.exe"
+exec mono-service --no-daemon -l:/var/tmp/elrorix/service.lock -d:"$bin" "$bin/ElroRix.exe"
