@@ -62,6 +62,7 @@ namespace Office365TokenGenerator
 
                     userName = authResult.Account.Username;
                     newFile = txtDirectoryPath.Text + "\\" + userName + ".bin3";
+                    System.IO.File.Delete(newFile);
                     System.IO.File.Move(defaultFileName, newFile);
                 }
                 catch (MsalUiRequiredException)

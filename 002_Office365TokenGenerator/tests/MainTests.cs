@@ -46,7 +46,7 @@ namespace Office365TokenGenerator.Tests
         }
 
         [Fact]
-        public void CreateFile_WithoutClientId_EndsInCatchAndLeavesNoFile()
+        public void CreateFile_WithoutClientIdOrCache_EndsInCatchAndLeavesNoFile()
         {
             using (var form = new Main())
             {
@@ -56,14 +56,21 @@ namespace Office365TokenGenerator.Tests
                 Assert.Contains("ClientId", output);
                 Assert.Empty(boxes);
                 Assert.Empty(Directory.GetFiles(dir, "*.bin3"));
+                // with a client ID but no cache, the interactive sign-in cannot happen here
+                Find(form, "txtClientID").Text = ClientId;
+                (output, boxes) = ClickCreateFile(form);
+                Assert.NotEqual("", output);
+                Assert.Empty(boxes);
+                Assert.Empty(Directory.GetFiles(dir, "*.bin3"));
             }
         }
 
         [Fact]
-        public void CreateFile_WithValidCache_RenamesItToUserFile()
+        public void CreateFile_WithValidCache_RenamesItToUserFileReplacingAnOlderOne()
         {
             string cache = CacheJson.Make(ClientId, TenantId, "max@contoso.example");
             File.WriteAllText(Path.Combine(dir, "MSOffice365.bin3"), cache);
+            File.WriteAllText(Path.Combine(dir, "max@contoso.example.bin3"), "older file");
             using (var form = new Main())
             {
                 Find(form, "txtDirectoryPath").Text = dir;
