@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Starts on 127.0.0.1 (re-runnable, returns once all accept connections): dovecot with its own config in /var/tmp/elrorix/mail,
-# POP3 110 (STLS)/995 and IMAP 143 (STARTTLS)/993, self-signed cert, users support@elrorix.test:support, second@elrorix.test:second,
+# POP3 110 (STLS)/995 and IMAP 143 (STARTTLS)/993, self-signed cert (trusted, also by Mono), users support@elrorix.test:support, second@elrorix.test:second,
 # Maildir /var/tmp/elrorix/mail/<user>/Maildir; and aiosmtpd SMTP on 2525 storing each mail in Maildir /var/tmp/elrorix/smtp/Maildir.
 set -e
 st=/var/tmp/elrorix/mail smtp=/var/tmp/elrorix/smtp
@@ -64,6 +64,13 @@ service pop3-login {
 }
 EOF
   dovecot -c "$st/dovecot.conf"
+fi
+
+# The certificate is trusted system-wide and in Mono's store (update-ca-certificates runs cert-sync), since the service accepts
+# only certificates without policy errors; Mono matches its name only to a DNS name, so TLS settings use the host localhost.
+if ! cmp -s "$st/cert.pem" /usr/local/share/ca-certificates/elrorix-mail.crt; then
+  cp "$st/cert.pem" /usr/local/share/ca-certificates/elrorix-mail.crt
+  update-ca-certificates >/dev/null 2>&1
 fi
 
 # SMTP (Debian's python3, not a python3 earlier in PATH)

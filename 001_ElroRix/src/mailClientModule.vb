@@ -877,7 +877,7 @@ Module mailClientModule
                         ElseIf (T2TMail) Then
                             FailedSendEvent_Subject = GenerateBodyForTemplate2Ticket(True, newTicket, isNewTicket)
                         Else
-                            FailedSendEvent_Subject = GenerateBody(True, newTicket, isNewTicket)
+                            FailedSendEvent_Subject = GenerateBody(False, newTicket, isNewTicket)
                         End If
 
                         ' Mail versenden

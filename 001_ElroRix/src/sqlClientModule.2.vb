@@ -56,7 +56,7 @@ Partial Module sqlClientModule
             ' When child tickets may not be edited and this ticket references another one, the
             ' mail is applied to the referenced ticket instead. The recursive call repeats this
             ' check, so a chain of references is followed. Its result is returned unchanged.
-            If M2T_EDITABLE_CHILDTICKETS = False AndAlso CDbl(tmp_alleFelder("TicketReferenzID")) > 0 Then
+            If M2T_EDITABLE_CHILDTICKETS = False AndAlso tmp_alleFelder.ContainsKey("TicketReferenzID") AndAlso CDbl(tmp_alleFelder("TicketReferenzID")) > 0 Then
                 With newTicket
                     .ticketID = tmp_alleFelder("TicketReferenzID")
                     ' lngTN still holds the child's ID here, so the link and "(#n)" in the prefix

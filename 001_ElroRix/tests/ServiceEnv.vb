@@ -18,9 +18,9 @@ Public Module ServiceEnv
         For i As Integer = 0 To settings.Length - 1 Step 2
             lines.Add("define('" & settings(i) & "', '" & settings(i + 1) & "');")
         Next
+        Directory.CreateDirectory(Path.Combine(ConfigDir, "upload"))
         File.WriteAllText(Path.Combine(ConfigDir, "configuration.php"), "<?php" & vbLf & String.Join(vbLf, lines) & vbLf & Shipped.Substring(6))
         File.WriteAllText(Path.Combine(BaseDir, "elrorix.ini"), "TicketingPath=" & ConfigDir & vbLf & "Mail2TicketAdmin=admin@elrorix.test" & vbLf)
-        Directory.CreateDirectory(Path.Combine(ConfigDir, "upload"))
         Directory.CreateDirectory(Path.Combine(BaseDir, "Attachments"))
     End Sub
 

@@ -14,7 +14,7 @@ Public Class ServiceTests
         Dim service = StartService()
         Dim log As String = LogText().Substring(mark)
         Assert.Contains("ElroRix [v6.54] wird gestartet ...", log)
-        Assert.Contains(" -> DB_NAME:" & vbTab & vbTab & vbTab & "[elrorix]", log)
+        Assert.Contains(" -> DB_NAME:" & vbTab & vbTab & vbTab & "[" & Setting("DBNAME") & "]", log)
         Assert.Contains("Lizenz-Status:" & vbTab & "[NoLicense]", log)
         Assert.Contains("Fälligkeitstest bestanden", log)
         Assert.Equal(started + 1, CLng(Sql("SELECT COUNT(*) FROM hm_ServicesData WHERE ServiceActive = 1")))
