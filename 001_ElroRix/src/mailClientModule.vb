@@ -1489,7 +1489,7 @@ Module mailClientModule
                 Else
                     Body &= "Letzte Änderung:" & vbNewLine 'Default Deutsch
                 End If
-                Body &= StripTags(newTicket.ticketLongText) & vbNewLine
+                Body &= StripTags(newTicket.LastEventDescription) & vbNewLine
                 '
                 ' Body für neues oder aktualisiertes Ticket und beteiltigte Supporter
                 '
