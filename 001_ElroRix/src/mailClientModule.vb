@@ -877,7 +877,7 @@ Module mailClientModule
                         ElseIf (T2TMail) Then
                             FailedSendEvent_Subject = GenerateBodyForTemplate2Ticket(True, newTicket, isNewTicket)
                         Else
-                            FailedSendEvent_Subject = GenerateBody(True, newTicket, isNewTicket)
+                            FailedSendEvent_Subject = GenerateBody(False, newTicket, isNewTicket)
                         End If
 
                         ' Mail versenden
@@ -1489,7 +1489,7 @@ Module mailClientModule
                 Else
                     Body &= "Letzte Änderung:" & vbNewLine 'Default Deutsch
                 End If
-                Body &= StripTags(newTicket.ticketLongText) & vbNewLine
+                Body &= StripTags(newTicket.LastEventDescription) & vbNewLine
                 '
                 ' Body für neues oder aktualisiertes Ticket und beteiltigte Supporter
                 '
