@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Reflection
+Imports Limilabs.Mail
 Imports MySqlConnector
 
 ''' <summary>
@@ -18,9 +19,9 @@ Public Module ServiceEnv
         For i As Integer = 0 To settings.Length - 1 Step 2
             lines.Add("define('" & settings(i) & "', '" & settings(i + 1) & "');")
         Next
+        Directory.CreateDirectory(Path.Combine(ConfigDir, "upload"))
         File.WriteAllText(Path.Combine(ConfigDir, "configuration.php"), "<?php" & vbLf & String.Join(vbLf, lines) & vbLf & Shipped.Substring(6))
         File.WriteAllText(Path.Combine(BaseDir, "elrorix.ini"), "TicketingPath=" & ConfigDir & vbLf & "Mail2TicketAdmin=admin@elrorix.test" & vbLf)
-        Directory.CreateDirectory(Path.Combine(ConfigDir, "upload"))
         Directory.CreateDirectory(Path.Combine(BaseDir, "Attachments"))
     End Sub
 
@@ -53,6 +54,13 @@ Public Module ServiceEnv
     ''' <summary>A value of the shipped configuration.php.</summary>
     Public Function Setting(ByVal key As String) As String
         Return Text.RegularExpressions.Regex.Match(Shipped, "define\('" & key & "', '([^']*)'\)").Groups(1).Value
+    End Function
+
+    ''' <summary>The mails the SMTP server stored from since on for the address (the server is shared: pick by recipient).</summary>
+    Public Function MailsTo(ByVal address As String, ByVal since As DateTime) As List(Of IMail)
+        Return Directory.GetFiles("/var/tmp/elrorix/smtp/Maildir/new").Where(Function(f) File.GetLastWriteTime(f) >= since.AddSeconds(-1)) _
+            .Select(Function(f) New MailBuilder().CreateFromEml(File.ReadAllBytes(f))) _
+            .Where(Function(m) m.To.SelectMany(Function(a) a.GetMailboxes()).Any(Function(b) b.Address = address)).ToList()
     End Function
 
     ''' <summary>Runs SQL against the service's database and gives the first column of the first row.</summary>
