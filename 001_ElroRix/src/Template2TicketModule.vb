@@ -741,7 +741,7 @@ Module Template2TicketModule
 
                                 'Send Mail to the Supporter (Creation = True)
                                 If MAIL_SUPPORT_ACTIVE Then
-                                    If SendEmail2Supporter(newTicket, newTickets, True, True) Then
+                                    If SendEmail2Supporter(newTicket, GetSupporterArray(newTicket.ticketGroupID, newTicket.ticketCategory1ID), True, True) Then
                                         WriteLog(" INFO - Supporter wurde(n) erfolgreich per Email benachrichtigt.")
                                     Else
                                         WriteLog(" ERROR - Das Versenden von Email an Supporter schlug fehl!")

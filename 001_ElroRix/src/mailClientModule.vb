@@ -875,7 +875,7 @@ Module mailClientModule
 
                             FailedSendEvent_Subject = FailedSendEvent_Subject.Replace(vbNewLine, "<br/>")
                         ElseIf (T2TMail) Then
-                            FailedSendEvent_Subject = GenerateBodyForTemplate2Ticket(True, newTicket, isNewTicket)
+                            FailedSendEvent_Subject = GenerateBodyForTemplate2Ticket(False, newTicket, isNewTicket)
                         Else
                             FailedSendEvent_Subject = GenerateBody(True, newTicket, isNewTicket)
                         End If
