@@ -64,6 +64,7 @@ Module AutoAcknowledge
                                 ' The ticket is loaded before the UPDATE, so its fields hold the
                                 ' state before the change. The new due date is therefore passed to
                                 ' the mail functions separately.
+                                Ticket = New newTicketClass()
                                 Ticket.loadTicketID(Tickets(index, 0))
                                 newDesireDate = GetNewDesireDatePerSQL(Tickets(index, 0))
 
