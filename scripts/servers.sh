@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Starts the servers on 127.0.0.1 that stand in for the service's hosts: MariaDB for SQL Server
-# (database, user and schema as config/configuration.php names them).
+# (database, user and schema as config/configuration.php names them), the web application's
+# stand-in, the mail servers and slapd.
 set -e
 here=$(cd "$(dirname "$0")/.." && pwd)
 conf="$here/001_ElroRix/config/configuration.php"
