@@ -11,7 +11,7 @@ running() { grep -qs "$2" "/proc/$(cat "$1" 2>/dev/null)/cmdline"; }  # pid file
 
 # dovecot
 if ! running "$st/run/master.pid" "$st/dovecot.conf"; then
-  [ -f "$st/cert.pem" ] || openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=localhost \
+  [ -f "$st/cert.pem" ] || openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=localhost/O=elrorix $(date +%s)" \
     -addext "subjectAltName=DNS:localhost,IP:127.0.0.1" -keyout "$st/key.pem" -out "$st/cert.pem" 2>/dev/null
   printf '%s\n' 'support@elrorix.test:{PLAIN}support' 'second@elrorix.test:{PLAIN}second' > "$st/users"
   chmod 644 "$st/users"
@@ -66,11 +66,13 @@ EOF
   dovecot -c "$st/dovecot.conf"
 fi
 
-# The certificate is trusted system-wide and in Mono's store (update-ca-certificates runs cert-sync), since the service accepts
-# only certificates without policy errors; Mono matches its name only to a DNS name, so TLS settings use the host localhost.
+# The certificate is trusted system-wide and in Mono's store, since the service accepts only certificates
+# without policy errors; Mono matches its name only to a DNS name, so TLS settings use the host localhost.
+# Each certificate has its own subject, so one left in Mono's store by an earlier run does not shadow it.
 if ! cmp -s "$st/cert.pem" /usr/local/share/ca-certificates/elrorix-mail.crt; then
   cp "$st/cert.pem" /usr/local/share/ca-certificates/elrorix-mail.crt
   update-ca-certificates >/dev/null 2>&1
+  cert-sync /etc/ssl/certs/ca-certificates.crt >/dev/null
 fi
 
 # SMTP (Debian's python3, not a python3 earlier in PATH)
