@@ -8,7 +8,7 @@ export MONO_IOMAP=all LANG=de_DE.UTF-8
 dotnet build "$here/001_ElroRix/tests/ElroRix.Tests.vbproj" -c Release
 # The runner sits beside the tests and runs them in its own AppDomain, so that BaseDirectory is the
 # tests' folder with its trailing slash, as the service's code expects (BaseDirectory & "elrorix.ini").
-runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472)
+runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net472)
 cd "$here/001_ElroRix/tests/bin/Release/net48"
 cp "$runner"/* .
 mono xunit.console.exe ElroRix.Tests.dll -parallel none -noappdomain
