@@ -32,6 +32,51 @@ Namespace Limilabs.Client
 
     End Class
 
+    ''' <summary>What Pop3 and Imap share: TLS settings, the certificate event, connecting and login.</summary>
+    Public MustInherit Class MailClient(Of T As {MailService, New})
+        Implements IDisposable
+
+        Friend ReadOnly _client As New T()
+        Friend ReadOnly _connection As Connection
+
+        Protected Sub New()
+            _connection = New Connection(_client, SSLConfiguration, AddressOf Validate)
+        End Sub
+
+        Public ReadOnly Property SSLConfiguration As New SSLConfiguration()
+
+        Public Event ServerCertificateValidate As EventHandler(Of ServerCertificateValidateEventArgs)
+
+        Public ReadOnly Property Connected As Boolean
+            Get
+                Return _client.IsConnected
+            End Get
+        End Property
+
+        Public Sub ConnectSSL(host As String, port As Integer)
+            _connection.Open(host, port, SecureSocketOptions.SslOnConnect)
+        End Sub
+
+        Public Sub Login(user As String, password As String)
+            _client.Authenticate(user, password)
+        End Sub
+
+        Public Sub LoginOAUTH2(user As String, accessToken As String)
+            _client.Authenticate(New SaslMechanismOAuth2(user, accessToken))
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _client.Dispose()
+        End Sub
+
+        Private Function Validate(errors As SslPolicyErrors) As Boolean
+            Dim e As New ServerCertificateValidateEventArgs(errors)
+            RaiseEvent ServerCertificateValidate(Me, e)
+            Return e.IsValid
+        End Function
+
+    End Class
+
     ''' <summary>Connection steps shared by Pop3, Imap and Smtp.</summary>
     Friend Class Connection
 

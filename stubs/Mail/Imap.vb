@@ -27,25 +27,9 @@ Namespace Limilabs.Client.IMAP
 
     ''' <summary>IMAP client. After SelectInbox, the UID calls act on INBOX.</summary>
     Public Class Imap
-        Implements IDisposable
+        Inherits MailClient(Of ImapClient)
 
-        Private ReadOnly _client As New ImapClient()
-        Private ReadOnly _connection As Connection
         Private _folder As IMailFolder
-
-        Public Sub New()
-            _connection = New Connection(_client, SSLConfiguration, AddressOf Validate)
-        End Sub
-
-        Public ReadOnly Property SSLConfiguration As New SSLConfiguration()
-
-        Public Event ServerCertificateValidate As EventHandler(Of ServerCertificateValidateEventArgs)
-
-        Public ReadOnly Property Connected As Boolean
-            Get
-                Return _client.IsConnected
-            End Get
-        End Property
 
         ''' <summary>Plain connection.</summary>
         Public Sub Connect(host As String, port As Integer)
@@ -53,25 +37,13 @@ Namespace Limilabs.Client.IMAP
         End Sub
 
         ''' <summary>Implicit TLS on port 993.</summary>
-        Public Sub ConnectSSL(host As String)
+        Public Overloads Sub ConnectSSL(host As String)
             ConnectSSL(host, 993)
-        End Sub
-
-        Public Sub ConnectSSL(host As String, port As Integer)
-            _connection.Open(host, port, SecureSocketOptions.SslOnConnect)
         End Sub
 
         ''' <summary>Upgrades the plain connection to TLS (STARTTLS).</summary>
         Public Sub StartTLS()
             _connection.StartTls()
-        End Sub
-
-        Public Sub Login(user As String, password As String)
-            _client.Authenticate(user, password)
-        End Sub
-
-        Public Sub LoginOAUTH2(user As String, accessToken As String)
-            _client.Authenticate(New SaslMechanismOAuth2(user, accessToken))
         End Sub
 
         ''' <summary>SELECT INBOX (read-write).</summary>
@@ -154,10 +126,6 @@ Namespace Limilabs.Client.IMAP
             _folder = Nothing
         End Sub
 
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _client.Dispose()
-        End Sub
-
         Private Function Selected() As IMailFolder
             If _folder Is Nothing OrElse Not _folder.IsOpen Then Throw New InvalidOperationException("No folder is selected (call SelectInbox).")
             Return _folder
@@ -170,12 +138,6 @@ Namespace Limilabs.Client.IMAP
 
         Private Shared Function ToUid(uid As Long) As UniqueId
             Return New UniqueId(CUInt(uid))
-        End Function
-
-        Private Function Validate(errors As System.Net.Security.SslPolicyErrors) As Boolean
-            Dim e As New ServerCertificateValidateEventArgs(errors)
-            RaiseEvent ServerCertificateValidate(Me, e)
-            Return e.IsValid
         End Function
 
     End Class

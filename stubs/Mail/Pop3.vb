@@ -17,24 +17,7 @@ Namespace Limilabs.Client.POP3
 
     ''' <summary>POP3 client. Message numbers are 1-based, as in the POP3 protocol.</summary>
     Public Class Pop3
-        Implements IDisposable
-
-        Private ReadOnly _client As New Pop3Client()
-        Private ReadOnly _connection As Connection
-
-        Public Sub New()
-            _connection = New Connection(_client, SSLConfiguration, AddressOf Validate)
-        End Sub
-
-        Public ReadOnly Property SSLConfiguration As New SSLConfiguration()
-
-        Public Event ServerCertificateValidate As EventHandler(Of ServerCertificateValidateEventArgs)
-
-        Public ReadOnly Property Connected As Boolean
-            Get
-                Return _client.IsConnected
-            End Get
-        End Property
+        Inherits MailClient(Of Pop3Client)
 
         ''' <summary>Plain connection on port 110.</summary>
         Public Sub Connect(host As String)
@@ -42,25 +25,13 @@ Namespace Limilabs.Client.POP3
         End Sub
 
         ''' <summary>Implicit TLS on port 995.</summary>
-        Public Sub ConnectSSL(host As String)
+        Public Overloads Sub ConnectSSL(host As String)
             ConnectSSL(host, 995)
-        End Sub
-
-        Public Sub ConnectSSL(host As String, port As Integer)
-            _connection.Open(host, port, SecureSocketOptions.SslOnConnect)
         End Sub
 
         ''' <summary>Upgrades the plain connection to TLS (STLS).</summary>
         Public Sub STLS()
             _connection.StartTls()
-        End Sub
-
-        Public Sub Login(user As String, password As String)
-            _client.Authenticate(user, password)
-        End Sub
-
-        Public Sub LoginOAUTH2(user As String, accessToken As String)
-            _client.Authenticate(New SaslMechanismOAuth2(user, accessToken))
         End Sub
 
         ''' <summary>STAT.</summary>
@@ -85,16 +56,6 @@ Namespace Limilabs.Client.POP3
         Public Sub Close(quit As Boolean)
             _client.Disconnect(quit)
         End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _client.Dispose()
-        End Sub
-
-        Private Function Validate(errors As System.Net.Security.SslPolicyErrors) As Boolean
-            Dim e As New ServerCertificateValidateEventArgs(errors)
-            RaiseEvent ServerCertificateValidate(Me, e)
-            Return e.IsValid
-        End Function
 
     End Class
 
