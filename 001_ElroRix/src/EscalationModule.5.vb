@@ -11,7 +11,7 @@ Partial Module EscalationModule
                 If (DB_TYPE = "oci8") Then
                     ' Oracle date subtraction yields days, so multiplying by 1440 gives minutes.
                     ' For example, 0.5 days becomes 720 minutes.
-                    strQuery = "SELECT hm_Ticket.ID as ID, EscalationLevel as EscalationLevel,  to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff FROM hm_Ticket " &
+                    strQuery = "SELECT DISTINCT hm_Ticket.ID as ID, EscalationLevel as EscalationLevel,  to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff FROM hm_Ticket " &
                 " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID" &
                 " WHERE hm_Ticket.Draft IS NULL AND (OnHold <= SYSDATE OR OnHold IS NULL)" &
                 " AND (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL)" &
@@ -23,7 +23,7 @@ Partial Module EscalationModule
                     strQuery &= " AND (EscalationDate IS NULL OR ((SYSDATE-hm_Ticket.EscalationDate)*1440) > 0 ) " &
                     "AND (((SYSDATE-hm_Ticket.UpdateDate)*1440) > " & esc_StepsArray(0) & " ) "
                 Else
-                    strQuery = "SELECT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff FROM hm_Ticket " &
+                    strQuery = "SELECT DISTINCT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff FROM hm_Ticket " &
                 " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID" &
                 " WHERE " &
                 " (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL) AND " & SqlEscalationFragments.CommonWhereClauseTicketstatus &
@@ -114,7 +114,7 @@ Partial Module EscalationModule
             If sqlClientModule.CreateSQLConnection Then
                 Dim strSQL As String
                 If (DB_TYPE = "oci8") Then
-                    strSQL = "SELECT hm_Ticket.ID, EscalationLevel, TicketPrioID FROM hm_Ticket " &
+                    strSQL = "SELECT DISTINCT hm_Ticket.ID, EscalationLevel, TicketPrioID FROM hm_Ticket " &
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID" &
                     " WHERE hm_Ticket.Draft IS NULL AND (OnHold <= SYSDATE OR OnHold IS NULL) AND (hm_Ticket.ServiceID IS NULL OR hm_Ticket.ServiceID = 0) " &
                     "AND (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL)" &
@@ -127,15 +127,14 @@ Partial Module EscalationModule
                     strSQL = strSQL & " AND (EscalationDate IS NULL OR ((SYSDATE-hm_Ticket.EscalationDate)*1440) > " & esc_DesiredateInterval & ") " &
                     "AND (((SYSDATE-hm_Ticket.TicketDesireDate)*1440) > " & esc_DesiredateDiff & " ) "
                 Else
-                    ' SQL Server branch: the desire date must be less than esc_DesiredateDiff
-                    ' minutes ahead of now, which includes dates already passed. For example, with
-                    ' a diff of 60, a date 30 minutes away qualifies.
-                    strSQL = "SELECT hm_Ticket.ID, EscalationLevel, TicketPrioID FROM hm_Ticket " &
+                    ' SQL Server branch: like the Oracle branch, the desire date must be more than
+                    ' esc_DesiredateDiff minutes in the past.
+                    strSQL = "SELECT DISTINCT hm_Ticket.ID, EscalationLevel, TicketPrioID FROM hm_Ticket " &
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID" &
                     " WHERE" &
                     " (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL) AND " & SqlEscalationFragments.CommonWhereClauseTicketstatus &
                     " AND (EscalationDate IS NULL OR ( DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE()) > " & esc_DesiredateInterval & ") ) " &
-                        "AND ( DATEDIFF(mi,GETDATE(),hm_Ticket.TicketDesireDate) < " & esc_DesiredateDiff & " ) "
+                        "AND ( DATEDIFF(mi,hm_Ticket.TicketDesireDate,GETDATE()) > " & esc_DesiredateDiff & " ) "
                 End If
 
                 If esc_RequiredActionNoEscalation Then
@@ -226,8 +225,8 @@ Partial Module EscalationModule
                 Dim strSQL As String
                 If (DB_TYPE = "oci8") Then
                     ' The INNER JOIN limits the result to tickets with at least one workflow
-                    ' activity and yields one row per activity.
-                    strSQL = "SELECT T.ID, T.EscalationLevel FROM hm_Ticket T " &
+                    ' activity; DISTINCT yields one row per ticket.
+                    strSQL = "SELECT DISTINCT T.ID, T.EscalationLevel FROM hm_Ticket T " &
                     "INNER JOIN hm_WF_Activity A ON A.TicketID = T.ID " &
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = T.ID" &
                     " WHERE" &
@@ -237,7 +236,7 @@ Partial Module EscalationModule
                     " AND (T.EscalationDate IS NULL OR ((SYSDATE-T.EscalationDate)*1440) > " & esc_DesiredateInterval & ") " &
                     "AND (((SYSDATE-T.TicketDesireDate)*1440) > " & esc_DesiredateDiff & " ) "
                 Else
-                    strSQL = "SELECT T.ID, T.EscalationLevel FROM hm_Ticket T " &
+                    strSQL = "SELECT DISTINCT T.ID, T.EscalationLevel FROM hm_Ticket T " &
                     "INNER JOIN hm_WF_Activity A ON A.TicketID = T.ID " &
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = T.ID" &
                     " WHERE" &
@@ -288,7 +287,7 @@ Partial Module EscalationModule
                         clCmd7.ExecuteNonQuery()
                         clCmd7.Dispose()
 
-                        If esc_ActivityMailing Or bAllowEscalation Then
+                        If esc_ActivityMailing And bAllowEscalation Then
                             sendEmailForActivity(dActivityID, 0)
                         End If
                     End While

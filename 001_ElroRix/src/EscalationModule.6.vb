@@ -22,7 +22,7 @@ Partial Module EscalationModule
                     ' (SYSDATE - date) is in days, and *1440 turns it into minutes, so 0.5 days
                     ' gives 720. Only this Oracle LOW query also excludes drafts and tickets with
                     ' a ServiceID; the other queries do not filter on those columns.
-                    tmpSQLString = "SELECT hm_Ticket.ID as ID, EscalationLevel as EscalationLevel, to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff, EscalationType as EscalationType, CategoryID1 as CategoryID1, CategoryID2 as CategoryID2, TicketPrioID as TicketPrioID, TicketDescr as TicketDescr FROM hm_Ticket " & _
+                    tmpSQLString = "SELECT DISTINCT hm_Ticket.ID as ID, EscalationLevel as EscalationLevel, to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff, EscalationType as EscalationType, CategoryID1 as CategoryID1, CategoryID2 as CategoryID2, TicketPrioID as TicketPrioID, TicketDescr as TicketDescr FROM hm_Ticket " & _
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID " & _
                     "WHERE hm_Ticket.Draft IS NULL AND (OnHold <= SYSDATE OR OnHold IS NULL)  " & _
                           "AND (hm_Ticket.ServiceID IS NULL OR hm_Ticket.ServiceID = 0) " & _
@@ -42,7 +42,7 @@ Partial Module EscalationModule
                     ' The status exclusions here come from
                     ' SqlEscalationFragments.CommonWhereClauseTicketstatus, while the Oracle
                     ' branch lists status IDs inline. Changing one list does not change the other.
-                    tmpSQLString = "SELECT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
+                    tmpSQLString = "SELECT DISTINCT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID " & _
                     "WHERE  (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL) " & _
                           "AND " & SqlEscalationFragments.CommonWhereClauseTicketstatus & _
@@ -52,9 +52,8 @@ Partial Module EscalationModule
                 End If
 
                 ' This is appended after the whole WHERE clause, so it must stay an AND term. It
-                ' keeps only rows where the LEFT JOIN found no required action. Without it, a
-                ' ticket with several required-action rows comes back once per row, and each row
-                ' is handled on its own.
+                ' keeps only rows where the LEFT JOIN found no required action. Without it,
+                ' DISTINCT keeps a ticket with several required-action rows to one row.
                 If (esc_RequiredActionNoEscalation) Then
                     tmpSQLString &= " AND TRA.TicketID IS NULL "
                 End If
@@ -120,7 +119,7 @@ Partial Module EscalationModule
                 If DB_TYPE = "oci8" Then
                     ' Unlike the LOW query, this one does not exclude drafts or ServiceID tickets.
                     ' The HIGH and URGENT queries follow the same pattern.
-                    tmpSQLString = "SELECT hm_Ticket.ID as ID, EscalationLevel, to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
+                    tmpSQLString = "SELECT DISTINCT hm_Ticket.ID as ID, EscalationLevel, to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID " & _
                     "WHERE (OnHold <= SYSDATE OR OnHold IS NULL) " & _
                           "AND (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL) " & _
@@ -136,7 +135,7 @@ Partial Module EscalationModule
                           "AND (((SYSDATE-hm_Ticket.UpdateDate)*1440) > " & esc_PrioMedium_StepsArray(0) & " ) " & _
                           "AND TicketPrioID = 2"
                 Else
-                    tmpSQLString = "SELECT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
+                    tmpSQLString = "SELECT DISTINCT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID " & _
                     "WHERE (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL) " & _
                           "AND " & SqlEscalationFragments.CommonWhereClauseTicketstatus & _
@@ -190,7 +189,7 @@ Partial Module EscalationModule
 
                 '################# HIGH #################
                 If (DB_TYPE = "oci8") Then
-                    tmpSQLString = "SELECT hm_Ticket.ID as ID, EscalationLevel, to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
+                    tmpSQLString = "SELECT DISTINCT hm_Ticket.ID as ID, EscalationLevel, to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID " & _
                     "WHERE (OnHold <= SYSDATE OR OnHold IS NULL) " & _
                           "AND (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL) " & _
@@ -206,7 +205,7 @@ Partial Module EscalationModule
                           "AND (((SYSDATE-hm_Ticket.UpdateDate)*1440) > " & esc_PrioHigh_StepsArray(0) & " ) " & _
                           "AND TicketPrioID = 3"
                 Else
-                    tmpSQLString = "SELECT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
+                    tmpSQLString = "SELECT DISTINCT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID " & _
                     "WHERE (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL) " & _
                           "AND " & SqlEscalationFragments.CommonWhereClauseTicketstatus & _
@@ -255,7 +254,7 @@ Partial Module EscalationModule
 
                 '################# URGENT #################
                 If (DB_TYPE = "oci8") Then
-                    tmpSQLString = "SELECT hm_Ticket.ID as ID, EscalationLevel, to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
+                    tmpSQLString = "SELECT DISTINCT hm_Ticket.ID as ID, EscalationLevel, to_char(round(((SYSDATE-hm_Ticket.EscalationDate)*1440))) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID " & _
                     "WHERE (OnHold <= SYSDATE OR OnHold IS NULL) " & _
                           "AND (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL) " & _
@@ -271,7 +270,7 @@ Partial Module EscalationModule
                           "AND (((SYSDATE-hm_Ticket.UpdateDate)*1440) > " & esc_PrioUrgent_StepsArray(0) & " ) " & _
                           "AND TicketPrioID = 4"
                 Else
-                    tmpSQLString = "SELECT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
+                    tmpSQLString = "SELECT DISTINCT hm_Ticket.ID, EscalationLevel, (DATEDIFF(mi,hm_Ticket.EscalationDate,GETDATE())) as EscalationDateDiff, EscalationType, CategoryID1, CategoryID2, TicketPrioID, TicketDescr FROM hm_Ticket " & _
                     " LEFT JOIN hm_TicketRequiredAction TRA ON TRA.TicketID = hm_Ticket.ID " & _
                     "WHERE (EscalationLevel < " & esc_Levels & " OR EscalationLevel IS NULL) " & _
                           "AND " & SqlEscalationFragments.CommonWhereClauseTicketstatus & _

@@ -523,6 +523,10 @@ Partial Module EscalationModule
             lo = "[" & Now() & "] " & vbTab & "(ERROR,sendEmailForTicket): " & Err.Number() & ", " & Err.Description
             WriteLog(lo)
 
+        Finally
+            If readerEmpf IsNot Nothing Then readerEmpf.Close()
+            If readerToCC IsNot Nothing Then readerToCC.Close()
+            If readerGroup IsNot Nothing Then readerGroup.Close()
         End Try
 
     End Sub

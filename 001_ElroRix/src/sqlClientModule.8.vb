@@ -49,7 +49,7 @@ Partial Module sqlClientModule
                     desire1 = getDesireTime4CatID(CategoryID1)
                     desire2 = getDesireTime4CatID(CategoryID2)
 
-                    If desire1 >= desire2 Then
+                    If CDate(GetDesireTimeWithSupportTimes(desire1, nowDate)) <= CDate(GetDesireTimeWithSupportTimes(desire2, nowDate)) Then
                         gTimeStr = desire2
                     Else
                         gTimeStr = desire1

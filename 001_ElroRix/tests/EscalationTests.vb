@@ -84,7 +84,7 @@ Public Class EscalationTests
         Dim fresh As Integer = Ticket("Kategorie neu", "CategoryID1 = 522, TicketDesireDate = NOW() + INTERVAL 3 HOUR")
         Dim overdue As Integer = Ticket("Kategorie Stufe 5", "CategoryID1 = 522, ContactID = 522, EscalationLevel = 4, EscalationType = 10, TicketDesireDate = NOW() - INTERVAL 1 DAY")
         Dim idle As Integer = Ticket("liegt", "UpdateDate = NOW() - INTERVAL 2 HOUR")
-        Dim due As Integer = Ticket("fällig", "TicketPrioID = 3, TicketDesireDate = NOW() + INTERVAL 30 MINUTE")
+        Dim due As Integer = Ticket("fällig", "TicketPrioID = 3, TicketDesireDate = NOW() - INTERVAL 2 HOUR")
         Sql("INSERT INTO hm_TicketSupporter (TicketID, UserID) VALUES (@p0, 522), (@p2, 525); INSERT INTO hm_TicketGroup (TicketID, GroupID) VALUES (@p1, 524)", fresh, idle, due)
 
         StartService()
@@ -138,6 +138,53 @@ Public Class EscalationTests
         Assert.Equal("531", MessageUsers(urgent, 23))
         Assert.Equal("531,532", MessageUsers(medium, 24))
         Sql("DELETE FROM hm_Ticket WHERE ID IN (@p0, @p1)", urgent, medium)
+    End Sub
+
+    <Fact>
+    Public Sub DueDateEscalationWaitsForTheDueDateAndRaisesATicketOnce()
+        If Now.ToString("HH:mm") = "23:59" Then Threading.Thread.Sleep(61000) ' the window ends at 23:59
+        Configure(Escalation("1", "SIMPLE_ESCALATION", "1", "ESCALATIONSTEPS", "60,60,60,60,60", "DESIREDATE_ESCALATION", "1", "DESIREINTERVAL", "60", "DESIREDIFF", "60"))
+        Dim soon As Integer = Ticket("bald fällig", "TicketDesireDate = NOW() + INTERVAL 30 MINUTE")
+        Dim overdue As Integer = Ticket("überfällig", "TicketDesireDate = NOW() - INTERVAL 2 HOUR")
+        Dim idle As Integer = Ticket("liegt", "UpdateDate = NOW() - INTERVAL 2 HOUR")
+        Sql("INSERT INTO hm_TicketRequiredAction (TicketID) VALUES (@p0), (@p0), (@p1), (@p1)", overdue, idle) ' two required actions each
+
+        StartService()
+
+        Assert.Equal("", State(soon))
+        Assert.Equal("1 2 1/2", State(overdue))
+        Assert.Equal("1 1 1/1", State(idle))
+        Sql("DELETE FROM hm_Ticket WHERE ID IN (@p0, @p1, @p2); DELETE FROM hm_TicketRequiredAction WHERE TicketID IN (@p1, @p2)", soon, overdue, idle)
+    End Sub
+
+    <Fact>
+    Public Sub PriorityAndActivityEscalationRaiseATicketOnceWhateverItsRows()
+        If Now.ToString("HH:mm") = "23:59" Then Threading.Thread.Sleep(61000) ' the window ends at 23:59
+        Configure(Escalation("1", "SIMPLE_ESCALATION", "1", "PRIORITY_ESCALATION", "1", "PRIORITY_LOW_ESCALATIONSTEPS", "60,60,60,60,60", "PRIORITY_MEDIUM_ESCALATIONSTEPS", "60,60,60,60,60",
+                             "PRIORITY_HIGH_ESCALATIONSTEPS", "60,60,60,60,60", "PRIORITY_URGENT_ESCALATIONSTEPS", "60,60,60,60,60"))
+        Dim idle As Integer = Ticket("liegt", "UpdateDate = NOW() - INTERVAL 2 HOUR")
+        Dim activity As Integer = Ticket("Aktivität", "TicketDesireDate = NOW() - INTERVAL 2 HOUR")
+        Sql("DELETE FROM hm_WF_Activity WHERE ActivityID IN (541, 542); INSERT INTO hm_TicketRequiredAction (TicketID) VALUES (@p0), (@p0);" &
+            "INSERT INTO hm_WF_Activity (ActivityID, TicketID) VALUES (541, @p1), (542, @p1)", idle, activity)
+
+        StartService()
+        Invoke(GetType(ElroRix.EscalationModule), "WFActivityEscalation", New Object() {})
+
+        Assert.Equal("1 1 1/1", State(idle))
+        Assert.Equal("1 2 1/2", State(activity))
+        Sql("DELETE FROM hm_Ticket WHERE ID IN (@p0, @p1); DELETE FROM hm_TicketRequiredAction WHERE TicketID = @p0; DELETE FROM hm_WF_Activity WHERE TicketID = @p1", idle, activity)
+    End Sub
+
+    <Fact>
+    Public Sub TwoCategoriesGiveTheLongerDueTime()
+        Configure(Escalation("1", "CATEGORY_ESCALATION", "1"))
+        Sql("DELETE FROM hm_Categories WHERE id IN (526, 527); INSERT INTO hm_Categories (id, root_id, name, DESIRETIME_Minutes) VALUES (526, 526, 'Drucker', 30), (527, 527, 'Toner', 20)")
+        StartService()
+        Invoke(GetType(ElroRix.sqlClientModule), "CreateSQLConnection", New Object() {})
+
+        Dim start As DateTime = Today.AddHours(10)
+        Assert.Equal(CStr(start.AddMinutes(30)), Invoke(GetType(ElroRix.sqlClientModule), "getDesireWorktime", New Object() {526, 527, start}))
+        Sql("DELETE FROM hm_Categories WHERE id IN (526, 527)")
     End Sub
 
 End Class
