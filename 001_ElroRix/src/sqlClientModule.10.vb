@@ -26,7 +26,7 @@ Partial Module sqlClientModule
                 WriteLog("DEBUG - <fillMaillAccountsArray>: Ermittle Accounts zum prüfen: ")
             End If
 
-            Array.Clear(MAILACCOUNTS, 0, UBound(MAILACCOUNTS))
+            ReDim MAILACCOUNTS(1)
 
             ' An Stelle 0 das Zielpostfach abspeichern
             objMailAccount = New MailAccount()
@@ -310,6 +310,7 @@ Partial Module sqlClientModule
 
             WriteLog("Fehler in <fillMaillAccountsArray>: " & ex.Message)
             sqlCmd.Dispose()
+            CloseSQLConnection()
 
         End Try
 

@@ -158,6 +158,7 @@ Partial Module sqlClientModule
 
       command.ExecuteNonQuery()
       command.Dispose()
+      saveServiceInfoInDB = True
 
     Catch ex As Exception
       WriteLog("Fehler in <saveServiceInfoInDB>: " & ex.Message)
@@ -314,6 +315,7 @@ Partial Module sqlClientModule
     Catch ex As Exception
       WriteLog("Fehler in <getTicketSupporter>: " & ex.Message)
       WriteLog("Fehler in <getTicketSupporter>: SQL " & ex.Message)
+      If Not sqlReader Is Nothing Then sqlReader.Close()
       command.Dispose()
     End Try
     Return TicketSupporter
@@ -399,6 +401,7 @@ Partial Module sqlClientModule
           WriteLog("DEBUG - <getTicketInterestUserFromGroup>: SQL: " & sql)
         End If
 
+        sqlReader.Close()
         command1 = New OleDbCommand(sql, sqlConn)
         sqlReader = command1.ExecuteReader()
         If sqlReader.HasRows = True Then
@@ -452,6 +455,7 @@ Partial Module sqlClientModule
     Catch ex As Exception
       WriteLog("Fehler in <getTicketSupporter>: " & ex.Message)
       WriteLog("Fehler in <getTicketSupporter>: SQL " & ex.Message)
+      If Not sqlReader Is Nothing Then sqlReader.Close()
       command1.Dispose()
     End Try
     Return Interestusers

@@ -100,6 +100,7 @@ Partial Module sqlClientModule
             ' The merge table is only consulted when no ticket row with this ID exists.
             If Not existTicketID Then
                 'Prüfen ob das Ticket in hm_MergedTicket bereits geführt wird
+                reader.Close()
                 sqlString = "SELECT NewTicketID FROM hm_MergedTicket WHERE OldTicketID = " & CurrentTicketID
                 sqlCmd = New OleDbCommand(sqlString, sqlConn)
                 reader = sqlCmd.ExecuteReader(CommandBehavior.SingleRow)
@@ -128,6 +129,7 @@ Partial Module sqlClientModule
             Return existTicketID
         Catch ex As Exception
             writeLog("Fehler in <existTicketID>: " & ex.Message)
+            If reader IsNot Nothing Then reader.Close()
         End Try
 
     End Function

@@ -328,6 +328,8 @@ Partial Module sqlClientModule
 		Catch ex As Exception
 			WriteLog("Fehler in <getPriorityByID>: " & ex.Message)
 			sqlComm.Dispose()
+		Finally
+			If sqlRead IsNot Nothing Then sqlRead.Close()
 		End Try
 		Return "Medium"
 	End Function

@@ -241,8 +241,6 @@ Partial Module sqlClientModule
                 End Try
             Next
 
-            allReceiverSentMailSuccess = True
-
         Catch ex As Exception
             WriteLog("Fehler in <SendEmail2SupporterNewVersion>: " & ex.Message)
             allReceiverSentMailSuccess = False
@@ -279,6 +277,7 @@ Partial Module sqlClientModule
 
         Catch ex As Exception
             WriteLog("Fehler in <GetInfo2SupporterID>: " & ex.Message)
+            If Reader IsNot Nothing Then Reader.Close()
             cmd.Dispose()
         End Try
 
@@ -311,6 +310,7 @@ Partial Module sqlClientModule
 
         Catch ex As Exception
             WriteLog("Fehler in <GetInfo2ContactID>: " & ex.Message)
+            If Reader IsNot Nothing Then Reader.Close()
             cmd.Dispose()
         End Try
 

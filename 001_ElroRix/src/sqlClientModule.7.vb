@@ -340,6 +340,7 @@ Partial Module sqlClientModule
                                 ' several groups with right 26 appears once per group.
                                 ' checkDoubleEntry and toMailAddress make sure only the first row
                                 ' sends.
+                                sqlReader3.Close()
                                 sqlComm4 = New OleDb.OleDbCommand(sql, sqlConn)
 
                                 sqlReader4 = sqlComm4.ExecuteReader()
@@ -420,6 +421,10 @@ Partial Module sqlClientModule
             ' Any exception from a query, SendEmail or the array ends the cascade at that point.
             ' Remaining recipients in the current branch and all later branches get nothing.
             WriteLog("Fehler in <sendEmailForExistTicket>: " & e.Message)
+            If sqlReader1 IsNot Nothing Then sqlReader1.Close()
+            If sqlReader2 IsNot Nothing Then sqlReader2.Close()
+            If sqlReader3 IsNot Nothing Then sqlReader3.Close()
+            If sqlReader4 IsNot Nothing Then sqlReader4.Close()
 
             sendEmailForExistTicket = False
 
@@ -528,6 +533,7 @@ Partial Module sqlClientModule
                 mySqlCommand.Dispose()
             Catch ex As Exception
                 WriteLog("Fehler in <GetName4SupporterID>: " & ex.Message)
+                If myReader IsNot Nothing Then myReader.Close()
                 mySqlCommand.Dispose()
             End Try
         End If
@@ -558,6 +564,7 @@ Partial Module sqlClientModule
                 mySqlCommand.Dispose()
             Catch ex As Exception
                 WriteLog("Fehler in <getUserLang>: " & ex.Message)
+                If myReader IsNot Nothing Then myReader.Close()
                 mySqlCommand.Dispose()
             End Try
         End If

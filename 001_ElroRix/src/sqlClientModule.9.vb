@@ -350,13 +350,14 @@ Partial Module sqlClientModule
         Dim tmpValue As String = ""
 
         Dim command As New OleDbCommand
+        Dim sqlReader As OleDbDataReader = Nothing
 
         Try
             ' CatID is an Integer, so only digits are added to the query text.
             Dim sql As String = "SELECT DESIRETIME_Minutes, DESIRETIME_Hours, DESIRETIME_Days FROM hm_Categories WHERE ID = " & CatID.ToString
 
             Dim sqlCommand As New OleDbCommand(sql, sqlConn)
-            Dim sqlReader As OleDbDataReader = sqlCommand.ExecuteReader(CommandBehavior.SingleRow)
+            sqlReader = sqlCommand.ExecuteReader(CommandBehavior.SingleRow)
             sqlReader.Read()
 
             If Not (IsDBNull(sqlReader("DESIRETIME_Minutes"))) Then
@@ -379,6 +380,7 @@ Partial Module sqlClientModule
             sqlCommand.Dispose()
         Catch ex As Exception
             WriteLog("Fehler in <getDesireTime4CatID>: " & ex.Message)
+            If sqlReader IsNot Nothing Then sqlReader.Close()
         End Try
 
         Return tmpValue

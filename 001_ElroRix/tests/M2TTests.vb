@@ -80,6 +80,8 @@ Public Class M2TTests
             Drop("support@elrorix.test", Mail("r", "AW: Drucker (#" & t & ")"))
             Sql("UPDATE hm_Ticket SET SupporterID = @p0 WHERE ID = @p1", supporter, t)
             RunRound(service)
+            ' Reloaded each round, the account list holds the configured box, the one account and its empty end, no more.
+            Assert.Equal(3, ElroRix.MainModule.MAILACCOUNTS.Length)
             Assert.Contains(Sent(sven), Function(m) m.Subject.Contains("bearbeitet(#" & t & ")") AndAlso m.Html.Contains("Text von r"))
             Assert.Equal(t, CInt(Ticket("r")))
             Assert.Equal({2L, 13L, 1L}, {CLng(Sql("SELECT COUNT(*) FROM hm_TicketEvent WHERE TicketID = @p0", t)), CLng(Sql("SELECT TicketStatusID FROM hm_Ticket WHERE ID = @p0", t)), CLng(Sql("SELECT COUNT(*) FROM hm_TicketFromEmail WHERE MessageID = @p0", "a" & u & "@elrorix.test"))})
