@@ -37,7 +37,7 @@ Module helpFunctions
                                 Dim tmpConfigString As String = tmpCodeFin.Substring(tmpCodeFin.IndexOf("(") + 1, tmpCodeFin.LastIndexOf(")") - tmpCodeFin.IndexOf("(") - 1)
                                 tmpConfigString = tmpConfigString.Replace("'", "").Replace(", ", ",")
                                 Dim tmpKomma As Integer = tmpConfigString.IndexOf(",")
-                                Dim tmpKeyName As String = tmpConfigString.Substring(0, tmpKomma)
+                                Dim tmpKeyName As String = tmpConfigString.Substring(0, Math.Max(tmpKomma, 0))
                                 Dim tmpValue As String = tmpConfigString.Substring(tmpKomma + 1)
                                 If tmpKeyName <> "" And tmpValue <> "" Then
 
@@ -744,7 +744,7 @@ Module helpFunctions
     Public Function StripTags(ByVal HTML As String) As String
 
         StripTags = Regex.Replace(HTML, "<br>", vbCrLf, RegexOptions.IgnoreCase)
-        StripTags = Regex.Replace(StripTags, "<style .*</style>", "", RegexOptions.Singleline)
+        StripTags = Regex.Replace(StripTags, "<style .*?</style>", "", RegexOptions.Singleline)
         StripTags = Regex.Replace(StripTags, "<br />", vbCrLf, RegexOptions.IgnoreCase)
         StripTags = Regex.Replace(StripTags, "<p>", "<p>" & vbCrLf, RegexOptions.IgnoreCase)
         StripTags = Regex.Replace(StripTags, "</p>", "</p>" & vbCrLf, RegexOptions.IgnoreCase)
@@ -853,10 +853,7 @@ Module helpFunctions
         retText = Regex.Replace(retText, vbVerticalTab, " ")
         retText = Regex.Replace(retText, "<", "&lt;")
         retText = Regex.Replace(retText, ">", "&gt;")
-        retText = Regex.Replace(retText, "\x0A", vbCrLf)
-        retText = Regex.Replace(retText, "\x0D", vbCrLf)
-        retText = Regex.Replace(retText, "\x0D\x0A", vbCrLf)
-        retText = Regex.Replace(retText, "\x0A\x0D", vbCrLf)
+        retText = Regex.Replace(retText, "\x0D\x0A|\x0A\x0D|\x0D|\x0A", vbCrLf)
         retText = retText.Replace("v\:* {behavior:url(#default#VML);}", "")
         retText = retText.Replace("o\:* {behavior:url(#default#VML);}", "")
         retText = retText.Replace("w\:* {behavior:url(#default#VML);}", "")
@@ -1471,8 +1468,8 @@ Module helpFunctions
 
     Public Function EncodingQPString(s As String, enc As System.Text.Encoding) As String
         Dim x() As Byte
-        x = enc.GetBytes(s)
-        EncodingQPString = QPDecode(enc.GetChars(x))
+        x = enc.GetBytes(s.Replace("_", " "))
+        EncodingQPString = enc.GetString(System.Text.Encoding.GetEncoding(28591).GetBytes(QPDecode(enc.GetChars(x))))
     End Function
 
     Public Function EncodingBase64String(s As String, enc As System.Text.Encoding) As String
@@ -1493,7 +1490,7 @@ Module helpFunctions
                 End If
                 Dim hexValue As Integer = Val("&H" & sXX)
                 If sXX = Hex(hexValue) Then ' echter Hex-Wert 
-                    sb.Append(Chr(hexValue))
+                    sb.Append(ChrW(hexValue))
                     i = i + 2
                 Else
                     sb.Append(Chars(i))

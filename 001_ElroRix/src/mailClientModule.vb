@@ -138,7 +138,7 @@ Module mailClientModule
         Dim scopes As String() = {"offline_access", "email", "https://outlook.office.com/IMAP.AccessAsUser.All", "https://outlook.office.com/POP.AccessAsUser.All", "https://outlook.office.com/SMTP.Send"}
         Dim account = app.GetAccountsAsync().Result.FirstOrDefault()
         Try
-            Dim authResult = app.AcquireTokenSilent(scopes, account).ExecuteAsync.Result
+            Dim authResult = app.AcquireTokenSilent(scopes, account).ExecuteAsync.GetAwaiter().GetResult()
             accountEmail = authResult.Account.Username
             token = authResult.AccessToken
         Catch ex As MsalUiRequiredException
@@ -754,6 +754,7 @@ Module mailClientModule
         Dim EventID As Integer = GetLastTicketEventID(newTicket.ticketID)
 
         Dim bResult As Boolean = False
+        Dim bFailed As Boolean = False
         Dim MailboxName As String
         Dim MailboxMail As String
         Dim i As Integer
@@ -829,7 +830,7 @@ Module mailClientModule
                             FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketID%]", newTicket.ticketID.ToString())
                             FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Status%]", newTicket.ticketStatusText)
                             FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Title%]", newTicket.ticketShortText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Description%]", newTicket.ticketShortText)
+                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Description%]", newTicket.ticketLongText)
                             FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%CreateDate%]", newTicket.ticketCreateDate)
                             FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%DesireDate%]", newTicket.ticketDesireDate)
                             FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactMail%]", newTicket.ticketContactEmail)
@@ -882,7 +883,8 @@ Module mailClientModule
 
                         ' Mail versenden
                         bResult = SendEmail(MailboxMail, MailboxName, Subject, FailedSendEvent_Subject, TicketAttachmentsFilenames)
-                        If DEBUG_MODE Then
+                        If Not bResult Then bFailed = True
+                        If DEBUG_MODE And bResult Then
                             WriteLog("INFO - <SendEmail2Supporter>: Benachrichtigung an '" & MailboxName.ToString() & "'<" & MailboxMail.ToString() & "> wurde versendet")
                         End If
 
@@ -892,7 +894,7 @@ Module mailClientModule
                 End If
             Next
 
-            bResult = True
+            bResult = Not bFailed
         Catch ex As Exception
             WriteLog("Fehler in <SendEmail2Supporter>: " & ex.Message)
         End Try
@@ -984,9 +986,9 @@ Module mailClientModule
 
             Dim Body As String
             If lang = "en" Then
-                Body = "The contact [" & contName & ", <" & contEmail & ">] does not exist in the BRIVAFEN DB."
+                Body = "The contact [" & System.Net.WebUtility.HtmlEncode(contName) & ", &lt;" & System.Net.WebUtility.HtmlEncode(contEmail) & "&gt;] does not exist in the BRIVAFEN DB."
             Else
-                Body = "Der Kontakt [" & contName & ", <" & contEmail & ">] existiert in der BRIVAFEN DB nicht."
+                Body = "Der Kontakt [" & System.Net.WebUtility.HtmlEncode(contName) & ", &lt;" & System.Net.WebUtility.HtmlEncode(contEmail) & "&gt;] existiert in der BRIVAFEN DB nicht."
             End If
 
             bResult = SendEmail(FAILED_SMTP_TO, SMTP_FROM_NAME, Subject, Body)
@@ -1060,13 +1062,13 @@ Module mailClientModule
             End If
 
             If newTicket.ticketContactLang = "en" Then
-                Body = "A email from user [" & newTicket.ticketRealContactName & ", <" & newTicket.ticketRealContactEmail & ">] was not imported, because the error in BRIVAFEN database was detected. Please notify DRARIRA-Administrator." & vbNewLine
+                Body = "A email from user [" & System.Net.WebUtility.HtmlEncode(newTicket.ticketRealContactName) & ", &lt;" & System.Net.WebUtility.HtmlEncode(newTicket.ticketRealContactEmail) & "&gt;] was not imported, because the error in BRIVAFEN database was detected. Please notify DRARIRA-Administrator." & vbNewLine
                 Body &= "-----------------------------------------------------------------------------------------" & vbNewLine
                 Body &= "Email is archieved on the BRIVAFEN server:" & vbNewLine
                 Body &= "[" & backupMail & "]" & vbNewLine & vbNewLine
                 Body &= "Subject: " & vbTab & newTicket.ticketShortText & vbNewLine
             Else
-                Body = "Eine Email vom Benutzer [" & newTicket.ticketRealContactName & ", <" & newTicket.ticketRealContactEmail & ">] wurde nicht verarbeitet, weil ein Fehler in der DB erkannt wurde. Bitte DRARIRA-Admins informieren." & vbNewLine
+                Body = "Eine Email vom Benutzer [" & System.Net.WebUtility.HtmlEncode(newTicket.ticketRealContactName) & ", &lt;" & System.Net.WebUtility.HtmlEncode(newTicket.ticketRealContactEmail) & "&gt;] wurde nicht verarbeitet, weil ein Fehler in der DB erkannt wurde. Bitte DRARIRA-Admins informieren." & vbNewLine
                 Body &= "Wenn die Datenbank wieder erreichbar ist, wird die Mail verarbeitet." & vbNewLine
                 Body &= "-----------------------------------------------------------------------------------------" & vbNewLine
                 Body &= "Email wurde auf dem BRIVAFEN-Server archiviert:" & vbNewLine
@@ -1122,13 +1124,13 @@ Module mailClientModule
             End If
 
             If DEFAULT_LANG = "en" Then
-                Body = "A email from user [" & newTicket.ticketRealContactName & ", <" & newTicket.ticketRealContactEmail & ">] was deleted, because the sending address is blocked for BRIVAFEN." & vbNewLine
+                Body = "A email from user [" & System.Net.WebUtility.HtmlEncode(newTicket.ticketRealContactName) & ", &lt;" & System.Net.WebUtility.HtmlEncode(newTicket.ticketRealContactEmail) & "&gt;] was deleted, because the sending address is blocked for BRIVAFEN." & vbNewLine
                 Body &= "-----------------------------------------------------------------------------------------" & vbNewLine
                 Body &= "Email is archieved on the BRIVAFEN server:" & vbNewLine
                 Body &= "[" & backupMail & "]" & vbNewLine & vbNewLine
                 Body &= "Subject: " & vbTab & newTicket.ticketShortText & vbNewLine
             Else
-                Body = "Eine Email vom Benutzer [" & newTicket.ticketRealContactName & ", <" & newTicket.ticketRealContactEmail & ">] wurde gelöscht, weil die Absenderdomäne für BRIVAFEN gesperrt ist." & vbNewLine
+                Body = "Eine Email vom Benutzer [" & System.Net.WebUtility.HtmlEncode(newTicket.ticketRealContactName) & ", &lt;" & System.Net.WebUtility.HtmlEncode(newTicket.ticketRealContactEmail) & "&gt;] wurde gelöscht, weil die Absenderdomäne für BRIVAFEN gesperrt ist." & vbNewLine
                 Body &= "-----------------------------------------------------------------------------------------" & vbNewLine
                 Body &= "Email wurde auf dem BRIVAFEN-Server archiviert:" & vbNewLine
                 Body &= "[" & backupMail & "]" & vbNewLine & vbNewLine

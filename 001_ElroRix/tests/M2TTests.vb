@@ -102,7 +102,7 @@ Public Class M2TTests
         StartService()
         ' The unknown sender's ticket goes to the default contact, and the administrator hears of it.
         Assert.Equal(contact, CLng(Sql("SELECT ContactID FROM hm_Ticket WHERE ID = @p0", Ticket("x"))))
-        Assert.Contains("Der Kontakt [Anna Berger, <" & stranger & ">] existiert in der BRIVAFEN DB nicht.", Sent().Select(Function(m) m.Html))
+        Assert.Contains("Der Kontakt [Anna Berger, &lt;" & stranger & "&gt;] existiert in der BRIVAFEN DB nicht.", Sent().Select(Function(m) m.Html))
         ' Auto-reply and blacklisted sender leave no trace; a reply to a child ticket whose parent is gone is refused once, not retried.
         Assert.Equal(0L, CLng(Sql("SELECT COUNT(*) FROM hm_TicketFromEmail WHERE MessageID IN (@p0, @p1)", "y" & u & "@elrorix.test", "z" & u & "@elrorix.test")))
         Assert.Equal("FEHLER", Sql("SELECT ImportStatus FROM hm_TicketFromEmail WHERE MessageID = @p0", "m" & u & "@elrorix.test"))

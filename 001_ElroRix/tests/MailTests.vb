@@ -29,4 +29,13 @@ Public Class MailTests
         Assert.Equal(attachment.Data, File.ReadAllBytes(Path.Combine(BaseDir, "Attachments", "fehler.pdf")))
     End Sub
 
+    <Fact>
+    Public Sub MailTextAndEncodedSubjectKeepTheirContent()
+        Dim builder As New MailBuilder()
+        builder.Html = "Zeile 1<br>Zeile 2"
+        Assert.Equal("Zeile 1" & vbCrLf & "Zeile 2", ElroRix.helpFunctions.FormatPlainText_new(builder.Create()))
+        Assert.Equal("Hallo Welt", ElroRix.helpFunctions.StripTags("<style type=""text/css"">p {}</style>Hallo<style type=""text/css"">a {}</style> Welt"))
+        Assert.Equal("Grüße aus Köln", ElroRix.helpFunctions.AutoEncoding("=?UTF-8?Q?Gr=C3=BC=C3=9Fe_aus_K=C3=B6ln?="))
+    End Sub
+
 End Class

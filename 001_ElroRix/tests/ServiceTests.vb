@@ -36,6 +36,16 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub GuardLineInConfigurationPhpIsSkipped()
+        Configure()
+        Dim php As String = Path.Combine(ConfigDir, "configuration.php")
+        File.WriteAllText(php, File.ReadAllText(php).Replace("<?php" & vbLf, "<?php" & vbLf & "defined('_HMEXEC') or die('Restricted access');" & vbLf))
+        Dim mark As Integer = LogText().Length
+        StartService()
+        Assert.DoesNotContain("Fehler in <readConfig>", LogText().Substring(mark))
+    End Sub
+
+    <Fact>
     Public Sub WrongDatabasePasswordIsLoggedAndTheRoundGoesOn()
         Configure("DBPASS", "wrong")
         Dim mark As Integer = LogText().Length
