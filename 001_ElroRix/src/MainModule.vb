@@ -773,12 +773,14 @@ Module MainModule
                 newHmTicket.ticketImportStatus = IMPORT_STATUS_NOK
 
                 ' Alle Mitarbeiter bekommen eMail
-                If sendEmail2Admin_FailMail(newHmTicket, True, BACKUP_MAIL_DIR & "\" & CleanFileName(MessageID) & ".eml") Then
-                    ' Nur den ersten erscheinenden Fehler melden...
-                    WriteLog(" INFO - HM-Admin wurde erfolgreich über eine nicht importierte Email informiert.")
-                    SendAdminNotify = True
-                Else
-                    WriteLog(" FEHLER - Das Versenden des Email an HM-Admin schlug fehl!")
+                If Not SendAdminNotify Then
+                    If sendEmail2Admin_FailMail(newHmTicket, True, BACKUP_MAIL_DIR & "\" & CleanFileName(MessageID) & ".eml") Then
+                        ' Nur den ersten erscheinenden Fehler melden...
+                        WriteLog(" INFO - HM-Admin wurde erfolgreich über eine nicht importierte Email informiert.")
+                        SendAdminNotify = True
+                    Else
+                        WriteLog(" FEHLER - Das Versenden des Email an HM-Admin schlug fehl!")
+                    End If
                 End If
             End If
         End If
@@ -1206,7 +1208,7 @@ Module MainModule
                         fileName = CleanFileName(mime.FileName)
                     ElseIf mime.ContentId IsNot Nothing Then
                         If mime.ContentId.ToString() <> "" Then
-                            fileName = mime.ContentId.ToString() & "." & helpFunctions.getExtension(mime.ContentType.ToString())
+                            fileName = CleanFileName(mime.ContentId.ToString() & "." & helpFunctions.getExtension(mime.ContentType.ToString()))
                         Else
                             fileName = helpFunctions.generateFileName() & ".dat"
                         End If
@@ -1215,7 +1217,11 @@ Module MainModule
                     Else
                         fileName = helpFunctions.generateFileName() & ".dat"
                     End If
-                    SaveMailAttachment(mime, fileName, newTicket)
+                    Try
+                        SaveMailAttachment(mime, fileName, newTicket)
+                    Catch ex As Exception
+                        WriteLog("   -> Error on Attachment: [" & ex.ToString & "]", True)
+                    End Try
                 Next
             Catch ex As Exception
                 WriteLog("   -> Error on Attachment: [" & ex.ToString & "]", True)
@@ -1231,7 +1237,7 @@ Module MainModule
                 If visual.FileName <> "" Then
                     fileName = helpFunctions.CleanFileName(visual.FileName)
                 ElseIf visual.ContentId.ToString <> "" Then
-                    fileName = visual.ContentId.ToString & "." & helpFunctions.getExtension(visual.ContentType.ToString)
+                    fileName = helpFunctions.CleanFileName(visual.ContentId.ToString & "." & helpFunctions.getExtension(visual.ContentType.ToString))
                 Else
                     fileName = helpFunctions.generateFileName & ".dat"
                 End If

@@ -4,12 +4,12 @@ Imports System.Threading
 
 ''' <summary>
 ''' Windows service: OnStart runs one full round at once, then mainTimer repeats the round every 60
-''' seconds, the interval set in the designer.
+''' seconds, the interval set in the designer. The timer is held while OnStart runs and started at its end.
 ''' </summary>
 Public Class Service1
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        Me.mainTimer.Enabled = True
+        Me.mainTimer.Enabled = False
         helpFunctions.WriteLog("ElroRix [v6.54] wird gestartet ...")
         ' The configuration is read before the parameters are logged, because every logged value
         ' comes from it.
@@ -109,8 +109,8 @@ Public Class Service1
                 helpFunctions.WriteLog(" -> POP3_USR:" & vbTab & vbTab & vbTab & "[" & POP3_USR & "]")
                 ' OAuth accounts log client and tenant instead of the password length.
                 If POP3_SECURE_CONNECTION = "MSOfficeOAuth" Then
-                    helpFunctions.WriteLog(" -> ClientID:" & vbTab & vbTab & vbTab & "[" & OAUTH_CLIENTID & "]")
-                    helpFunctions.WriteLog(" -> TenantID:" & vbTab & vbTab & vbTab & "[" & OAUTH_TENANTID & "]")
+                    helpFunctions.WriteLog(" -> ClientID:" & vbTab & vbTab & vbTab & "[" & CurrentMailAccount.ClientID & "]")
+                    helpFunctions.WriteLog(" -> TenantID:" & vbTab & vbTab & vbTab & "[" & CurrentMailAccount.TenantID & "]")
 
                 Else
                     helpFunctions.WriteLog(" -> POP3_PWD:" & vbTab & vbTab & vbTab & "[*Geheim*] " & " Länge: " & POP3_PWD.Length & " Zeichen")
@@ -148,7 +148,7 @@ Public Class Service1
             'Dropping tokens only, no check Mails
             generateTokensForMailaddresses()
         End If
-
+        Me.mainTimer.Enabled = True
     End Sub
 
     ''' <summary>
@@ -203,10 +203,10 @@ Public Class Service1
                 'jetzt starten wir ggf. den Mailchecker
                 If MainModule.CHECKINTERVAL > 1 Then
 
-                    ' ZeitpunktDesLetztenMailchecks moves only after a check, so each round adds
-                    ' the whole span since that check. With CHECKINTERVAL 5 and rounds one minute
-                    ' apart the sum goes 1, 3, 6, and the mail check runs on the third round.
-                    MinutenSeitLetztenMailcheck = MinutenSeitLetztenMailcheck + DateDiff(DateInterval.Minute, ZeitpunktDesLetztenMailchecks, StartzeitDerServiceRunde)
+                    ' ZeitpunktDesLetztenMailchecks moves only after a check, so the minutes count
+                    ' from that check. With CHECKINTERVAL 5 and rounds one minute apart the mail
+                    ' check runs on the fifth round.
+                    MinutenSeitLetztenMailcheck = DateDiff(DateInterval.Minute, ZeitpunktDesLetztenMailchecks, StartzeitDerServiceRunde)
                     If MinutenSeitLetztenMailcheck < MainModule.CHECKINTERVAL Then
                         If DEBUG_MODE Then helpFunctions.WriteLog("... noch kein Mailcheck ")
                         CheckMails = False
@@ -263,6 +263,8 @@ Public Class Service1
                         Else
                             CheckPOP3Srv()
                         End If
+                        ' CheckPOP3Srv and CheckImapSrv clear the flag; the round still runs.
+                        isrunning = True
                         ' The counter is reset after each account, so the next interval counts
                         ' from the last mailbox checked.
                         ZeitpunktDesLetztenMailchecks = DateTime.Now

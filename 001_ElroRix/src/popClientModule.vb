@@ -99,7 +99,7 @@ Module popClientModule
                 ' failures go to the outer handler.
                 Try
                     Dim slncACResult As AuthenticationResult =
-                            app.AcquireTokenSilent(_scopes, _userAccount).ExecuteAsync.Result()
+                            app.AcquireTokenSilent(_scopes, _userAccount).ExecuteAsync.GetAwaiter().GetResult()
                     identifiedUserName = slncACResult.Account.Username
                     accessToken = slncACResult.AccessToken
 
@@ -188,7 +188,7 @@ Module popClientModule
                         Catch ex As Exception
                             ForceTLS12 = False
                             AlreadyTriedTLS = True
-                            Connect2IMAPSrv()
+                            Connect2IMAPSrv = Connect2IMAPSrv()
                             Exit Function
                         End Try
                     Else
@@ -205,7 +205,7 @@ Module popClientModule
                             ' mail.
                             If AlreadyTriedTLS = False Then
                                 ForceTLS12 = True
-                                Connect2IMAPSrv()
+                                Connect2IMAPSrv = Connect2IMAPSrv()
                             Else
                                 WriteLog(
                                     " ERROR - <Connect2IMAPSrv> Verbindung zum IMAP-Server [" & POP3_SRV &
@@ -340,7 +340,7 @@ Module popClientModule
                 Dim _userAccount As IAccount = app.GetAccountsAsync.Result.FirstOrDefault
                 Try
                     Dim slncACResult As AuthenticationResult =
-                            app.AcquireTokenSilent(_scopes, _userAccount).ExecuteAsync.Result()
+                            app.AcquireTokenSilent(_scopes, _userAccount).ExecuteAsync.GetAwaiter().GetResult()
                     identifiedUserName = slncACResult.Account.Username
                     accessToken = slncACResult.AccessToken
 
@@ -377,7 +377,7 @@ Module popClientModule
 
                 Catch ex As Exception
                     WriteLog("Fehler in <Connect2POP3Srv>: " & ex.Message)
-
+                    Return False
                 End Try
             Else
 

@@ -46,4 +46,20 @@ Public Class ServiceTests
         Assert.Contains("Fälligkeitstest bestanden", log)
     End Sub
 
+    <Fact>
+    Public Sub NoTimerRoundRunsWhileTheStartRoundRunsAndTheTimerRunsAfterIt()
+        Configure()
+        Dim service As New ElroRix.Service1()
+        service.mainTimer.Enabled = False
+        service.mainTimer.Interval = 20
+        Dim starting As Boolean = True, overlapped As Boolean = False
+        AddHandler service.mainTimer.Elapsed, Sub(s, e) If starting Then overlapped = True
+        Invoke(service, "OnStart", New Object() {New String() {}})
+        starting = False
+        Dim enabled As Boolean = service.mainTimer.Enabled
+        service.mainTimer.Enabled = False
+        Assert.False(overlapped)
+        Assert.True(enabled)
+    End Sub
+
 End Class
