@@ -50,10 +50,11 @@ Public Class MessageClass
                 sCmd.Dispose()
 
                 If 0 <> returnCode Then
-                    ' The new message's ID is taken as the highest ID in hm_Messages. Each
-                    ' recipient row is linked to that ID.
-                    SQLString = "SELECT MAX(ID) as ID FROM hm_Messages"
+                    ' The new message's ID is taken as the highest ID of the rows with this
+                    ' message's text, type and creator. Each recipient row is linked to that ID.
+                    SQLString = "SELECT MAX(ID) as ID FROM hm_Messages WHERE Message = ? AND MessageTypeID = '" & MessageTypeID.ToString & "' AND CreateUserID = '1'"
                     sCmd = New OleDb.OleDbCommand(SQLString, sqlConn)
+                    sCmd.Parameters.AddWithValue("@Message", Message.ToString)
                     reader = sCmd.ExecuteReader(CommandBehavior.SingleRow)
                     reader.Read()
                     ' Nur dann fortsetzen, wenn ein Ergebnis vorliegt...
@@ -80,9 +81,10 @@ Public Class MessageClass
         Catch ex As Exception
             WriteLog("Fehler in <Message.save>: " & ex.Message)
             WriteLog(" SQL-CMD:[" & SQLString & "]")
+            returnCode = 0
         End Try
 
-        ' True only if the last insert changed a row. If no insert ran, returnCode is still 0.
+        ' True only if the last insert changed a row. If no insert ran or one failed, returnCode is 0.
         Return (0 <> returnCode)
     End Function
 
@@ -105,6 +107,7 @@ Public Class MessageClass
                     Me.toUser(suppUser.Key)
                 Next
             End If
+            Return True
 
         Catch ex As Exception
             WriteLog("Fehler in <Message.forTicketID>: " & ex.Message)

@@ -225,7 +225,8 @@ Public Class newTicketClass
                 ' rows from the one-to-many joins would be ignored.
                 ticketDataReader = ticketDataCommand.ExecuteReader(CommandBehavior.SingleRow)
                 ' The Read result is not checked. For a ticket ID with no row, the first column
-                ' access throws and the outer handler logs it, so the function returns False.
+                ' access throws and the outer handler logs it, closes the reader, and the function
+                ' returns False.
                 ticketDataReader.Read()
                 If Not IsDBNull(ticketDataReader("SupporterName")) Then
                     SupporterName = ticketDataReader("SupporterName")
@@ -314,12 +315,11 @@ Public Class newTicketClass
                     ' The contact's own address is used only when no contact email was set before
                     ' loading and the contact has sendEmails = 1. A value put in
                     ' ticketContactEmail by the caller therefore takes precedence. A null
-                    ' ContactSendEmails makes Convert.ToInt32 throw, which ends the whole load in
-                    ' the outer handler.
+                    ' ContactSendEmails counts as not 1.
                     If ticketContactEmail = "" Then
                         ' Convert.ToInt32 accepts the numeric or boolean forms the provider may
                         ' return for this column.
-                        If Convert.ToInt32(ticketDataReader("ContactSendEmails")) = 1 Then
+                        If Not IsDBNull(ticketDataReader("ContactSendEmails")) AndAlso Convert.ToInt32(ticketDataReader("ContactSendEmails")) = 1 Then
                             ticketContactEmail = ticketDataReader("ContactEmail")
                         End If
                     End If
@@ -448,6 +448,7 @@ Public Class newTicketClass
 
         Catch ex As Exception
             WriteLog("Fehler in <Ticket.loadTicketData>: " & ex.Message)
+            If ticketDataReader IsNot Nothing Then ticketDataReader.Close()
         End Try
     End Function
 
@@ -457,7 +458,7 @@ Public Class newTicketClass
     ''' </summary>
     Public Function reloadTicketData() As Boolean
         DataLoaded = False
-        loadTicketData()
+        reloadTicketData = loadTicketData()
     End Function
 
     Public Function setSupporters() As Hashtable
@@ -481,11 +482,11 @@ Public Class newTicketClass
         Dim LongText As String
 
         Dim SqlStr As String
-        ' The oci8 branch limits the row with rownum and only takes events with TicketStatusID 1
-        ' or 17. The other branch uses TOP 1 over all events of the ticket. Both aim for the
-        ' earliest event by CreateDate.
+        ' The oci8 branch limits the sorted rows with rownum and only takes events with
+        ' TicketStatusID 1 or 17. The other branch uses TOP 1 over all events of the ticket. Both
+        ' take the earliest event by CreateDate.
         If DB_TYPE = "oci8" Then
-            SqlStr = "SELECT EventDescr FROM hm_TicketEvent WHERE TicketID = " & ticketID & " AND (TicketStatusID = 1 OR TicketStatusID = 17) AND rownum < 2 ORDER BY CreateDate ASC"
+            SqlStr = "SELECT EventDescr FROM (SELECT EventDescr FROM hm_TicketEvent WHERE TicketID = " & ticketID & " AND (TicketStatusID = 1 OR TicketStatusID = 17) ORDER BY CreateDate ASC) WHERE rownum < 2"
         Else
             SqlStr = "SELECT TOP 1 EventDescr FROM hm_TicketEvent WHERE TicketID = " & ticketID & " ORDER BY CreateDate ASC"
         End If
@@ -493,9 +494,10 @@ Public Class newTicketClass
         ticketDescriptionCommand = New OleDbCommand(SqlStr, sqlConn)
         ticketDescriptionReader = ticketDescriptionCommand.ExecuteReader(CommandBehavior.SingleRow)
 
-        ' With no matching event the column access throws. This method is called inside
-        ' loadTicketData's Try, so the whole ticket load fails and is retried on the next call.
-        ticketDescriptionReader.Read()
+        ' With no matching event the reader is closed and the column access throws. This method
+        ' is called inside loadTicketData's Try, so the whole ticket load fails and is retried on
+        ' the next call.
+        If Not ticketDescriptionReader.Read() Then ticketDescriptionReader.Close()
 
         If Not IsDBNull(ticketDescriptionReader("EventDescr")) Then
             LongText = ticketDescriptionReader("EventDescr")
@@ -506,7 +508,7 @@ Public Class newTicketClass
 
         ticketDescriptionReader.Close()
 
-        LongText.Replace("src=""index.php", "src=" & HTTPURL & """index.php")
+        LongText = LongText.Replace("src=""index.php", "src=""" & HTTPURL & "index.php")
 
         ' The field is set here and again by the caller from the return value. Both hold the same
         ' string.
@@ -528,7 +530,7 @@ Public Class newTicketClass
         ticketDescriptionCommand = New OleDbCommand(SqlStr, sqlConn)
         ticketDescriptionReader = ticketDescriptionCommand.ExecuteReader(CommandBehavior.SingleRow)
 
-        ticketDescriptionReader.Read()
+        If Not ticketDescriptionReader.Read() Then ticketDescriptionReader.Close()
 
         If Not IsDBNull(ticketDescriptionReader("EventDescr")) Then
             Description = ticketDescriptionReader("EventDescr")
@@ -993,6 +995,8 @@ Public Class newTicketClass
                     ContactLocationStructureID = 8
                     ContactLogGroupID = LocationDataReader("RoomLogGroupID")
                 End If
+                LocationDataReader.Close()
+                LocationDataCmd.Dispose()
 
                 ' This is reached only when every read above succeeded, and it is the only way the
                 ' method returns True.
@@ -1003,7 +1007,8 @@ Public Class newTicketClass
 
             Catch ex As Exception
                 WriteLog("Fehler in <setLocationDataForContact>: " & ex.Message)
-                ' Only the command is disposed here. The return value stays False.
+                ' The reader is closed and the command disposed here. The return value stays False.
+                If LocationDataReader IsNot Nothing Then LocationDataReader.Close()
                 LocationDataCmd.Dispose()
             End Try
         End If

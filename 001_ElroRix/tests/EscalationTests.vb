@@ -82,6 +82,7 @@ Public Class EscalationTests
             " VALUES (522, 522, 'Netzwerk', 1, 523, 10, 50, 90, 1, 2, 'esc-cat4@elrorix.test', 'esc-cat5a@elrorix.test', 'esc-cat5b@elrorix.test', 1, 1, 1);" &
             "INSERT INTO hm_GroupRights VALUES (523, 26); INSERT IGNORE INTO hm_Rights VALUES (26); INSERT INTO hm_Contacts (contact_id, name, email) VALUES (522, 'Clara Kontakt', 'esc-cat-contact@elrorix.test')")
         Dim fresh As Integer = Ticket("Kategorie neu", "CategoryID1 = 522, TicketDesireDate = NOW() + INTERVAL 3 HOUR")
+        Sql("UPDATE hm_TicketEvent SET EventDescr = 'Bild <img src=""index.php?bild=1"">' WHERE TicketID = @p0", fresh)
         Dim overdue As Integer = Ticket("Kategorie Stufe 5", "CategoryID1 = 522, ContactID = 522, EscalationLevel = 4, EscalationType = 10, TicketDesireDate = NOW() - INTERVAL 1 DAY")
         Dim idle As Integer = Ticket("liegt", "UpdateDate = NOW() - INTERVAL 2 HOUR")
         Dim due As Integer = Ticket("fällig", "TicketPrioID = 3, TicketDesireDate = NOW() + INTERVAL 30 MINUTE")
@@ -92,6 +93,8 @@ Public Class EscalationTests
         Assert.Equal("1 7 1/7", State(fresh))
         Assert.Equal({"Brivafen Ticketing: Erster Hinweis für das Ticket (#" & fresh & ")"}, Subjects("esc-cat-supp@elrorix.test", since))
         Assert.Equal("522", MessageUsers(fresh, 20))
+        Assert.Contains("<img src=""" & Setting("HTTPURL") & "index.php?bild=1"">", MailsTo("esc-cat-supp@elrorix.test", since).Single().Html)
+        Assert.True((New ElroRix.newTicketClass With {.ticketID = fresh}).reloadTicketData())
         Assert.Equal("5 11 5/11", State(overdue))
         For Each address As String In {"esc-cat-group@elrorix.test", "esc-cat5a@elrorix.test", "esc-cat5b@elrorix.test", "esc-cat-contact@elrorix.test"}
             Assert.Equal({"Brivafen Ticketing: Die Eskalationsstufe hat sich für das Ticket (#" & overdue & ") geändert"}, Subjects(address, since))
