@@ -94,6 +94,7 @@ Public Class EscalationTests
         Assert.Equal({"Brivafen Ticketing: Erster Hinweis für das Ticket (#" & fresh & ")"}, Subjects("esc-cat-supp@elrorix.test", since))
         Assert.Equal("522", MessageUsers(fresh, 20))
         Assert.Contains("<img src=""" & Setting("HTTPURL") & "index.php?bild=1"">", MailsTo("esc-cat-supp@elrorix.test", since).Single().Html)
+        ElroRix.sqlClientModule.CreateSQLConnection() ' the round leaves the shared connection closed
         Assert.True((New ElroRix.newTicketClass With {.ticketID = fresh}).reloadTicketData())
         Assert.Equal("5 11 5/11", State(overdue))
         For Each address As String In {"esc-cat-group@elrorix.test", "esc-cat5a@elrorix.test", "esc-cat5b@elrorix.test", "esc-cat-contact@elrorix.test"}
