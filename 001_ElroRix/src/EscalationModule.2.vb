@@ -39,6 +39,7 @@ Partial Module EscalationModule
         Dim INFORM_CONTACT As Double
         Dim CONTACT_NAME As String
         Dim CONTACT_EMAIL As String
+        Dim reader_Tickets As OleDbDataReader = Nothing
 
         'SQL-Befehle vorbereiten
         'DB-Verbindung aufbauen
@@ -84,7 +85,7 @@ Partial Module EscalationModule
             Dim cmdd As New OleDbCommand(SQL, sqlConn)
             ' This reader stays open for the whole loop, while the category query and the updates
             ' run on the same sqlConn.
-            Dim reader_Tickets As OleDbDataReader = cmdd.ExecuteReader
+            reader_Tickets = cmdd.ExecuteReader
 
             If reader_Tickets.HasRows Then
 
@@ -106,6 +107,7 @@ Partial Module EscalationModule
                     ' This flag must be reset for each ticket. A flag left over from the previous
                     ' ticket would trigger the type-7 restart for this one.
                     originalDesireUpdateDate = False
+                    ONHOLD_DEFINED = False
 
                     ' A root_id of 0 or less means no category; the ticket is skipped and logged.
                     If RootID <= 0 Then
@@ -138,7 +140,7 @@ Partial Module EscalationModule
                     '+++ Wenn diese Werte gefüllt sind, werden diese für die Time Berechnung hergenommen
                     '+++ und von nun an als Original Timestamp für die Berechnung von Esc gesehen.
                     If createDate <> "" Then createDateDbl = createDate
-                    If ticketDesireDate <> "" Then DESIRE_DATE = ticketDesireDate
+                    If ticketDesireDate <> "" Then DESIRE_DATE = ticketDesireDate Else DESIRE_DATE = Nothing
                     If updateDate <> "" Then updateDateDbl = updateDate
 
                     If onHoldDate <> "" Then
@@ -409,7 +411,7 @@ Partial Module EscalationModule
                             ' updateResult True.
                             updateResult = True
                             SendCountDate = SendCountDate * -1
-                        Else
+                        ElseIf StartDate <= DESIRE_DATE Then
                             updateResult = False
                         End If
 
@@ -469,6 +471,8 @@ Partial Module EscalationModule
             ' back here.
             WriteLog(lo)
 
+        Finally
+            If reader_Tickets IsNot Nothing Then reader_Tickets.Close()
         End Try
 
 

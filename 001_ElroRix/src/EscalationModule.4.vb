@@ -20,6 +20,7 @@ Partial Module EscalationModule
         ' so "A@x" and "a@x" each get a mail.
         Dim mailHash As New Hashtable
         Dim categoryFlag As Boolean
+        Dim reader As OleDbDataReader = Nothing
 
         Try
             Dim t As New newTicketClass
@@ -189,7 +190,7 @@ Partial Module EscalationModule
                             sql = "SELECT hm_Users.user_id, hm_Users.name, hm_Users.email, hm_Users.sendemail FROM hm_Rights INNER JOIN hm_GroupRights INNER JOIN hm_UserGroups INNER JOIN hm_Users ON hm_UserGroups.user_id = hm_Users.user_id" _
                                     & " ON hm_GroupRights.group_id = hm_UserGroups.group_id ON hm_Rights.RightID = hm_GroupRights.right_id WHERE (hm_GroupRights.right_id = 26) AND (hm_UserGroups.group_id = " & defMailGroup & ")"
                             sqlCmd2 = New OleDbCommand(sql, sqlConn)
-                            Dim reader = sqlCmd2.ExecuteReader
+                            reader = sqlCmd2.ExecuteReader
                             ' An empty default group falls straight through to the extras. It does
                             ' not fall back to category supporters or to all users.
                             If reader.HasRows Then
@@ -204,14 +205,16 @@ Partial Module EscalationModule
                                     sendToUser.language_type = "de"
 
                                     If esc_MailingFlag And hinweisSendMail Then
-                                        lo = "[" & Now() & "]" & vbTab & "Verschicke Email an: [" & sendToUser.Email & "]..."
-                                        WriteLog(lo)
-                                        If mailHash.ContainsKey(sendToUser.Email) = False Then
-                                            SendEmail(sendToUser.Email, sendToUser.Name, subject, body, Nothing, Nothing)
-                                            mailHash.Add(sendToUser.Email, sendToUser)
-                                        Else
-                                            lo = "[" & Now() & "]" & vbTab & "(INFO,sendEmailForTicket_esc): Eine Email an:[" & sendToUser.Email & "] wurde schon verschickt!"
+                                        If sendToUser.sendmail Then
+                                            lo = "[" & Now() & "]" & vbTab & "Verschicke Email an: [" & sendToUser.Email & "]..."
                                             WriteLog(lo)
+                                            If mailHash.ContainsKey(sendToUser.Email) = False Then
+                                                SendEmail(sendToUser.Email, sendToUser.Name, subject, body, Nothing, Nothing)
+                                                mailHash.Add(sendToUser.Email, sendToUser)
+                                            Else
+                                                lo = "[" & Now() & "]" & vbTab & "(INFO,sendEmailForTicket_esc): Eine Email an:[" & sendToUser.Email & "] wurde schon verschickt!"
+                                                WriteLog(lo)
+                                            End If
                                         End If
                                     End If
 
@@ -272,7 +275,7 @@ Partial Module EscalationModule
                                 sql = "SELECT hm_Users.user_id, hm_Users.name, hm_Users.email, hm_Users.sendemail FROM hm_Rights INNER JOIN hm_GroupRights INNER JOIN hm_UserGroups INNER JOIN hm_Users ON hm_UserGroups.user_id = hm_Users.user_id" _
                                     & " ON hm_GroupRights.group_id = hm_UserGroups.group_id ON hm_Rights.RightID = hm_GroupRights.right_id WHERE (hm_GroupRights.right_id = 26)"
                                 sqlCmd2 = New OleDbCommand(sql, sqlConn)
-                                Dim reader = sqlCmd2.ExecuteReader
+                                reader = sqlCmd2.ExecuteReader
                                 If reader.HasRows Then
                                     lo = "[" & Now() & "]" & vbTab & "Verschicke Email an alle Benutzer, die das Recht <Tickets bearbeiten> haben..."
                                     WriteLog(lo)
@@ -428,6 +431,8 @@ Partial Module EscalationModule
             ' anywhere leaves mails sent so far as sent and stores no in-app message.
             lo = "[" & Now() & "] " & vbTab & "(ERROR,sendEmailForTicket_esc): " & CStr(Err.Number) & ", " & Err.Description
             WriteLog(lo)
+        Finally
+            If reader IsNot Nothing Then reader.Close()
         End Try
 
     End Sub

@@ -26,6 +26,7 @@ Partial Module EscalationModule
             End If
             ' Whole days, hours and minutes are peeled off in turn and leftover seconds are
             ' dropped. Example: 90061 gives 1 day, 3661 left, 1 hour, 61 left, 1 minute.
+            tmpSeconds = Int(tmpSeconds)
             days = CInt(tmpSeconds \ (60 * 60 * 24))
             tmpSeconds = tmpSeconds Mod (60 * 60 * 24)
             hours = tmpSeconds \ (60 * 60)

@@ -310,6 +310,7 @@ Partial Module EscalationModule
         Dim EscalationType As Integer = 0 'Type=0 um manueller in den Ticketaufzeichnungen zu unterscheiden
         Dim tmp As DateTime
         tmp.ToString("ddd")
+        Dim dbr As OleDbDataReader = Nothing
         Try
             createsqlConnection()
 
@@ -333,7 +334,6 @@ Partial Module EscalationModule
             & "OR (currentlvl = 4 AND Esc_lvl_5 <= GETDATE())" & vbTab & ")"
 
             Dim escalationCmd As New OleDbCommand(sqlstring, sqlConn)
-            Dim dbr As OleDbDataReader
             dbr = escalationCmd.ExecuteReader
             If dbr.HasRows Then
                 While dbr.Read()
@@ -385,6 +385,8 @@ Partial Module EscalationModule
             ' An error on any row ends the loop, so the remaining tickets wait for the next run.
             lo = "[" & DateTime.Now & "] " & vbTab & "(ServiceTicketEscalation): " & Err.Number & ", " & Err.Description
             WriteLog(lo)
+        Finally
+            If dbr IsNot Nothing Then dbr.Close()
         End Try
 
     End Function

@@ -140,4 +140,43 @@ Public Class EscalationTests
         Sql("DELETE FROM hm_Ticket WHERE ID IN (@p0, @p1)", urgent, medium)
     End Sub
 
+    <Fact>
+    Public Sub CategoryEscalationTimesEachTicketFromItsOwnOnHoldAndDueDate()
+        If Now.ToString("HH:mm") = "23:59" Then Threading.Thread.Sleep(61000) ' the window ends at 23:59
+        Configure(Escalation("1", "CATEGORY_ESCALATION", "1"))
+        Sql("DELETE FROM hm_Categories WHERE id = 541; INSERT INTO hm_Categories (id, root_id, name, EscalationFirstHintPercent, EscalationSecondHintPercent, EscalationThirdHintPercent, EscalationFirstStepMinutes, EscalationSecondStepMinutes) VALUES (541, 541, 'Drucker', 10, 50, 90, 1, 2)")
+        Dim held As Integer = Ticket("zurückgestellt", "CategoryID1 = 541, OnHold = NOW() - INTERVAL 1 HOUR")
+        Dim plain As Integer = Ticket("nicht zurückgestellt", "CategoryID1 = 541")
+        Dim dated As Integer = Ticket("mit Termin", "CategoryID1 = 541, CreateDate = NOW()")
+        Dim undated As Integer = Ticket("ohne Termin", "CategoryID1 = 541, CreateDate = NOW(), TicketDesireDate = NULL")
+
+        StartService()
+
+        Assert.Equal("1 7 1/7", State(plain)) ' 10 % of the time from its creation 2 days ago, not from the other ticket's on-hold date
+        Assert.Equal("1 7 1/7", State(undated)) ' no due date of its own, as when it comes first: not the other ticket's date in 10 days
+        Sql("DELETE FROM hm_Ticket WHERE ID IN (@p0, @p1, @p2, @p3)", held, plain, dated, undated)
+    End Sub
+
+    <Fact>
+    Public Sub CategoryEscalationPastTheDueDateTellsTheDefaultGroupItIsOverdue()
+        If Now.ToString("HH:mm") = "23:59" Then Threading.Thread.Sleep(61000) ' the window ends at 23:59
+        Configure(Escalation("1", "CATEGORY_ESCALATION", "1"))
+        Dim since As DateTime = Now
+        User(542, "esc-group-mail@elrorix.test", 542)
+        User(543, "esc-group-nomail@elrorix.test", 542)
+        Sql("UPDATE hm_Users SET sendEmail = 0 WHERE user_id = 543; DELETE FROM hm_Categories WHERE id = 542; DELETE FROM hm_GroupRights WHERE group_id = 542;" &
+            "INSERT INTO hm_Categories (id, root_id, name, DefaultGroupID, EscalationFirstStepMinutes, EscalationSecondStepMinutes, EscalationFirstHintSendMail) VALUES (542, 542, 'Server', 542, 1, 2, 1);" &
+            "INSERT INTO hm_GroupRights VALUES (542, 26); INSERT IGNORE INTO hm_Rights VALUES (26)")
+        Dim late As Integer = Ticket("Server", "CategoryID1 = 542, TicketDesireDate = NOW() - INTERVAL 1 DAY")
+
+        StartService()
+
+        Assert.Equal("1 7 1/7", State(late))
+        Assert.Contains("überfällig", CStr(Sql("SELECT Message FROM hm_Messages WHERE MessageTypeID = 20 AND Message LIKE @p0", "%(#" & late & ")%")))
+        Assert.Equal({"Brivafen Ticketing: Erster Hinweis für das Ticket (#" & late & ")"}, Subjects("esc-group-mail@elrorix.test", since))
+        Assert.Empty(Subjects("esc-group-nomail@elrorix.test", since))
+        Assert.Equal("542,543", MessageUsers(late, 20))
+        Sql("DELETE FROM hm_Ticket WHERE ID = @p0; DELETE FROM hm_GroupRights WHERE group_id = 542", late)
+    End Sub
+
 End Class
