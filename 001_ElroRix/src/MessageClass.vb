@@ -51,10 +51,9 @@ Public Class MessageClass
 
                 If 0 <> returnCode Then
                     ' The new message's ID is taken as the highest ID of the rows with this
-                    ' message's text, type and creator. Each recipient row is linked to that ID.
-                    SQLString = "SELECT MAX(ID) as ID FROM hm_Messages WHERE Message = ? AND MessageTypeID = '" & MessageTypeID.ToString & "' AND CreateUserID = '1'"
+                    ' message's type and creator. Each recipient row is linked to that ID.
+                    SQLString = "SELECT MAX(ID) as ID FROM hm_Messages WHERE MessageTypeID = '" & MessageTypeID.ToString & "' AND CreateUserID = '1'"
                     sCmd = New OleDb.OleDbCommand(SQLString, sqlConn)
-                    sCmd.Parameters.AddWithValue("@Message", Message.ToString)
                     reader = sCmd.ExecuteReader(CommandBehavior.SingleRow)
                     reader.Read()
                     ' Nur dann fortsetzen, wenn ein Ergebnis vorliegt...
