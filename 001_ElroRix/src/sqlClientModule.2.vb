@@ -254,8 +254,7 @@ Partial Module sqlClientModule
 
                                 tmp_ContactSupporter = CStr(0)
                                 ' The contact is notified only when the fourth field is 1. A
-                                ' missing field causes an exception that skips all notifications,
-                                ' and the sender is then not restored.
+                                ' missing field causes an exception that skips all notifications.
                                 If ContactDataArray(3) = 1 Then
                                     tmp_ContactSupporter = CStr(1)
                                 End If
@@ -311,7 +310,7 @@ Partial Module sqlClientModule
                                 WriteLog(" INFO - Das Versenden von Email(s) schlug fehl!")
                             End If
 
-                        ElseIf True Or MAILSUPPORTEDITACTIVE = 1 Then
+                        ElseIf MAILSUPPORTEDITACTIVE = 1 Then
                             bolResult2 = sendMailToSupporter(newTicket, False)
                             If bolResult2 Then
                                 WriteLog(" INFO - Emailversand erfolgreich abgeschlossen.")
@@ -328,6 +327,8 @@ Partial Module sqlClientModule
 
                     Catch _err As Exception
                         WriteLog("Fehler in <" & __FUNCTION_NAME__ & "><SendEmail>: " & _err.Message)
+                        SMTP_FROM = OldSenderMail
+                        SMTP_FROM_NAME = OldSenderMailName
 
                     End Try
 

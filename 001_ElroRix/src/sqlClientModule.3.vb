@@ -694,6 +694,7 @@ Partial Module sqlClientModule
                              " GR.right_id = 26  AND UX.user_id = " & UserID
 
                     sqlCmd = New OleDbCommand(strSQL, sqlConn)
+                    myReader.Close()
                     myReader = sqlCmd.ExecuteReader()
                     myReader.Read()
 
@@ -713,6 +714,7 @@ Partial Module sqlClientModule
 
         Catch ex As Exception
             helpFunctions.WriteLog("Fehler in <isSupporter>: " & ex.Message)
+            If myReader IsNot Nothing Then myReader.Close()
             sqlCmd.Dispose()
         End Try
 

@@ -241,6 +241,7 @@ Partial Module sqlClientModule
                                     If Not (IsDBNull(tmpDataReader.Item("AttachmentID")) = True) Then
                                         nextAttID = CInt(tmpDataReader.Item("AttachmentID")) 'Die Attachment-ID des Events
                                     End If
+                                    tmpDataReader.Close()
                                     If DEBUG_MODE = True Then
                                         helpFunctions.WriteLog(" DEBUG - <AddAttachments>: TEST: Neuer Versuch, die letzte ID zu ermitteln: [" & nextAttID.ToString() & "] ... ", True)
                                     End If
@@ -503,6 +504,7 @@ Partial Module sqlClientModule
                     End If
                 End If
             End If
+            objResult.Close()
         Catch ex As Exception
             Call helpFunctions.WriteLog("Fehler in <IsFileOnBlacklist>: " & ex.Message())
             Call helpFunctions.WriteLog(" SQL-CMD:[" & strSQL & "]")

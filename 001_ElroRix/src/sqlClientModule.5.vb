@@ -27,6 +27,7 @@ Partial Module sqlClientModule
                     End If
                 End If
             End If
+            objReader.Close()
         Catch ex As Exception
             WriteLog("Fehler in <isAddressOnBlacklist>: " & ex.Message)
             WriteLog(" SQL-CMD:[" & SQLString & "]")
@@ -122,6 +123,7 @@ Partial Module sqlClientModule
             mySQLCommand.Dispose()
         Catch ex As Exception
             WriteLog("Fehler in <GetSupporterArray>: " & ex.Message)
+            If objSQLReader IsNot Nothing Then objSQLReader.Close()
             mySQLCommand.Dispose()
         End Try
         Return myBackArr
@@ -184,6 +186,7 @@ Partial Module sqlClientModule
             mySQLCommand.Dispose()
         Catch ex As Exception
             WriteLog("Fehler in <GetSupporterForGroup>: " & ex.Message)
+            If objSQLReader IsNot Nothing Then objSQLReader.Close()
             mySQLCommand.Dispose()
         End Try
         Return SupporterHash
@@ -238,6 +241,7 @@ Partial Module sqlClientModule
             mySQLCommand.Dispose()
         Catch ex As Exception
             WriteLog("Fehler in <GetSupporterForCategories>: " & ex.Message)
+            If objSQLReader IsNot Nothing Then objSQLReader.Close()
             mySQLCommand.Dispose()
         End Try
         Return SupporterHash
@@ -300,6 +304,7 @@ Partial Module sqlClientModule
             mySQLCommand.Dispose()
         Catch ex As Exception
             WriteLog("Fehler in <GetSupporterForGroup>: " & ex.Message)
+            If objSQLReader IsNot Nothing Then objSQLReader.Close()
             mySQLCommand.Dispose()
         End Try
         Return SupporterHash
@@ -352,6 +357,7 @@ Partial Module sqlClientModule
             mySQLCommand.Dispose()
         Catch ex As Exception
             WriteLog("Fehler in <GetUserForPreLastTicketevent>: " & ex.Message)
+            If objSQLReader IsNot Nothing Then objSQLReader.Close()
             mySQLCommand.Dispose()
         End Try
         Return User

@@ -66,6 +66,7 @@ Partial Module sqlClientModule
             If Not String.IsNullOrEmpty(newTicket.ticketShortText) Then
                 If newTicket.ticketShortText.Length > 500 Then
                     newTicket.ticketShortText = newTicket.ticketShortText.Substring(0, 490)
+                    If (490 - newTicket.ticketShortText.TrimEnd("'"c).Length) Mod 2 = 1 Then newTicket.ticketShortText = newTicket.ticketShortText.Substring(0, 489)
                     WriteLog(" INFO - <createHMTicket>: Der Betreff wurde auf 490 Zeichen gekürzt", False)
                 End If
             End If
@@ -269,7 +270,7 @@ Partial Module sqlClientModule
                                     WriteLog(" ERROR - Das Versenden von Email an Supporter schlug fehl!")
                                 End If
                             Else
-                                If True Or MAILSUPPORTCREATEACTIVE = 1 Then
+                                If MAILSUPPORTCREATEACTIVE = 1 Then
                                     If mailClientModule.sendMailToSupporter(newTicket, True) = True Then
                                         WriteLog(" INFO - Supporter wurde(n) erfolgreich per Email benachrichtigt.")
                                     Else
@@ -286,6 +287,8 @@ Partial Module sqlClientModule
 
                         Catch ex As Exception
                             WriteLog("Fehler in <createHMTicket><SendEmail>: " & ex.Message)
+                            MainModule.SMTP_FROM = SmtpFromEmailBuffer
+                            MainModule.SMTP_FROM_NAME = SmtpFromNameBuffer
                         End Try
 
                         '***

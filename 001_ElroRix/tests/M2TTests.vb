@@ -110,6 +110,17 @@ Public Class M2TTests
     End Sub
 
     <Fact>
+    Public Sub ReplyWithSupporterMailOffSkipsSupporterMail()
+        Dim t As Long = CLng(Sql("INSERT INTO hm_Ticket (ContactID, TicketDescr, TicketStatusID) VALUES (@p0, 'Offen', 1) RETURNING ID", contact))
+        Drop("support@elrorix.test", Mail("s", "AW: Offen (#" & t & ")"))
+        Configure("MAILSUPPORT", "0")
+        Dim before As Integer = LogText().Length
+        StartService()
+        Assert.Equal(t, CLng(Ticket("s")))
+        Assert.Contains("<MAILSUPPORT=0>: Es wird kein Supporter per Email informiert!", LogText().Substring(before))
+    End Sub
+
+    <Fact>
     Public Sub ImapKeepsMailSeenInFolderAndDeletesItFromSecondMailbox()
         Sql("INSERT INTO hm_MailAccounts (Active, MailServer, MailUser, MailPassword, SecureConnection, LeaveMessages, ContactID) VALUES (1, 'localhost', 'second@elrorix.test', 'second', 'TLS', 0, @p0)", contact)
         Try
