@@ -5,7 +5,7 @@ Imports System.Text
 
 Module ActiveDirectory
     Public Class UserData
-        Private DBDate As String = "GETDATE()"
+        Private DBDate As String = If(DB_TYPE = "oci8", "SYSDATE", "GETDATE()")
         Public ContactID As String
         Public UserID As String
         Public EmployeeID As String
@@ -463,7 +463,7 @@ Module ActiveDirectory
                     Else
                         strSQL = "INSERT INTO hm_Users (name, username, password, email, language_type, registerDate, block, sendEmail, Deleted, changePW, ADGuid ) VALUES (?, ? ,? ,? ,'de', " + Me.DBDate + " , 0,  1 , 0, 1, ?)"
                         If DEBUG_MODE Then WriteLog("DEBUG  <createUser> Benutzer anlegen: SQL:  " + strSQL)
-                        sqlCmd = CreateParamCommand(strSQL, Me.Name, Me.Username, MD5StringHash("admin"), Me.eMail, Me.ADGuid)
+                        sqlCmd = CreateParamCommand(strSQL, Me.Name, Me.Username, MD5StringHash(Guid.NewGuid().ToString()), Me.eMail, Me.ADGuid)
                         sqlCmd.ExecuteNonQuery()
                         sqlCmd.Dispose()
                         tmpUserID = checkUsername(False)
@@ -772,7 +772,7 @@ Module ActiveDirectory
         Dim ldap As DirectoryEntry = New DirectoryEntry("LDAP://" + Server + "/" + BaseDN)
         If Server.ToUpper().Contains("LDAPS") Then
             Server = Server.Replace("LDAPS", "LDAP").Replace("ldaps", "LDAP")
-            ldap = New DirectoryEntry(Server + ":" + Port)
+            ldap = New DirectoryEntry(Server + ":" + Port + "/" + BaseDN)
         End If
         Try
             ldap.Username = Username

@@ -254,6 +254,8 @@ WHERE
                                 SQLFlag = UpdateDesireDateForDeciderTicketfor3Days(Tickets(index, 7).ToString)
                                 If SQLFlag Then
                                     WriteLog("Das Fälligkeitsdatum vom Entscheiderticket mit ID [" + Tickets(index, 7).ToString + "] wurde um 3 Tage erhöht.")
+                                Else
+                                    Exit While
                                 End If
 
                             End While
@@ -480,6 +482,7 @@ WHERE
         Catch ex As Exception
             WriteLog("Fehler in <GetTickets2Accept>: " & ex.Message)
             SQLSQLCmd.Dispose()
+            If SQLSQLReader IsNot Nothing Then SQLSQLReader.Close()
         End Try
 
         ' Left unchanged when nothing was read, so the caller's reset value decides the empty

@@ -55,6 +55,8 @@ Public Class DirectoryTests
                 Sql("SELECT GROUP_CONCAT(CONCAT_WS('|', U.username, C.name, C.email, C.published, C.phone, C.department, C.costcenter, C.street, Co.Company) ORDER BY U.username) FROM hm_Contacts C JOIN hm_Users U ON U.user_id = C.user_id JOIN hm_Company Co ON Co.CompanyID = C.CompanyID"))
             Assert.Equal("Berger, Anna;Schulz, Bernd", Sql("SELECT GROUP_CONCAT(name ORDER BY name SEPARATOR ';') FROM hm_Contacts WHERE email LIKE '%@elrorix.test' OR name = 'Weber, Carla'"))
             Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM hm_UserGroups G JOIN hm_Users U ON U.user_id = G.user_id WHERE U.username = 'bschulz@elrorix.test' AND G.group_id = 7")))
+            ' New accounts share no fixed password.
+            Assert.Equal(2L, CLng(Sql("SELECT COUNT(DISTINCT password) FROM hm_Users WHERE username IN ('bschulz@elrorix.test', 'cweber@elrorix.test') AND password <> MD5('admin')")))
 
             ' The uid-style directory with a filter of its own; usernames are the userPrincipalName by default.
             CleanUp()
@@ -62,6 +64,12 @@ Public Class DirectoryTests
             log = SyncRound(service)
             Assert.Contains("[2] Benutzer gefunden", log)
             Assert.Equal("aberger@corp.elrorix.test,bschulz@corp.elrorix.test", Sql("SELECT GROUP_CONCAT(U.username ORDER BY U.username) FROM hm_Users U JOIN hm_Contacts C ON C.user_id = U.user_id WHERE U.email LIKE '%@elrorix.test'"))
+
+            ' A server given with the secure scheme searches its BaseDN too.
+            CleanUp()
+            UseDirectory(1, "")
+            Sql("UPDATE hm_AuthLDAP SET Server = 'ldaps://127.0.0.1'")
+            Assert.Contains("[3] Benutzer gefunden", SyncRound(service, "ADIDENTIFIER", "samAccountName"))
         Finally
             CleanUp()
             Sql("DELETE FROM hm_AuthLDAP")

@@ -95,8 +95,8 @@ namespace Office365TokenGenerator
             }
             catch (Exception exc) 
             {
-                // Any failed sign-in or rename ends here, and no message box is shown.
-                Console.WriteLine(exc.Message);
+                // Any failed sign-in or rename ends here and is shown to the user.
+                MessageBox.Show(exc.Message, "Brivafen Token Generator", MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
             
         }

@@ -53,14 +53,14 @@ namespace Office365TokenGenerator.Tests
                 Find(form, "txtDirectoryPath").Text = dir;
                 Find(form, "txtTenantID").Text = TenantId;
                 var (output, boxes) = ClickCreateFile(form);
-                Assert.Contains("ClientId", output);
-                Assert.Empty(boxes);
+                Assert.Equal("", output);
+                Assert.Equal(new[] { "Brivafen Token Generator" }, boxes);
                 Assert.Empty(Directory.GetFiles(dir, "*.bin3"));
                 // with a client ID but no cache, the interactive sign-in cannot happen here
                 Find(form, "txtClientID").Text = ClientId;
                 (output, boxes) = ClickCreateFile(form);
-                Assert.NotEqual("", output);
-                Assert.Empty(boxes);
+                Assert.Equal("", output);
+                Assert.Equal(new[] { "Brivafen Token Generator" }, boxes);
                 Assert.Empty(Directory.GetFiles(dir, "*.bin3"));
             }
         }
