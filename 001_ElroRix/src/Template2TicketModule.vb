@@ -746,7 +746,7 @@ Module Template2TicketModule
                                     Else
                                         WriteLog(" ERROR - Das Versenden von Email an Supporter schlug fehl!")
                                     End If
-                                ElseIf (True Or MAILSUPPORTCREATEACTIVE = 1) Then
+                                ElseIf (MAILSUPPORTCREATEACTIVE = 1) Then
                                     If sendMailToSupporter(newTicket, True) Then
                                         WriteLog(" INFO - Supporter wurde(n) erfolgreich benachrichtigt.")
                                     Else
