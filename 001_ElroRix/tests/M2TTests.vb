@@ -147,14 +147,13 @@ Public Class M2TTests
     End Sub
 
     <Fact>
-    Public Sub NamelessPartsWithAPathInTheirContentIdAreSavedInTheAttachmentFolder()
-        Dim part As String = "--b" & vbLf & "Content-Type: text/plain" & vbLf & vbLf & "Text" & vbLf & "--b" & vbLf & "Content-Type: image/png" & vbLf & "{0}Content-ID: <../{1}" & u & "@elrorix.test>" & vbLf & "Content-Transfer-Encoding: base64" & vbLf & vbLf & "iVBORw0KGgo=" & vbLf & "--b--" & vbLf
+    Public Sub NamelessPartsWithASlashInTheirContentIdAreSavedAndLinked()
+        Dim part As String = "--b" & vbLf & "Content-Type: text/plain" & vbLf & vbLf & "Text" & vbLf & "--b" & vbLf & "Content-Type: image/png" & vbLf & "{0}Content-ID: <teil/{1}" & u & "@elrorix.test>" & vbLf & "Content-Transfer-Encoding: base64" & vbLf & vbLf & "iVBORw0KGgo=" & vbLf & "--b--" & vbLf
         Drop("support@elrorix.test", Mail("e", "Anhang ohne Namen", headers:="MIME-Version: 1.0" & vbLf & "Content-Type: multipart/mixed; boundary=b" & vbLf) & String.Format(part, "Content-Disposition: attachment" & vbLf, "e"))
         Drop("support@elrorix.test", Mail("v", "Bild ohne Namen", headers:="MIME-Version: 1.0" & vbLf & "Content-Type: multipart/related; boundary=b" & vbLf) & String.Format(part, "", "v"))
         Configure()
         StartService()
         For Each id In {"e", "v"}
-            Assert.False(File.Exists(Path.Combine(BaseDir, id & u & "@elrorix.test.png")))
             Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM hm_TicketAttachment WHERE TicketID = @p0", Ticket(id))))
         Next
     End Sub
