@@ -5,7 +5,7 @@ Imports System.Text
 
 Module ActiveDirectory
     Public Class UserData
-        Private DBDate As String = If(DB_TYPE = "oci8", "SYSDATE", "GETDATE()")
+        Private DBDate As String = "GETDATE()"
         Public ContactID As String
         Public UserID As String
         Public EmployeeID As String
@@ -39,6 +39,9 @@ Module ActiveDirectory
         Public ContactExist As Boolean
         Public makeUpdate As Boolean
         Public isError As Boolean
+        Public Sub New()
+            checkDBDate()
+        End Sub
         Public Function checkDBDate() As Boolean
             If DB_TYPE = "oci8" Then
                 DBDate = "SYSDATE"
