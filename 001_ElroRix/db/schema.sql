@@ -494,7 +494,7 @@ CREATE TABLE hm_MailsSendTo (
 );
 
 CREATE TABLE hm_Messages (
-  ID             INT NOT NULL AUTO_INCREMENT,           -- read back as MAX(ID) after the insert
+  ID             INT NOT NULL AUTO_INCREMENT,           -- put out by the insert itself (OUTPUT INSERTED.ID)
   Message        TEXT NULL,
   CreateDate     DATETIME NULL,
   Active         INT NULL,

@@ -42,20 +42,16 @@ Public Class MessageClass
             Message = Message.Replace(ChrW(39), "")
 
             If 0 < UserIDs.Count And "" <> Message Then
-                SQLString = "INSERT INTO hm_Messages (Message, CreateDate, Active, MessageTypeID, CreateUserID) " & _
+                SQLString = "INSERT INTO hm_Messages (Message, CreateDate, Active, MessageTypeID, CreateUserID) OUTPUT INSERTED.ID " & _
                             " VALUES (?, GETDATE() , 1, '" & MessageTypeID.ToString & "', '1')"
                 sCmd = New OleDb.OleDbCommand(SQLString, sqlConn)
                 sCmd.Parameters.AddWithValue("@Message", Message.ToString)
-                returnCode = sCmd.ExecuteNonQuery()
-                sCmd.Dispose()
+                reader = sCmd.ExecuteReader(CommandBehavior.SingleRow)
+                returnCode = If(reader.Read(), 1, 0)
 
                 If 0 <> returnCode Then
-                    ' The new message's ID is taken as the highest ID of the rows with this
-                    ' message's type and creator. Each recipient row is linked to that ID.
-                    SQLString = "SELECT MAX(ID) as ID FROM hm_Messages WHERE MessageTypeID = '" & MessageTypeID.ToString & "' AND CreateUserID = '1'"
-                    sCmd = New OleDb.OleDbCommand(SQLString, sqlConn)
-                    reader = sCmd.ExecuteReader(CommandBehavior.SingleRow)
-                    reader.Read()
+                    ' The new message's ID is the one its own insert puts out. Each recipient row
+                    ' is linked to that ID.
                     ' Nur dann fortsetzen, wenn ein Ergebnis vorliegt...
                     If Not IsDBNull(reader("ID")) Then
                         MessageID = reader("ID")

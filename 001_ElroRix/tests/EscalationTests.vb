@@ -230,4 +230,20 @@ Public Class EscalationTests
         Sql("DELETE FROM hm_Ticket WHERE ID = @p0; DELETE FROM hm_GroupRights WHERE group_id = 542", late)
     End Sub
 
+    <Fact>
+    Public Sub InAppMessagesSavedAtTheSameTimeKeepTheirOwnRecipients()
+        Configure()
+        StartService()
+        Invoke(GetType(ElroRix.sqlClientModule), "CreateSQLConnection", New Object() {})
+        Sql("DELETE U, M FROM hm_Messages M LEFT JOIN hm_UserMessages U ON U.MessageID = M.ID WHERE M.Message LIKE 'Esk gleichzeitig %'")
+
+        Threading.Tasks.Parallel.For(600, 800, Sub(user)
+                                                   Dim message As New ElroRix.MessageClass With {.Message = "Esk gleichzeitig " & user, .MessageTypeID = 20}
+                                                   message.toUser(user)
+                                                   Assert.True(message.save())
+                                               End Sub)
+
+        Assert.Equal(0L, CLng(Sql("SELECT COUNT(*) FROM hm_Messages M LEFT JOIN hm_UserMessages U ON U.MessageID = M.ID WHERE M.Message LIKE 'Esk gleichzeitig %' AND (U.UserID IS NULL OR M.Message <> CONCAT('Esk gleichzeitig ', U.UserID))")))
+    End Sub
+
 End Class

@@ -25,6 +25,7 @@ Namespace Global.System.Data.OleDb
     '''   LIKE 'pattern'                  -> [x] classes of one character and \ made literal
     '''   COLLATE Latin1_General_CI_AS    -> COLLATE utf8mb4_uca1400_as_ci
     '''   SELECT TOP n ...                -> SELECT ... LIMIT n
+    '''   INSERT ... OUTPUT INSERTED.c .. -> INSERT ... RETURNING c
     '''   UPDATE t SET ... FROM t JOIN .. -> UPDATE t JOIN .. SET ...
     '''   [name], "name"                  -> `name`
     ''' The ? markers are replaced by literals first, so a value counts as the literal it stands for
@@ -264,6 +265,7 @@ Namespace Global.System.Data.OleDb
             RewriteConcat(nodes)
             RewriteLike(nodes)
             RewriteTop(nodes)
+            RewriteOutput(nodes)
             Return RewriteUpdateFrom(nodes)
         End Function
 
@@ -503,6 +505,22 @@ Namespace Global.System.Data.OleDb
                 nodes.Insert(endIndex, New Node(TokenKind.Made, " LIMIT " & sb.ToString()))
                 Exit For
             Next
+        End Sub
+
+        ''' <summary>INSERT t (list) OUTPUT INSERTED.c VALUES (...) becomes INSERT t (list) VALUES (...) RETURNING c.</summary>
+        Private Shared Sub RewriteOutput(nodes As List(Of Node))
+            Dim i As Integer = NextSig(nodes, -1)
+            If i < 0 OrElse Not nodes(i).IsWord("INSERT") Then Return
+            Dim o As Integer = nodes.FindIndex(i, Function(n) n.IsWord("OUTPUT"))
+            If o < 0 Then Return
+            Dim v As Integer = nodes.FindIndex(o, Function(n) n.IsWord("VALUES", "SELECT"))
+            If v < 0 Then Return
+            Dim columns As List(Of Node) = nodes.GetRange(o + 1, v - o - 1)
+            For Each n As Node In columns
+                If n.Kind = TokenKind.Word AndAlso n.Text.StartsWith("INSERTED.", StringComparison.OrdinalIgnoreCase) Then n.Text = n.Text.Substring(9)
+            Next
+            nodes.RemoveRange(o, v - o)
+            nodes.Add(MadeOf(" RETURNING", columns))
         End Sub
 
         ''' <summary>UPDATE target SET list FROM tables [WHERE ...] becomes UPDATE tables SET list [WHERE ...].</summary>
