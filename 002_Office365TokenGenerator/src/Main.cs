@@ -70,7 +70,7 @@ namespace Office365TokenGenerator
 
                     // if there isnt valid token in cache we start an interactive session
 
-                    var authResult = await app.AcquireTokenInteractive(scopes).ExecuteAsync(); ;
+                    var authResult = await app.AcquireTokenInteractive(scopes).ExecuteAsync();
 
                     userName = authResult.Account.Username;
                     newFile = txtDirectoryPath.Text + "\\" + userName + ".bin3";
