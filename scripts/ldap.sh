@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts the LDAP stand-in for the directory sync (J3): its own slapd on 127.0.0.1:3890 with config and
+# Starts the LDAP stand-in for the directory sync: its own slapd on 127.0.0.1:3890 with config and
 # database under /var/tmp/elrorix/ldap, suffix dc=elrorix,dc=test, the core/cosine/inetorgperson schemas plus
 # 001_ElroRix/ldap/ad.schema, loaded with 001_ElroRix/ldap/people.ldif. Every run stops the slapd of a previous
 # run, wipes its database and loads the LDIF anew, so tests start from a known state. Waits until slapd answers.

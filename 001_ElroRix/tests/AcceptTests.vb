@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Automatic acceptance of due-date change requests in the service's round (J5).</summary>
+''' <summary>Automatic acceptance of due-date change requests in the service's round.</summary>
 <Collection("service")>
 Public Class AcceptTests
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>The admin's error mails (Mail2TicketAdmin in elrorix.ini) from the service's rounds (J10).</summary>
+''' <summary>The admin's error mails (Mail2TicketAdmin in elrorix.ini) from the service's rounds.</summary>
 <Collection("service")>
 Public Class AdminMailTests
 

@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>The user and contact sync from LDAP (J3) against slapd on 127.0.0.1:3890 (scripts/ldap.sh).</summary>
+''' <summary>The user and contact sync from LDAP against slapd on 127.0.0.1:3890 (scripts/ldap.sh).</summary>
 <Collection("service")>
 Public Class DirectoryTests
 

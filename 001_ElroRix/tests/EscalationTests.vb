@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Ticket escalation in the service's round (J6): each kind raises the level, writes the history and the
+''' <summary>Ticket escalation in the service's round: each kind raises the level, writes the history and the
 ''' in-app message and mails the recipients the code picks.</summary>
 <Collection("service")>
 Public Class EscalationTests

@@ -2,7 +2,7 @@ Imports System.IO
 Imports Limilabs.Mail
 Imports Xunit
 
-''' <summary>Mail to ticket (J7): mails put into the dovecot Maildirs, polled by the service's round.</summary>
+''' <summary>Mail to ticket: mails put into the dovecot Maildirs, polled by the service's round.</summary>
 <Collection("service")>
 Public Class M2TTests
     Implements IDisposable

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>The service's start, stop and timer round against the database (J1, J9).</summary>
+''' <summary>The service's start, stop and timer round against the database.</summary>
 <Collection("service")>
 Public Class ServiceTests
 

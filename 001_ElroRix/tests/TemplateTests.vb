@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Tickets from due ticket templates in the service's round (J4).</summary>
+''' <summary>Tickets from due ticket templates in the service's round.</summary>
 <Collection("service")>
 Public Class TemplateTests
 

@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-''' <summary>Office 365 tokens while mail-to-ticket is off (J8), and passwords stored encrypted.</summary>
+''' <summary>Office 365 tokens while mail-to-ticket is off, and passwords stored encrypted.</summary>
 <Collection("service")>
 Public Class TokenAndPasswordTests
 

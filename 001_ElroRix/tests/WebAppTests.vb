@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>The web application's REST triggers of a round (J2), as the stand-in at HTTPURL records them.</summary>
+''' <summary>The web application's REST triggers of a round, as the stand-in at HTTPURL records them.</summary>
 <Collection("service")>
 Public Class WebAppTests
 
