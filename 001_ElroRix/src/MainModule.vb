@@ -108,7 +108,7 @@ Module MainModule
     Public REPLAY_SUBJECT As String = ""
     Public REPLY_SUBJECT_DEFAULT As String = "Ihre Mail wurde im Ticketsystem gespeichert als Ticket"
     Public DONTSENTDATATOCONTACT As String = ""
-    Public Regio_CHECKMAILBODY As String = ""
+    Public M2T_CHECKMAILBODY As String = ""
     Public HMCOMPANY As String
     Public CHECKFORMAILLOOP As Boolean
     Public sqlConn As OleDbConnection

@@ -487,8 +487,8 @@ Module helpFunctions
             CHECKINTERVAL = GetValue2Key("MAIL2TICKET_CHECKINTERVAL")
             If CHECKINTERVAL = 0 Then CHECKINTERVAL = 1
 
-            Regio_CHECKMAILBODY = GetValue2Key("M2T_CHECKMAILBODY")
-            If Regio_CHECKMAILBODY = "" Then Regio_CHECKMAILBODY = 0
+            M2T_CHECKMAILBODY = GetValue2Key("M2T_CHECKMAILBODY")
+            If M2T_CHECKMAILBODY = "" Then M2T_CHECKMAILBODY = 0
 
             Try
                 USEIFRAME = GetValue2Key("M2T_USEIFRAME")

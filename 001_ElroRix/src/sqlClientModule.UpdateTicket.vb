@@ -656,7 +656,7 @@ Partial Module sqlClientModule
 
             'checkAutoReply for Mail with body containing Action: and Status: 5.0.0
             If Not tmp_isAutoReply Then
-                If Regio_CHECKMAILBODY = 1 Then
+                If M2T_CHECKMAILBODY = 1 Then
                     If DEBUG_MODE Then
                         WriteLog(" DEBUG- Prüfe auf Status: [4|5.x.x] ... ", True)
                     End If
