@@ -90,14 +90,14 @@ Partial Module EscalationModule
             ' reached for them.
             If ticketDetails.ticketServiceID > 0 Then
                 ' CInt throws on a non-numeric level, which ends the run in the Catch.
-                Dim result3 As Hashtable = sqlClientModule.getServiceEscalationGroups(ticketDetails.ticketServiceID, CInt(ticketDetails.EscalationLevel))
+                Dim escalationGroups As Hashtable = sqlClientModule.getServiceEscalationGroups(ticketDetails.ticketServiceID, CInt(ticketDetails.EscalationLevel))
 
-                If result3.Count > 0 Then
+                If escalationGroups.Count > 0 Then
                     lo = "[" & Now() & "]" & vbTab & "(INFO,sendEmailForTicket): Für dieses Serviceticket gibt es Eskalationsgruppen für Escalationlevel " & ticketDetails.EscalationLevel
                     WriteLog(lo)
 
                     Dim grp As DictionaryEntry
-                    For Each grp In result3
+                    For Each grp In escalationGroups
 
                         Dim arrSup As Hashtable
                         arrSup = grp.Value

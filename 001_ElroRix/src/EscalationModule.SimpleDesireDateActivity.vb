@@ -169,9 +169,9 @@ Partial Module EscalationModule
                             strSQL = "UPDATE hm_Ticket SET EscalationDate=getdate(), EscalationLevel=" & dEscLevel + 1 & ", EscalationType = 2 WHERE hm_Ticket.ID = " & dTicketID
                         End If
 
-                        Dim clCmd2 As New OleDb.OleDbCommand(strSQL, sqlConn)
-                        clCmd2.ExecuteNonQuery()
-                        clCmd2.Dispose()
+                        Dim clCmdUpdate As New OleDb.OleDbCommand(strSQL, sqlConn)
+                        clCmdUpdate.ExecuteNonQuery()
+                        clCmdUpdate.Dispose()
 
                         ' The update and this insert run without a transaction. If the insert
                         ' throws, the ticket keeps its new level with no history row, and the
@@ -182,9 +182,9 @@ Partial Module EscalationModule
                             strSQL = "INSERT INTO hm_EscalationHistory (EscalationLevel, EscalationDate, EscalationType, TicketID) VALUES ( " & dEscLevel + 1 & ", getdate(), 2, " & dTicketID & ")"
                         End If
 
-                        Dim clCmd7 As New OleDb.OleDbCommand(strSQL, sqlConn)
-                        clCmd7.ExecuteNonQuery()
-                        clCmd7.Dispose()
+                        Dim clCmdHistory As New OleDb.OleDbCommand(strSQL, sqlConn)
+                        clCmdHistory.ExecuteNonQuery()
+                        clCmdHistory.Dispose()
 
                         ' Unlike SimpleEscalation, the ticket's priority is passed to the mail.
                         sendEmailForTicket(dTicketID, iTicketPrioID)
@@ -253,7 +253,7 @@ Partial Module EscalationModule
 
                 Dim clCmdEsc As New OleDb.OleDbCommand(strSQL, sqlConn)
                 Dim dEscLevel As Double
-                Dim dActivityID As Double
+                Dim dTicketID As Double
 
                 Dim sqlRead As OleDb.OleDbDataReader = clCmdEsc.ExecuteReader
 
@@ -262,33 +262,33 @@ Partial Module EscalationModule
                         dEscLevel = CheckNullNumber(sqlRead("EscalationLevel"))
                         ' This value comes from T.ID, the ticket ID. The UPDATE and INSERT below
                         ' use it against hm_Ticket.ID and TicketID.
-                        dActivityID = CheckNullNumber(sqlRead("ID"))
+                        dTicketID = CheckNullNumber(sqlRead("ID"))
 
-                        lo = "[" & Now & "] " & vbTab & "(WFActivityEscalation):  Starte Escalation für Aktivität=" & dActivityID & ", EscLevel=" & dEscLevel & "-->" & dEscLevel + 1
+                        lo = "[" & Now & "] " & vbTab & "(WFActivityEscalation):  Starte Escalation für Aktivität=" & dTicketID & ", EscLevel=" & dEscLevel & "-->" & dEscLevel + 1
                         WriteLog(lo)
 
                         If DB_TYPE = "oci8" Then
-                            strSQL = "UPDATE hm_Ticket SET EscalationDate=SYSDATE, EscalationLevel=" & dEscLevel + 1 & ", EscalationType = 2 WHERE hm_Ticket.ID = " & dActivityID
+                            strSQL = "UPDATE hm_Ticket SET EscalationDate=SYSDATE, EscalationLevel=" & dEscLevel + 1 & ", EscalationType = 2 WHERE hm_Ticket.ID = " & dTicketID
                         Else
-                            strSQL = "UPDATE hm_Ticket SET EscalationDate=getdate(), EscalationLevel=" & dEscLevel + 1 & ", EscalationType = 2 WHERE hm_Ticket.ID = " & dActivityID
+                            strSQL = "UPDATE hm_Ticket SET EscalationDate=getdate(), EscalationLevel=" & dEscLevel + 1 & ", EscalationType = 2 WHERE hm_Ticket.ID = " & dTicketID
                         End If
 
-                        Dim clCmd2 As New OleDb.OleDbCommand(strSQL, sqlConn)
-                        clCmd2.ExecuteNonQuery()
-                        clCmd2.Dispose()
+                        Dim clCmdUpdate As New OleDb.OleDbCommand(strSQL, sqlConn)
+                        clCmdUpdate.ExecuteNonQuery()
+                        clCmdUpdate.Dispose()
 
                         If DB_TYPE = "oci8" Then
-                            strSQL = "INSERT INTO hm_EscalationHistory (EscalationLevel, EscalationDate, EscalationType, TicketID) VALUES ( " & dEscLevel + 1 & ", SYSDATE, 2, " & dActivityID & ")"
+                            strSQL = "INSERT INTO hm_EscalationHistory (EscalationLevel, EscalationDate, EscalationType, TicketID) VALUES ( " & dEscLevel + 1 & ", SYSDATE, 2, " & dTicketID & ")"
                         Else
-                            strSQL = "INSERT INTO hm_EscalationHistory (EscalationLevel, EscalationDate, EscalationType, TicketID) VALUES ( " & dEscLevel + 1 & ", getdate(), 2, " & dActivityID & ")"
+                            strSQL = "INSERT INTO hm_EscalationHistory (EscalationLevel, EscalationDate, EscalationType, TicketID) VALUES ( " & dEscLevel + 1 & ", getdate(), 2, " & dTicketID & ")"
                         End If
 
-                        Dim clCmd7 As New OleDb.OleDbCommand(strSQL, sqlConn)
-                        clCmd7.ExecuteNonQuery()
-                        clCmd7.Dispose()
+                        Dim clCmdHistory As New OleDb.OleDbCommand(strSQL, sqlConn)
+                        clCmdHistory.ExecuteNonQuery()
+                        clCmdHistory.Dispose()
 
                         If esc_ActivityMailing And bAllowEscalation Then
-                            sendEmailForActivity(dActivityID, 0)
+                            sendEmailForActivity(dTicketID, 0)
                         End If
                     End While
                 End If

@@ -20,19 +20,19 @@ Partial Module EscalationModule
 
 #Region "Keine Zeiten eingetragen"
         'Welcher Hinweis in Minuten ist aktuell fällig? Vergleich 1esk und 2esk aus Tickets mit esklevelIST 
-        Dim eskHinweisMinuten As String
+        Dim eskHinweisProzent As String
         If eskLevelIst = 0 Then
-            eskHinweisMinuten = esk1Hinweis
+            eskHinweisProzent = esk1Hinweis
         ElseIf eskLevelIst = 1 Then
-            eskHinweisMinuten = esk2Hinweis
+            eskHinweisProzent = esk2Hinweis
         ElseIf eskLevelIst = 2 Then
-            eskHinweisMinuten = esk3Hinweis
-        Else : eskHinweisMinuten = ""
+            eskHinweisProzent = esk3Hinweis
+        Else : eskHinweisProzent = ""
         End If
         ' With no percentage for the level, the reminder is a fixed number of minutes after
         ' desireDate. Level 3 uses esk1Step (default 1) and the other levels use esk2Step (default
         ' 2).
-        If eskHinweisMinuten = "" Then
+        If eskHinweisProzent = "" Then
 
             If eskLevelIst = 3 Then
                 If esk1Step = "" Then
@@ -60,17 +60,17 @@ Partial Module EscalationModule
         Else : SQLDate = crDate
         End If
 
-        supportMinutes = GetSupporttimeMinutes(CDate(SQLDate), desireDate)
+        supportMinutes = GetSupporttimeMinutes(SQLDate, desireDate)
         ' Rounded to whole minutes, e.g. "75" percent of 480 support minutes gives 360.
-        eskHinweismin = CLng(CDbl(eskHinweisMinuten) * supportMinutes / 100)
+        eskHinweismin = CLng(CDbl(eskHinweisProzent) * supportMinutes / 100)
         If DEBUG_MODE Then
-            WriteLog("(getStartDate_Worktime-DEBUG): eskHinweisMin errechnet:  [" & eskHinweisMinuten & "]% von [" & supportMinutes & "] => [" & eskHinweismin & "]")
+            WriteLog("(getStartDate_Worktime-DEBUG): eskHinweisMin errechnet:  [" & eskHinweisProzent & "]% von [" & supportMinutes & "] => [" & eskHinweismin & "]")
         End If
 
         Dim Hinweis_Date As String
         ' The offset is applied from the start date, so the percentage covers the whole span up to
         ' desireDate.
-        Hinweis_Date = GetDesireTimeWithSupportTimes(CStr(eskHinweismin) & ", 0", CDate(SQLDate))
+        Hinweis_Date = GetDesireTimeWithSupportTimes(CStr(eskHinweismin) & ", 0", SQLDate)
         getStartDate_Worktime = CDate(Hinweis_Date)
 
         If DEBUG_MODE Then WriteLog("(getStartDate_Worktime-DEBUG): GetDesireTimeWithSupportTimes mit [" & CStr(eskHinweismin) & ", 0] und [" & SQLDate & "] aufgerufen liefert: [" & Hinweis_Date & "] (double [" & DI1 & "])")
@@ -118,7 +118,7 @@ Partial Module EscalationModule
         Dim tmpDate As DateTime
         Dim cEndDate As DateTime
         Dim tmpMinutes As Integer
-        Dim tmpMinutesSystemTime As String
+        Dim tmpSupportBegin As String
         Dim debugSpecial As Boolean = False
         Dim timeMinutes As Integer = 0
         Dim timeCounter As Integer = 0
@@ -139,12 +139,12 @@ Partial Module EscalationModule
         While DateValue(tmpDate) < DateValue(cEndDate) And timeCounter < 10000
             timeCounter += 1
 
-            If IsSupportDay(CDate(tmpDate)) Then
+            If IsSupportDay(tmpDate) Then
                 If DEBUG_MODE And debugSpecial Then
                     WriteLog("DEBUG: [" & tmpDate & "] ist Supporttag.")
                 End If
 
-                tmpMinutes = getSupportMinutesToday(CDate(tmpDate))
+                tmpMinutes = getSupportMinutesToday(tmpDate)
 
                 If DEBUG_MODE And debugSpecial Then
                     WriteLog("DEBUG: Verbleidende Minuten heute [" & tmpMinutes & "] ")
@@ -153,12 +153,12 @@ Partial Module EscalationModule
                 timeMinutes = timeMinutes + tmpMinutes
 
             End If
-            tmpDate = CDate(DateAdd("d", 1, tmpDate))
+            tmpDate = DateAdd("d", 1, tmpDate)
             ' Reset to midnight, then to that day's support start, so the next day and the final
             ' difference start at the support start, not at the start time of the first date.
             tmpDate = DateValue(tmpDate)
-            tmpMinutesSystemTime = getSupportTimeStart(CDate(tmpDate))
-            tmpDate = CDate(tmpDate & " " & tmpMinutesSystemTime) 'Startzeite der SupportZeit setzen.
+            tmpSupportBegin = getSupportTimeStart(tmpDate)
+            tmpDate = CDate(tmpDate & " " & tmpSupportBegin) 'Startzeite der SupportZeit setzen.
 
             If DEBUG_MODE And debugSpecial Then
                 WriteLog("DEBUG: GesamtMinuten bisher:  [" & timeMinutes & "] ")
