@@ -135,7 +135,7 @@ Partial Module sqlClientModule
 
         ' This stays True only if every case matches. A mismatch is logged and the remaining cases
         ' still run.
-        Dim mode As Boolean = True
+        Dim allPassed As Boolean = True
 
         Try
 
@@ -152,7 +152,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [2 Stunden] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             Dim testtime1 As String
@@ -162,7 +162,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [11 Stunden] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             Dim testtime2 As String
@@ -172,7 +172,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [1 Tag] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             Dim testtime3 As String
@@ -182,7 +182,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [6 Tage] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             Dim testtime4 As String
@@ -192,7 +192,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [5 Stunden,2 Tage] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             Dim testtime5 As String
@@ -204,7 +204,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [10 Tage 20 Stunden] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             Dim testtime6 As String
@@ -214,7 +214,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [0 Stunden,0 Tage] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' NON - Support Zeiten
@@ -228,7 +228,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Vor Begin der Supportzeit  + 3 Stunden] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             fromDate = CDate("04.08.2014 20:00")
@@ -240,7 +240,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Nach Ende der Supportzeit  + 3 Stunden] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             fromDate = CDate("02.08.2014 15:00")
@@ -251,7 +251,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Am WE + 0 Stunden ] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             fromDate = CDate("03.08.2014 15:00")
@@ -262,7 +262,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Am WE + 3 Stunden ] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             fromDate = CDate("03.08.2014 15:00")
@@ -275,7 +275,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Am WE + 3 Stunden + 1 Tag] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             fromDate = CDate("02.08.2014 15:00")
@@ -286,7 +286,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Am WE + 1 Tag] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
 
@@ -304,7 +304,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Montag] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' Dienstag
@@ -315,7 +315,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Dienstag] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' Mittwoch
@@ -326,7 +326,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Mittwoch] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' Donnerstag
@@ -337,7 +337,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Donnerstag] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' Freitag
@@ -348,7 +348,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Freitag] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' Samstag
@@ -360,7 +360,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Samstag] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' Sonntag
@@ -371,7 +371,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Sonntag] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' END Alle Tage testen
@@ -390,7 +390,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [BHS 1] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' andersrum
@@ -402,7 +402,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [BHS 2] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' Vor der Pause + 1 Stunde
@@ -414,7 +414,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [Vor der Pause + 1 Stunde] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
             ' In der Pause + 0 stunden
@@ -426,7 +426,7 @@ Partial Module sqlClientModule
 
             If expectedDate <> outOfDate Then
                 WriteLog("TEST: GetDesireTimeWithSupportTimes - [In der Pause 0 Stunden] wurde nicht korrekt geprüft [" & fromDate.ToString & "] => [" & outOfDate.ToString & "] (erwartet [" & expectedDate.ToString & "] )")
-                mode = False
+                allPassed = False
             End If
 
         Catch ex As Exception
@@ -452,7 +452,7 @@ Partial Module sqlClientModule
         ESCALATION_DAYS = tmpESCALATION_DAYS
 
         DEBUG_MODE = tmpDEBUG_MODE
-        Return mode
+        Return allPassed
 
 
     End Function
@@ -474,7 +474,7 @@ Partial Module sqlClientModule
         Dim timeStart As Boolean = True ' flag, ob vom Beginn des Tages aus gerechnet werden soll
         Dim minutesToday As Integer
         '
-        Dim readAddTime As Boolean = True
+        Dim DEBUG_THIS_FUNCTION As Boolean = True
 
         Try
 
@@ -518,7 +518,7 @@ Partial Module sqlClientModule
                     ' Tage
                     If (desireDays > 0) Then
 
-                        If DEBUG_MODE And readAddTime Then
+                        If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                             WriteLog("GetDesireTimeWithSupportTimes DEBUG - Schleife... Tage(1) Es gibt noch [" & desireDays.ToString & "] zu verrechnende Tage - tmpDate:[" & tmpDate.ToString & "]")
                         End If
 
@@ -533,17 +533,17 @@ Partial Module sqlClientModule
                             desireDays = desireDays - 1
                             tmpInt = tmpInt + 1
                             tmpString2 &= " + |"
-                            If DEBUG_MODE And readAddTime Then
+                            If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                                 WriteLog("GetDesireTimeWithSupportTimes DEBUG - [" & tmpDate.ToString & "] ist Supporttag -  es gibt noch [" & desireDays.ToString & "] zu verrechnen")
                             End If
                         Else
                             tmpString2 &= " - |"
-                            If DEBUG_MODE And readAddTime Then
+                            If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                                 WriteLog("GetDesireTimeWithSupportTimes DEBUG - [" & tmpDate.ToString & "] ist KEIN Supporttag -  es gibt noch [" & desireDays.ToString & "] zu verrechnen")
                             End If
                         End If
 
-                        If DEBUG_MODE And readAddTime Then
+                        If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                             WriteLog("GetDesireTimeWithSupportTimes DEBUG - Schleife...Tage(2): DesireDays: [" & desireDays.ToString & "] - tmpDate:[" & tmpDate.ToString & "]")
 
                         End If
@@ -556,14 +556,14 @@ Partial Module sqlClientModule
                             isNewDay = False
                         End If
 
-                        If DEBUG_MODE And readAddTime Then
+                        If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                             WriteLog("GetDesireTimeWithSupportTimes DEBUG - Minuten werden verteilt (Schleife): DesireMinutes [" & desireMinutes.ToString & "] - tmpDate:[" & tmpDate.ToString & "]")
                         End If
                         If IsSupportDay(tmpDate) Then
 
                             minutesToday = getSupportMinutesToday(tmpDate)
 
-                            If DEBUG_MODE And readAddTime Then
+                            If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                                 WriteLog("GetDesireTimeWithSupportTimes DEBUG - Schleife... 1: DesireMinutes: [" & desireMinutes.ToString & "] - tmpDate:[" & tmpDate.ToString & "] - minutesToday: [" & minutesToday.ToString & "]")
                             End If
 
@@ -592,7 +592,7 @@ Partial Module sqlClientModule
                                         ' Both break bounds are taken on tmpDate's own date.
                                         Dim tmpPauseEnd As DateTime = CDate(tmpDate.ToString("d") & " " & getPauseTimeEnd(tmpDate))
                                         ' Wenn die Pause angebrochen würde..., dann die Pause drauf rechnen
-                                        If (tmpPauseStart > tmpDate) AndAlso (DateAdd(DateInterval.Minute, CDbl(desireMinutes), tmpDate) > tmpPauseStart) Then
+                                        If (tmpPauseStart > tmpDate) AndAlso (DateAdd(DateInterval.Minute, desireMinutes, tmpDate) > tmpPauseStart) Then
                                             ' The break is added only when the current time lies
                                             ' before it and the plain end would pass its start.
                                             ' For example, Monday 11:30 plus 60 minutes would end
@@ -609,17 +609,17 @@ Partial Module sqlClientModule
                                 ' Parameter desireMinutes bereinigen, um kleinere Zeiten und weiter rechnen zu können nach dem neuen Datum
                                 desireMinutes = desireMinutes - minutesToday
 
-                                If DEBUG_MODE And readAddTime Then
+                                If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                                     WriteLog("GetDesireTimeWithSupportTimes DEBUG - Schleife...2: DesireMinutes: [" & desireMinutes.ToString & "] - tmpDate:[" & tmpDate.ToString & "]")
                                 End If
 
-                                If DEBUG_MODE And readAddTime Then
+                                If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                                     WriteLog("GetDesireTimeWithSupportTimes DEBUG - Schleife...3: DesireMinutes: [" & desireMinutes.ToString & "] - tmpDate:[" & tmpDate.ToString & "]")
                                 End If
 
                             Else
 
-                                If DEBUG_MODE And readAddTime Then
+                                If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                                     WriteLog("GetDesireTimeWithSupportTimes DEBUG - Schleife...1a: Heute keine minuten... DesireMinutes: [" & desireMinutes.ToString & "] - tmpDate:[" & tmpDate.ToString & "]")
                                 End If
                                 ' No support minutes are left today, so move to the next day's
@@ -629,7 +629,7 @@ Partial Module sqlClientModule
                                 tmpString = getSupportTimeStart(tmpDate)
                                 tmpDate = CDate(tmpDate & " " & tmpString)
 
-                                If DEBUG_MODE And readAddTime Then
+                                If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                                     WriteLog("GetDesireTimeWithSupportTimes DEBUG - Schleife...2a: Heute keine minuten 2... DesireMinutes: [" & desireMinutes.ToString & "] - tmpDate:[" & tmpDate.ToString & "]")
                                 End If
 
@@ -643,7 +643,7 @@ Partial Module sqlClientModule
                             tmpDate = CDate(tmpDate.ToString("d"))
                             tmpString = getSupportTimeStart(tmpDate)
                             tmpDate = CDate(tmpDate & " " & tmpString)
-                            If DEBUG_MODE And readAddTime Then
+                            If DEBUG_MODE And DEBUG_THIS_FUNCTION Then
                                 WriteLog("GetDesireTimeWithSupportTimes DEBUG - Da das ermittelte Datum kein Supporttag war, Morgen des nächsten Tages wählen - neues ermitteltes Datum: [" & tmpDate.ToString & "]")
                             End If
 

@@ -33,11 +33,11 @@ Partial Module sqlClientModule
 
         ' CDate parses the short date text with the current culture, dropping the time; appending
         ' the start text gives, e.g., the same day at 08:00.
-        Dim buffer1 As DateTime = CDate(CalcDesireDate.ToString("d"))
-        buffer1 = buffer1.Date & " " & SupportBegin
+        Dim SupportBeginToday As DateTime = CDate(CalcDesireDate.ToString("d"))
+        SupportBeginToday = SupportBeginToday.Date & " " & SupportBegin
 
         ' Strictly earlier only; a due time exactly at support start stays.
-        If CalcDesireDate < buffer1 Then
+        If CalcDesireDate < SupportBeginToday Then
             ' Wenn die “erwartete Fälligkeit” Datum VOR dem Beginn der Supportzeit liegt ...
             CalcDesireDate = CDate(CalcDesireDate.ToString("d"))
             CalcDesireDate = CalcDesireDate & " " & SupportBegin
@@ -54,17 +54,17 @@ Partial Module sqlClientModule
         ' Nur wenn die Pause definiert wurde, ansonsten mache nichts weiter !!
 
         If "" <> PauseBegin Then
-            Dim buffer2 As DateTime = CDate(CalcDesireDate.ToString("d"))
-            ' buffer1 holds the same calendar day as CalcDesireDate, since only its time can have
+            Dim PauseBeginToday As DateTime = CDate(CalcDesireDate.ToString("d"))
+            ' SupportBeginToday holds the same calendar day as CalcDesireDate, since only its time can have
             ' changed.
-            buffer2 = buffer1.Date & " " & PauseBegin
+            PauseBeginToday = SupportBeginToday.Date & " " & PauseBegin
 
-            Dim buffer3 As DateTime = CDate(CalcDesireDate.ToString("d"))
+            Dim PauseEndToday As DateTime = CDate(CalcDesireDate.ToString("d"))
             PauseEnd = getPauseTimeEnd(CalcDesireDate)
-            buffer3 = buffer1.Date & " " & PauseEnd
+            PauseEndToday = SupportBeginToday.Date & " " & PauseEnd
 
             ' Strict bounds, so a due time exactly at pause begin or end is not moved.
-            If buffer2 < CalcDesireDate And CalcDesireDate < buffer3 Then
+            If PauseBeginToday < CalcDesireDate And CalcDesireDate < PauseEndToday Then
                 ' Die CalcDesireDate liegt in der Pause ...
                 CalcDesireDate = CDate(CalcDesireDate.ToString("d"))
                 CalcDesireDate = CalcDesireDate & " " & PauseEnd
@@ -144,7 +144,7 @@ Partial Module sqlClientModule
             ' Sunday 0 becomes 6, Wednesday 3 becomes 2.
             WeekDay = tmpDate.DayOfWeek
             ' Der 1. Wochentag ist in den Einstellungen Montag und nicht Sonntag. Darauf Rücksicht nehmen!
-            If 0 = WeekDay Then
+            If DayOfWeek.Sunday = WeekDay Then
                 WeekDay = 6
             Else
                 WeekDay -= 1
@@ -191,7 +191,7 @@ Partial Module sqlClientModule
 
             WeekDay = tmpDate.DayOfWeek
             ' Der 1. Wochentag ist in den Einstellungen Montag und nicht Sonntag. Darauf Rücksicht nehmen!
-            If 0 = WeekDay Then
+            If DayOfWeek.Sunday = WeekDay Then
                 WeekDay = 6
             Else
                 WeekDay -= 1
@@ -212,7 +212,7 @@ Partial Module sqlClientModule
 
             WeekDay = tmpDate.DayOfWeek
             ' Der 1. Wochentag ist in den Einstellungen Montag und nicht Sonntag. Darauf Rücksicht nehmen!
-            If 0 = WeekDay Then
+            If DayOfWeek.Sunday = WeekDay Then
                 WeekDay = 6
             Else
                 WeekDay -= 1
@@ -241,7 +241,7 @@ Partial Module sqlClientModule
 
             WeekDay = tmpDate.DayOfWeek
             ' Der 1. Wochentag ist in den Einstellungen Montag und nicht Sonntag. Darauf Rücksicht nehmen!
-            If 0 = WeekDay Then
+            If DayOfWeek.Sunday = WeekDay Then
                 WeekDay = 6
             Else
                 WeekDay -= 1
@@ -281,15 +281,15 @@ Partial Module sqlClientModule
 
             WeekDay = tmpDate.DayOfWeek
             ' Der 1. Wochentag ist in den Einstellungen Montag und nicht Sonntag. Darauf Rücksicht nehmen!
-            If 0 = WeekDay Then
+            If DayOfWeek.Sunday = WeekDay Then
                 WeekDay = 6
             Else
                 WeekDay -= 1
             End If
 
             SupportEnd = Split(ESCALATION_STOP, ",")(WeekDay)
-            PauseBegin = Split(ESCALATION_START3, ",")(WeekDay)
-            PauseEnd = Split(ESCALATION_STOP3, ",")(WeekDay)
+            PauseEnd = Split(ESCALATION_START3, ",")(WeekDay)
+            PauseBegin = Split(ESCALATION_STOP3, ",")(WeekDay)
 
             SupportDesTimeBuffer = tmpDate
 
