@@ -321,8 +321,7 @@ Partial Module sqlClientModule
 			sqlRead = sqlComm.ExecuteReader(CommandBehavior.SingleRow)
 			sqlRead.Read()
 			If Not IsDBNull(sqlRead.Item("Descr")) Then
-				Dim returnPrio As String = sqlRead.Item("Descr")
-				Return returnPrio
+				Return sqlRead.Item("Descr")
 			End If
 
 		Catch ex As Exception
@@ -362,19 +361,19 @@ Partial Module sqlClientModule
 
 			' Statement direkt mit Parametern absetzen! Somit ist besser gegen SQL-Injections geschützt!
 			' - zudem Null-sicher und es ist vermeiden, dass ein zu langes Statement zu einem Abbruch führt
-			Dim audSpalte As String = If(mitEncryptedSpalte, "encryptedAccessToken", "accessToken")
+			Dim tokenSpalte As String = If(mitEncryptedSpalte, "encryptedAccessToken", "accessToken")
 			Using sqlcomm As New OleDbCommand()
 				sqlcomm.Connection = sqlConn
 				If checkIfAdditionalMailAccountsUsing(userName, True) Then
 					' Konto existiert bereits: aktualisieren
-					sqlcomm.CommandText = "UPDATE hm_MailAccounts SET " & audSpalte & " = ?" & If(mitEncryptedSpalte, ", accessToken = NULL", "") & " WHERE MailUser = ?"
+					sqlcomm.CommandText = "UPDATE hm_MailAccounts SET " & tokenSpalte & " = ?" & If(mitEncryptedSpalte, ", accessToken = NULL", "") & " WHERE MailUser = ?"
 					' OLE DB binds "?" placeholders by position, not by name, so parameters must
 					' be added in placeholder order: token, then user.
 					sqlcomm.Parameters.Add("@token", OleDbType.LongVarWChar).Value = tokenDB
 					sqlcomm.Parameters.Add("@user", OleDbType.VarWChar, 255).Value = If(userName, "")
 				Else
 					' Noch kein hm_MailAccounts-Eintrag vorhanden: inaktiv neu anlegen und Token aufbewahren
-					Dim sqlInsert As String = "INSERT INTO hm_MailAccounts (MailServer, MailPassword, MailUser, " & audSpalte & ", Active, clientid, tenantid) "
+					Dim sqlInsert As String = "INSERT INTO hm_MailAccounts (MailServer, MailPassword, MailUser, " & tokenSpalte & ", Active, clientid, tenantid) "
 					' New rows are created inactive (Active = 0), with an empty password and a
 					' fixed SMTP server.
 					sqlInsert &= "VALUES ('smtp.office365.com', '', ?, ?, 0, ?, ?)"
@@ -413,11 +412,11 @@ Partial Module sqlClientModule
 			sqlcomm.Parameters.Add("@tabelle", OleDbType.VarWChar, 300).Value = "dbo." & tabelle
 			sqlcomm.Parameters.Add("@spalte", OleDbType.VarWChar, 300).Value = spalte
 
-			Dim alterWert As Object = sqlcomm.ExecuteScalar()
+			Dim spaltenLaenge As Object = sqlcomm.ExecuteScalar()
 
 			' COL_LENGTH returns NULL when either the table or the column does not exist, so any
 			' non-null length means the column is present.
-			Return Not (alterWert Is Nothing OrElse IsDBNull(alterWert))
+			Return Not (spaltenLaenge Is Nothing OrElse IsDBNull(spaltenLaenge))
 		End Using
 
 	End Function
@@ -469,8 +468,7 @@ Partial Module sqlClientModule
 			' SQL-Connection herstellen
 			CreateSQLConnection()
 
-			Dim utcNow As DateTimeOffset = DateTimeOffset.UtcNow
-			Dim unixTimestamp As Long = utcNow.ToUnixTimeSeconds()
+			Dim unixTimestamp As Long = DateTimeOffset.UtcNow.ToUnixTimeSeconds()
 
 			' 86400 seconds is 24 hours, and Timestamp is compared as Unix seconds in UTC. For
 			' example, with now = 1700086400, entries with Timestamp up to 1700000000 are deleted.

@@ -14,7 +14,7 @@ Partial Module sqlClientModule
   ''' Funktion liest die SubjectFilter zur Kategoriezuweisung aus der DB 
   ''' </summary>
   Public Function getSubjectFiltersForCategory() As Hashtable
-    Dim _sql As String
+    Dim sql As String
     Dim command As System.Data.OleDb.OleDbCommand = New System.Data.OleDb.OleDbCommand()
     Dim sqlReader As System.Data.OleDb.OleDbDataReader
     Dim SubjectFilters As Hashtable = New Hashtable()
@@ -27,13 +27,13 @@ Partial Module sqlClientModule
       If CreateSQLConnection() Then
         ' Only rows with AddressOrSubject = 2 are read. Each filter is keyed by the MailAddress
         ' column.
-        _sql = "SELECT MailAddress, CategoryID, GroupID, SupporterID, TicketTypeID, DesiredDate, TicketPrioID FROM hm_CategoryMailSender WHERE AddressOrSubject = 2"
+        sql = "SELECT MailAddress, CategoryID, GroupID, SupporterID, TicketTypeID, DesiredDate, TicketPrioID FROM hm_CategoryMailSender WHERE AddressOrSubject = 2"
 
         If DEBUG_MODE Then
-          WriteLog("DEBUG - <getSubjectFiltersForCategory>: SQL: " & _sql)
+          WriteLog("DEBUG - <getSubjectFiltersForCategory>: SQL: " & sql)
         End If
 
-        command = New System.Data.OleDb.OleDbCommand(_sql, sqlConn)
+        command = New System.Data.OleDb.OleDbCommand(sql, sqlConn)
         sqlReader = command.ExecuteReader()
         If sqlReader.HasRows = True Then
           While sqlReader.Read()
@@ -291,10 +291,10 @@ Partial Module sqlClientModule
                 If DEBUG_MODE Then
                   WriteLog("DEBUG - <getTicketSupporter>: Supporter [" & TempUser.Name _
                          & " <" & TempUser.Email _
-                         & "> ] ,  (ID [" & CInt(TempUser.UserID) _
-                         & "], Mailempfang [" & CBool(TempUser.sendmail) _
+                         & "> ] ,  (ID [" & TempUser.UserID _
+                         & "], Mailempfang [" & TempUser.sendmail _
                          & "])" _
-                         & " für Ticket #" & CInt(TicketID) _
+                         & " für Ticket #" & TicketID _
                          & " ermittelt")
 
                 End If
@@ -303,7 +303,7 @@ Partial Module sqlClientModule
           End While
         Else
           If DEBUG_MODE Then
-            WriteLog("DEBUG - <getTicketSupporter>: Keine Supporter für Ticket #" & CInt(TicketID) & " ermittelt")
+            WriteLog("DEBUG - <getTicketSupporter>: Keine Supporter für Ticket #" & TicketID & " ermittelt")
           End If
         End If
 
@@ -371,10 +371,10 @@ Partial Module sqlClientModule
                 If DEBUG_MODE Then
                   WriteLog("DEBUG - <getInterestUser>: Supporter [" & TempUser.Name _
                           & " <" & TempUser.Email _
-                          & "> ] ,  (ID [" & CInt(TempUser.UserID) _
-                          & "], Mailempfang [" & CBool(TempUser.sendmail) _
+                          & "> ] ,  (ID [" & TempUser.UserID _
+                          & "], Mailempfang [" & TempUser.sendmail _
                           & "])" _
-                          & " für Ticket #" & CInt(TicketID) _
+                          & " für Ticket #" & TicketID _
                           & " ermittelt")
 
                 End If
@@ -383,7 +383,7 @@ Partial Module sqlClientModule
           End While
         Else
           If DEBUG_MODE Then
-            WriteLog("DEBUG - <InterestUser>: Keinen InterestUser für Ticket #" & CInt(TicketID) & " ermittelt")
+            WriteLog("DEBUG - <InterestUser>: Keinen InterestUser für Ticket #" & TicketID & " ermittelt")
           End If
         End If
 
@@ -428,10 +428,10 @@ Partial Module sqlClientModule
                 If DEBUG_MODE Then
                   WriteLog("DEBUG - <getInterestUserByGroup>: Supporter [" & TempUser.Name _
                           & " <" & TempUser.Email _
-                          & "> ] ,  (ID [" & CInt(TempUser.UserID) _
-                          & "], Mailempfang [" & CBool(TempUser.sendmail) _
+                          & "> ] ,  (ID [" & TempUser.UserID _
+                          & "], Mailempfang [" & TempUser.sendmail _
                           & "])" _
-                          & " für Ticket #" & CInt(TicketID) _
+                          & " für Ticket #" & TicketID _
                           & " ermittelt")
 
                 End If
@@ -440,7 +440,7 @@ Partial Module sqlClientModule
           End While
         Else
           If DEBUG_MODE Then
-            WriteLog("DEBUG - <InterestUser>: Keine Interessirten Benutzer über Gruppe für Ticket #" & CInt(TicketID) & " ermittelt")
+            WriteLog("DEBUG - <InterestUser>: Keine Interessirten Benutzer über Gruppe für Ticket #" & TicketID & " ermittelt")
           End If
         End If
 
@@ -501,7 +501,7 @@ Partial Module sqlClientModule
           End While
         Else
           If DEBUG_MODE Then
-            WriteLog("DEBUG - <getTicketGroups>: Keine Gruppe für Ticket #" & CInt(TicketID) & " ermittelt")
+            WriteLog("DEBUG - <getTicketGroups>: Keine Gruppe für Ticket #" & TicketID & " ermittelt")
           End If
         End If
         sqlReader.Close()
@@ -550,7 +550,7 @@ Partial Module sqlClientModule
           End While
         Else
           If DEBUG_MODE Then
-            WriteLog("DEBUG - <getServiceEscalationGroups>: Keine Gruppe für Ticket #" & CInt(ServiceID) & " ermittelt")
+            WriteLog("DEBUG - <getServiceEscalationGroups>: Keine Gruppe für Ticket #" & ServiceID & " ermittelt")
           End If
         End If
         sqlReader.Close()
