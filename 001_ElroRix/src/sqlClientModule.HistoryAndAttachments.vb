@@ -5,7 +5,7 @@ Partial Module sqlClientModule
 
 
     Public Function InsertTicketIntoHistoryTbl(ByVal tckID As Integer, ByVal longDescr As String, ByVal newTicket As Boolean,
-                                               ByVal contID As Integer,
+                                               ByVal userID As Integer,
                                                ByVal ticketCategory1ID As Integer,
                                                ByVal ticketCategory2ID As Integer,
                                                ByVal ticketIFrameID As String,
@@ -39,11 +39,11 @@ Partial Module sqlClientModule
                 If (newTicket = False) Then 'Kein neues Ticket
                     strSQL = "INSERT INTO hm_TicketEvent " &
                                    "(TicketID, UserID, TicketStatusID, EventDescr, Expense, CreateDate, EventDate, CreateUserID, UpdateDate, UpdateUserID, CostGroupID, CostRatePerMinute, Cat1IDForCostGroup, IFrameID) " &
-                                   "VALUES ( " & tckID.ToString() & ", " & contID.ToString() & ", " & CStr(TicketStatusID) & ", to_clob('" & longDescr & "'), " & CStr(0) & ", SYSDATE, SYSDATE, " & contID.ToString() & ", SYSDATE, " & contID.ToString() & ", '" & tmpCostCenter.CostGroupID.ToString() & "', '" & tmpCostCenter.CostRatePerMinute.ToString() & "', '" & tmpCostCenter.Cat1IDForCostGroup.ToString() & "', '" & ticketIFrameID.ToString().Replace("'", "''") & "')"
+                                   "VALUES ( " & tckID.ToString() & ", " & userID.ToString() & ", " & CStr(TicketStatusID) & ", to_clob('" & longDescr & "'), " & CStr(DEF_EXPENSE) & ", SYSDATE, SYSDATE, " & userID.ToString() & ", SYSDATE, " & userID.ToString() & ", '" & tmpCostCenter.CostGroupID.ToString() & "', '" & tmpCostCenter.CostRatePerMinute.ToString() & "', '" & tmpCostCenter.Cat1IDForCostGroup.ToString() & "', '" & ticketIFrameID.Replace("'", "''") & "')"
                 Else
                     strSQL = "INSERT INTO hm_TicketEvent " &
                                    "(TicketID, UserID, TicketStatusID, EventDescr, Expense, CreateDate, EventDate, CreateUserID, UpdateDate, UpdateUserID, CostGroupID, CostRatePerMinute, Cat1IDForCostGroup, IFrameID, MailSubject) " &
-                                   "VALUES ( " & tckID.ToString() & ", " & contID.ToString() & ", 1, to_clob('" & longDescr & "'), " & CStr(0) & ", SYSDATE, SYSDATE, " & contID.ToString() & ", SYSDATE, " & contID.ToString() & ", '" & tmpCostCenter.CostGroupID.ToString() & "', '" & tmpCostCenter.CostRatePerMinute.ToString() & "', '" & tmpCostCenter.Cat1IDForCostGroup.ToString() & "', '" & ticketIFrameID.ToString().Replace("'", "''") & "', '" & TicketShorttext.ToString().Replace("'", "''") & "')"
+                                   "VALUES ( " & tckID.ToString() & ", " & userID.ToString() & ", 1, to_clob('" & longDescr & "'), " & CStr(DEF_EXPENSE) & ", SYSDATE, SYSDATE, " & userID.ToString() & ", SYSDATE, " & userID.ToString() & ", '" & tmpCostCenter.CostGroupID.ToString() & "', '" & tmpCostCenter.CostRatePerMinute.ToString() & "', '" & tmpCostCenter.Cat1IDForCostGroup.ToString() & "', '" & ticketIFrameID.Replace("'", "''") & "', '" & TicketShorttext.Replace("'", "''") & "')"
                 End If
             Else
                 If (newTicket = False) Then 'Kein neues Ticket
@@ -54,12 +54,12 @@ Partial Module sqlClientModule
 
                     strSQL = "INSERT INTO hm_TicketEvent " &
                                    "(TicketID, UserID, TicketStatusID, EventDescr, Expense, CreateDate, EventDate, CreateUserID, UpdateDate, UpdateUserID, CostGroupID, CostRatePerMinute, Cat1IDForCostGroup, IFrameID, NotPublic, MailSubject) " &
-                                   "VALUES ( " & tckID.ToString() & ", " & contID.ToString() & ", " & CStr(TicketStatusID) & ", '" & longDescr & "', " & CStr(0) & ", Convert (datetime,  '" & strDate & "', 104), Convert (datetime,  '" & strDate & "', 104), " & contID.ToString() & ", Convert (datetime,  '" & strDate & "', 104), " & contID.ToString() & ", '" & tmpCostCenter.CostGroupID.ToString() & "', '" & tmpCostCenter.CostRatePerMinute.ToString() & "', '" & tmpCostCenter.Cat1IDForCostGroup.ToString() & "', '" & ticketIFrameID.ToString().Replace("'", "''") & "', " & TestNotPublic.ToString() & ", '" & TicketShorttext.ToString().Replace("'", "''") & "')"
+                                   "VALUES ( " & tckID.ToString() & ", " & userID.ToString() & ", " & CStr(TicketStatusID) & ", '" & longDescr & "', " & CStr(DEF_EXPENSE) & ", Convert (datetime,  '" & strDate & "', 104), Convert (datetime,  '" & strDate & "', 104), " & userID.ToString() & ", Convert (datetime,  '" & strDate & "', 104), " & userID.ToString() & ", '" & tmpCostCenter.CostGroupID.ToString() & "', '" & tmpCostCenter.CostRatePerMinute.ToString() & "', '" & tmpCostCenter.Cat1IDForCostGroup.ToString() & "', '" & ticketIFrameID.Replace("'", "''") & "', " & TestNotPublic.ToString() & ", '" & TicketShorttext.Replace("'", "''") & "')"
 
                 Else
                     strSQL = "INSERT INTO hm_TicketEvent " &
                                    "(TicketID, UserID, TicketStatusID, EventDescr, Expense, CreateDate, EventDate, CreateUserID, UpdateDate, UpdateUserID, CostGroupID, CostRatePerMinute, Cat1IDForCostGroup, IFrameID, MailSubject) " &
-                                   "VALUES ( " & tckID.ToString() & ", " & contID.ToString() & ", 1, '" & longDescr & "', " & CStr(0) & ", Convert (datetime,  '" & strDate & "', 104), Convert (datetime,  '" & strDate & "', 104), " & contID.ToString() & ", Convert (datetime,  '" & strDate & "', 104), " & contID.ToString() & ", '" & tmpCostCenter.CostGroupID.ToString() & "', '" & tmpCostCenter.CostRatePerMinute.ToString() & "', '" & tmpCostCenter.Cat1IDForCostGroup.ToString() & "', '" & ticketIFrameID.ToString().Replace("'", "''") & "', '" & TicketShorttext.ToString().Replace("'", "''") & "')"
+                                   "VALUES ( " & tckID.ToString() & ", " & userID.ToString() & ", 1, '" & longDescr & "', " & CStr(DEF_EXPENSE) & ", Convert (datetime,  '" & strDate & "', 104), Convert (datetime,  '" & strDate & "', 104), " & userID.ToString() & ", Convert (datetime,  '" & strDate & "', 104), " & userID.ToString() & ", '" & tmpCostCenter.CostGroupID.ToString() & "', '" & tmpCostCenter.CostRatePerMinute.ToString() & "', '" & tmpCostCenter.Cat1IDForCostGroup.ToString() & "', '" & ticketIFrameID.Replace("'", "''") & "', '" & TicketShorttext.Replace("'", "''") & "')"
                 End If
             End If
 
@@ -86,7 +86,7 @@ Partial Module sqlClientModule
             Name = Name.Replace("'", "")
             eMail = eMail.Replace("'", "")
             strSQL = "INSERT INTO hm_MailRecipientsForEvent (TicketEventID, eMail, RealName, RecipientType) " &
-                         "VALUES ( " & TicketEventID.ToString() & ", '" & eMail.ToString() & "', '" & Name.ToString() & "', '" & Type.ToString().Replace("'", "''") & "')"
+                         "VALUES ( " & TicketEventID.ToString() & ", '" & eMail & "', '" & Name & "', '" & Type.Replace("'", "''") & "')"
             Dim tmpSqlCmd As New System.Data.OleDb.OleDbCommand(strSQL, sqlConn)
             tmpSqlCmd.ExecuteNonQuery()
             RetVal = True
@@ -108,7 +108,7 @@ Partial Module sqlClientModule
         Dim tmpFileInfo As Hashtable
         Dim CurrentAttachmentID As Integer
         Dim UploadDir As String
-        Dim targetDirectory As String
+        Dim targetPath As String
 
 
         Try
@@ -197,19 +197,19 @@ Partial Module sqlClientModule
                                         Directory.CreateDirectory(extDir)
                                     End If
 
-                                    targetDirectory = Path.Combine(extDir, tmpFileInfo("ChangedFileName").ToString())
+                                    targetPath = Path.Combine(extDir, tmpFileInfo("ChangedFileName").ToString())
 
                                 Else
                                     ' Kopieren in den Upload-Root-Ordner.
-                                    targetDirectory = Path.Combine(UploadDir, tmpFileInfo("ChangedFileName").ToString())
+                                    targetPath = Path.Combine(UploadDir, tmpFileInfo("ChangedFileName").ToString())
                                 End If
 
                                 helpFunctions.WriteLog(" INFO - Datei wird ins HM-Upload-Verzeichnis kopiert ...")
 
                                 ' Fertige Datei kopieren
-                                File.Copy(sourceFile, targetDirectory, True)
+                                File.Copy(sourceFile, targetPath, True)
                                 If SENDATTACHMENTS = True Then
-                                    TicketAttachmentsFilenames.Add(targetDirectory)
+                                    TicketAttachmentsFilenames.Add(targetPath)
                                 End If
 
                                 helpFunctions.WriteLog(" INFO - Starte INSERT in hm_Attachments")
@@ -225,7 +225,7 @@ Partial Module sqlClientModule
                                 End If
 
                                 If DEBUG_MODE = True Then
-                                    helpFunctions.WriteLog(" DEBUG - <AddAttachments>: strSQL [" & strSQL.ToString() & "] ", True)
+                                    helpFunctions.WriteLog(" DEBUG - <AddAttachments>: strSQL [" & strSQL & "] ", True)
                                 End If
 
                                 sqlCmd = New System.Data.OleDb.OleDbCommand(strSQL, sqlConn)
@@ -234,9 +234,9 @@ Partial Module sqlClientModule
                                 Try
                                     strSQL = "SELECT MAX(AttachmentID) as AttachmentID FROM hm_Attachment"
                                     Dim tmpDataReader As System.Data.OleDb.OleDbDataReader
-                                    Dim tmpSqlCmd2 As New System.Data.OleDb.OleDbCommand
-                                    tmpSqlCmd2 = New System.Data.OleDb.OleDbCommand(strSQL, sqlConn)
-                                    tmpDataReader = tmpSqlCmd2.ExecuteReader(CommandBehavior.SingleRow)
+                                    Dim tmpSqlCmd As New System.Data.OleDb.OleDbCommand
+                                    tmpSqlCmd = New System.Data.OleDb.OleDbCommand(strSQL, sqlConn)
+                                    tmpDataReader = tmpSqlCmd.ExecuteReader(CommandBehavior.SingleRow)
                                     tmpDataReader.Read()
                                     If Not (IsDBNull(tmpDataReader.Item("AttachmentID")) = True) Then
                                         nextAttID = CInt(tmpDataReader.Item("AttachmentID")) 'Die Attachment-ID des Events

@@ -14,24 +14,23 @@ Partial Module sqlClientModule
     '* Return:
     '*      True / False
     Function updateHMTicket(ByVal newTicket As newTicketClass) As Boolean
-        Dim strSQL2 As String = ""
+        Dim strSQL As String = ""
         Dim bolResult As Boolean
         Dim Attachments(300, 2) As String
         Dim bolResult2 As Boolean
-        Dim bolResult3 As Boolean
         Dim newEventID As Integer
         Dim lngTN As Integer
         Dim ii As Integer
         Dim Expense As Double
         Dim lngCreateUser As Integer
         Dim intImportStatusOK As Integer = 2
-        Dim newTicketStatus As Integer = 2
+        Dim newTicketStatus As Integer = DEF_UPDATE_STATUS_ID
         Dim ContactDataArray() As String
         Dim ContactDataStr As String
         Dim ContactName As String
         Dim ContactMail As String
         Dim AutoNoteMessage As String = ""
-        Dim tmp_ContactSupporter As String = CStr(0)
+        Dim tmp_ContactMailActive As String = CStr(0)
 
         Expense = 0
 
@@ -93,7 +92,7 @@ Partial Module sqlClientModule
                 ' The status is compared as text here but as a number below. Status 3 always
                 ' reopens the ticket as 6, whoever sent the mail, and the import status stays 2.
                 If (newTicket.ticketStatus = "3") Then
-                    newTicketStatus = 6 'TicketStatusID = 6 (OPEN AGAIN) 
+                    newTicketStatus = REOPENED_STATUS_ID 'TicketStatusID = 6 (OPEN AGAIN) 
                     newTicket.ticketStatusText = "WIEDER OFFEN"
 
                     WriteLog(" INFO - Das Ticket war inzwischen geschlossen und wird wieder geöffnet!")
@@ -105,7 +104,7 @@ Partial Module sqlClientModule
                     'wenn Absender in hm_Supporters => Status <AKTIV>
                     'wenn Absender nicht in hm_Supporters => Status <RESPONSE>
                     If isSupporter(lngCreateUser) Then
-                        newTicketStatus = 2 'Active => setzt Supporter als Bollwerk und beendet Zurückstellung
+                        newTicketStatus = DEF_UPDATE_STATUS_ID 'Active => setzt Supporter als Bollwerk und beendet Zurückstellung
                         newTicket.ticketStatusText = "AKTIV"
                         WriteLog(" INFO - Absender [" & newTicket.ticketContactName & ", <" & newTicket.ticketContactEmail & ">] wurde intern mit UserID=[" & lngCreateUser.ToString & "] verknüpft und als Supporter identifiziert.")
                     Else
@@ -138,12 +137,12 @@ Partial Module sqlClientModule
                         ' unchanged. Every mail edit clears escalation and hold. The two
                         ' statements differ only in the date function: SYSDATE for oci8, getdate()
                         ' otherwise.
-                        strSQL2 = "UPDATE hm_Ticket SET Expense = Expense + " & Expense & ", TicketStatusID = " & newTicketStatus & ", UpdateDate = SYSDATE, UpdateUserID = " & newTicket.ticketCreateUserID.ToString & ", EscalationLevel = NULL, OnHold = NULL,EscalationDate = NULL WHERE ID = " & lngTN.ToString
+                        strSQL = "UPDATE hm_Ticket SET Expense = Expense + " & Expense & ", TicketStatusID = " & newTicketStatus & ", UpdateDate = SYSDATE, UpdateUserID = " & newTicket.ticketCreateUserID.ToString & ", EscalationLevel = NULL, OnHold = NULL,EscalationDate = NULL WHERE ID = " & lngTN.ToString
                     Else
-                        strSQL2 = "UPDATE hm_Ticket SET Expense = Expense + " & Expense & ", TicketStatusID = " & newTicketStatus & ", UpdateDate = getdate(), UpdateUserID = " & newTicket.ticketCreateUserID.ToString & ", EscalationLevel = NULL, OnHold = NULL, EscalationDate = NULL WHERE ID = " & lngTN.ToString
+                        strSQL = "UPDATE hm_Ticket SET Expense = Expense + " & Expense & ", TicketStatusID = " & newTicketStatus & ", UpdateDate = getdate(), UpdateUserID = " & newTicket.ticketCreateUserID.ToString & ", EscalationLevel = NULL, OnHold = NULL, EscalationDate = NULL WHERE ID = " & lngTN.ToString
                     End If
                     WriteLog(" INFO - Starte UPDATE vom hm_Ticket ...")
-                    bolResult2 = ExecuteSQLCMD(strSQL2)
+                    bolResult2 = ExecuteSQLCMD(strSQL)
                 Else
                     keepMailsBecauseOfServerError = True
                     WriteLog("Fehler in <" & __FUNCTION_NAME__ & ">: Es konnte kein INSERT in hm_TicketEvent ausgeführt werden!")
@@ -154,7 +153,7 @@ Partial Module sqlClientModule
                     ' StoreMsgIDInDB writes this value, and GetMsgIDFromDB only counts rows with
                     ' 'OK'. A mail is therefore treated as already imported only when this point
                     ' was reached.
-                    newTicket.ticketImportStatus = "OK"
+                    newTicket.ticketImportStatus = IMPORT_STATUS_OK
                     ' Create new History Message
                     '-------------------------------
                     Dim newMessage As MessageClass = New MessageClass
@@ -252,37 +251,36 @@ Partial Module sqlClientModule
                                 newTicket.ticketContactEmail = ContactDataArray(1)
                                 newTicket.ticketContactLang = ContactDataArray(2)
 
-                                tmp_ContactSupporter = CStr(0)
+                                tmp_ContactMailActive = CStr(0)
                                 ' The contact is notified only when the fourth field is 1. A
                                 ' missing field causes an exception that skips all notifications.
                                 If ContactDataArray(3) = 1 Then
-                                    tmp_ContactSupporter = CStr(1)
+                                    tmp_ContactMailActive = CStr(1)
                                 End If
 
                             Else
                                 WriteLog(" FEHLER - Es konnten keine Infos(Name+Email) zum Kontakt zum Ticket mit ID=[" & CStr(lngTN) & "] ermittelt werden!")
                                 WriteLog(" FEHLER - Es wird kein Kontakt per Email informiert!")
-                                tmp_ContactSupporter = CStr(0)
+                                tmp_ContactMailActive = CStr(0)
                             End If
                             '----------------------------------------------
                             'Nachricht an den Kontakt senden:
                             If ContactDataStr <> "" And MAIL_CONTACT_ACTIVE And MAIL_CONTACT_EDIT_ACTIVE Then
                                 If DEFAULTINTERN Then
                                     WriteLog(" INFO - Die Bearbeitung wurde als Interne Notiz angelegt, der Kontakt wird nicht informiert.")
-                                    tmp_ContactSupporter = CStr(0)
+                                    tmp_ContactMailActive = CStr(0)
                                 End If
 
                                 ' When the contact wrote the mail, no separate copy is sent back
                                 ' to them.
                                 If newTicket.ticketRealContactEmail = newTicket.ticketContactEmail Then
                                     WriteLog(" INFO - Die Mailadresse des Absenders entspricht der des Kontakts: Keine Benachrichtigung an Kontakt extra versenden.")
-                                    tmp_ContactSupporter = CStr(0)
+                                    tmp_ContactMailActive = CStr(0)
                                 End If
 
-                                If CDbl(tmp_ContactSupporter) = 1 Then
+                                If CDbl(tmp_ContactMailActive) = 1 Then
                                     WriteLog(" INFO - Als Kontakt wird benachrichtigt:[" & newTicket.ticketContactName & ", <" & newTicket.ticketContactEmail & ">]")
-                                    bolResult3 = SendEmail2Contact(newTicket, False, False)
-                                    If bolResult3 = True Then
+                                    If SendEmail2Contact(newTicket, False, False) = True Then
                                         WriteLog(" INFO - Kontakt wurde erfolgreich per Email benachrichtigt.")
                                     Else
                                         WriteLog(" ERROR - Das Versenden von Email an Kontakt schlug fehl!")
@@ -384,7 +382,7 @@ Partial Module sqlClientModule
     Function StoreMsgIDInDB(ByVal MsgID As String, ByVal newTicket As newTicketClass) As Boolean
         Dim tmp_currentDate As String
         Dim errCode As Integer = 0
-        Dim strCr8dCSQLText As String
+        Dim strSQL As String
         Dim err_msg As String
         Dim tmp_germanyDate As String
 
@@ -392,33 +390,33 @@ Partial Module sqlClientModule
         tmp_currentDate = Now
         tmp_germanyDate = getGermanyTime(tmp_currentDate)
 
-        strCr8dCSQLText = ""
+        strSQL = ""
 
         Try
             If DB_TYPE = "oci8" Then
 
-                strCr8dCSQLText = "INSERT INTO hm_TicketFromEmail (TicketID, MessageID, ImportStatus, CreateDate, CreateUserID) VALUES ( " & newTicket.ticketID.ToString & ", ?, ?, SYSDATE, " & newTicket.ticketCreateUserID.ToString & ")"
+                strSQL = "INSERT INTO hm_TicketFromEmail (TicketID, MessageID, ImportStatus, CreateDate, CreateUserID) VALUES ( " & newTicket.ticketID.ToString & ", ?, ?, SYSDATE, " & newTicket.ticketCreateUserID.ToString & ")"
             Else
                 ' Style 104 in CONVERT parses dd.mm.yyyy, so getGermanyTime must return that
                 ' format. The oci8 branch uses the database server's SYSDATE instead of this local
                 ' value.
-                strCr8dCSQLText = "INSERT INTO hm_TicketFromEmail (TicketID, MessageID, ImportStatus, CreateDate, CreateUserID) VALUES ( " & newTicket.ticketID.ToString & ", ?, ?, Convert (datetime,  '" & tmp_germanyDate & "', 104), " & newTicket.ticketCreateUserID.ToString & ")"
+                strSQL = "INSERT INTO hm_TicketFromEmail (TicketID, MessageID, ImportStatus, CreateDate, CreateUserID) VALUES ( " & newTicket.ticketID.ToString & ", ?, ?, Convert (datetime,  '" & tmp_germanyDate & "', 104), " & newTicket.ticketCreateUserID.ToString & ")"
             End If
 
-            Dim cmd_cr8d = New OleDb.OleDbCommand(strCr8dCSQLText, sqlConn)
+            Dim sqlCmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             ' OLE DB binds "?" placeholders by position, so these two calls must keep the order of
             ' MessageID and ImportStatus in the SQL text; the names are ignored. A Nothing value
             ' is stored as an empty string instead of DBNull.
-            cmd_cr8d.Parameters.AddWithValue("@MessageID", If(MsgID, ""))
-            cmd_cr8d.Parameters.AddWithValue("@ImportStatus", If(newTicket.ticketImportStatus, ""))
+            sqlCmd.Parameters.AddWithValue("@MessageID", If(MsgID, ""))
+            sqlCmd.Parameters.AddWithValue("@ImportStatus", If(newTicket.ticketImportStatus, ""))
 
-            cmd_cr8d.ExecuteNonQuery()
+            sqlCmd.ExecuteNonQuery()
 
             ' Reached only when the insert succeeds. The function returns Boolean, so -1 becomes
             ' True, and the initial 0 becomes False after an exception.
             errCode = -1
 
-            cmd_cr8d.Dispose()
+            sqlCmd.Dispose()
 
         Catch ex As Exception
             err_msg = ex.Message
@@ -633,12 +631,12 @@ Partial Module sqlClientModule
                                     WriteLog(" DEBUG- <checkAutoReply> prüfe nach Betrefffilter [" & tmp_subjectfilters(tmp_sub) & "] ([" & tmp_subjval & "])", True)
                                 End If
 
-                                Dim regex_2 As Regex = New Regex(tmp_subjval)
+                                Dim subjectFilterRegex As Regex = New Regex(tmp_subjval)
                                 ' Split returns more than one part when the pattern occurs
                                 ' anywhere in the subject, so this is a case-sensitive "contains"
                                 ' test. Example: filter "Urlaub" and subject "Re: Urlaub bis
                                 ' Montag" give 2 parts.
-                                Dim arr() As String = regex_2.Split(msg.Subject)
+                                Dim arr() As String = subjectFilterRegex.Split(msg.Subject)
 
                                 If arr.Length > 1 Then
                                     If DEBUG_MODE Then

@@ -21,7 +21,7 @@ Partial Module sqlClientModule
         Dim lastEventID As Integer
         Dim sqlstr As String
         Dim sqlres As Boolean
-        Dim SupporterArray(300, 2) As String
+        Dim SupporterArray(MAX_SUPPORTER_NUMBER, 2) As String
         Dim i As Integer
         Dim myUniqID As String
         Dim SmtpFromEmailBuffer = MainModule.SMTP_FROM
@@ -81,19 +81,19 @@ Partial Module sqlClientModule
                     "Published, UniqID, TypeID, isProblem) " &
                     "VALUES (" & ContactID.ToString & ", TO_DATE('" & newTicket.ticketDesireDate &
                     "', 'DD.MM.YYYY HH24:MI:SS'), NULL, '" & helpFunctions.htmlEntitiesForOracle(newTicket.ticketShortText) & "', " & newTicket.ticketPrio & ", " &
-                    17 & ", NULL, " & newTicket.ticketCategory1ID & ", NULL, SYSDATE, SYSDATE," &
-                    userid.ToString & ", SYSDATE, " & userid.ToString & ", " & 0 & ", " & 1 & ", '" & myUniqID & "', " & newTicket.TicketTypeID.ToString & ", " & newTicket.isProblem & ")"
+                    DEF_STATUS_ID & ", NULL, " & newTicket.ticketCategory1ID & ", NULL, SYSDATE, SYSDATE," &
+                    userid.ToString & ", SYSDATE, " & userid.ToString & ", " & DEF_EXPENSE & ", " & DEF_PUBLISHED & ", '" & myUniqID & "', " & newTicket.TicketTypeID.ToString & ", " & newTicket.isProblem & ")"
             Else
                 sqlstr = "INSERT INTO hm_Ticket (ContactID, TicketDesireDate, OnHold, TicketDescr,TicketPrioID, TicketStatusID, " &
                     "TicketReferenzID, CategoryID1,CategoryID2, CreateDate, EditDate, CreateUserID, UpdateDate, UpdateUserID,Expense, " &
                     "Published, UniqID, TypeID, isProblem) " &
                     "VALUES (" & ContactID.ToString & ", Convert (datetime,  '" & newTicket.ticketDesireDate & "', 104) ,NULL, '" & newTicket.ticketShortText & "', " & newTicket.ticketPrio & ", " &
-                    17 & ", NULL, " & newTicket.ticketCategory1ID & ", NULL, getdate(), getdate()," &
-                    userid.ToString & ", getdate(), " & userid.ToString & ", " & 0 & ", " & 1 & ", '" & myUniqID & "', " & newTicket.TicketTypeID.ToString & ", " & newTicket.isProblem & ")"
+                    DEF_STATUS_ID & ", NULL, " & newTicket.ticketCategory1ID & ", NULL, getdate(), getdate()," &
+                    userid.ToString & ", getdate(), " & userid.ToString & ", " & DEF_EXPENSE & ", " & DEF_PUBLISHED & ", '" & myUniqID & "', " & newTicket.TicketTypeID.ToString & ", " & newTicket.isProblem & ")"
             End If
             WriteLog(" INFO - Starte INSERT in hm_Ticket ...")
 
-            If MainModule.DEBUG_MODE Then helpFunctions.WriteLog(" DEBUG - <createHMTicket>: SQL: [" & sqlstr.ToString & "]", True)
+            If MainModule.DEBUG_MODE Then helpFunctions.WriteLog(" DEBUG - <createHMTicket>: SQL: [" & sqlstr & "]", True)
 
             sqlres = ExecuteSQLCMD(sqlstr)
 
