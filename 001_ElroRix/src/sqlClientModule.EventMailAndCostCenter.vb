@@ -16,7 +16,7 @@ Partial Module sqlClientModule
 
         Dim sqlReader1, sqlReader2, sqlReader3, sqlReader4 As OleDb.OleDbDataReader
 
-        Dim sql, mailBodyAllgemein, pattern As String
+        Dim sql, mailBodyAllgemein, mailSubject As String
 
         ' Rows 0 to 300 give room for 301 recipients. Column 0 holds the address and column 1 the
         ' name. counter1 always points at the next free row. A 302nd distinct recipient would
@@ -27,7 +27,7 @@ Partial Module sqlClientModule
 
         Dim categoryIDFound, GroupFound As Boolean
 
-        Dim supportUserID, groupID, categoryID1, categoryID3 As Double
+        Dim supportUserID, groupID, categoryID1, categoryID2 As Double
 
         Dim foundAtLeastOne As Boolean = False
 
@@ -78,9 +78,8 @@ Partial Module sqlClientModule
                     groupID = CheckNullNumber(sqlReader1.Item("GroupID"))
 
                     categoryID1 = CheckNullNumber(sqlReader1.Item("CategoryID1"))
-                    ' categoryID3 holds the CategoryID2 column. Both category IDs feed the
-                    ' category query and the categoryIDFound test.
-                    categoryID3 = CheckNullNumber(sqlReader1.Item("CategoryID2"))
+                    ' Both category IDs feed the category query and the categoryIDFound test.
+                    categoryID2 = CheckNullNumber(sqlReader1.Item("CategoryID2"))
 
                     ticketDescr = CheckNullString(sqlReader1.Item("TicketDescr"))
 
@@ -111,17 +110,17 @@ Partial Module sqlClientModule
                 ' The first element of the "M2TEdit" reply content for this client becomes the
                 ' third SendEmail argument for every recipient. An empty value falls back to the
                 ' built-in German text with the ticket number and description.
-                pattern = getReplyContent("M2TEdit", ticketDetails.MandantenID)(0)
+                mailSubject = getReplyContent("M2TEdit", ticketDetails.MandantenID)(0)
 
-                If ("" = pattern) Then
-                    pattern = "Ein Ticket wurde per Email bearbeitet(#" & ticketID & "): - " & ticketDescr
+                If ("" = mailSubject) Then
+                    mailSubject = "Ein Ticket wurde per Email bearbeitet(#" & ticketID & "): - " & ticketDescr
                 End If
 
                 'falls irgendwelche Kategorie gesetzt ist, 
                 'dann werden alle Supporter, die das Recht haben, Tickets zu kategorisieren,
                 'benachrichtigt 
 
-                If ((categoryID1 > 0) Or (categoryID3 > 0)) Then categoryIDFound = True
+                If ((categoryID1 > 0) Or (categoryID2 > 0)) Then categoryIDFound = True
 
                 'Email-Adresse für Supporter ermitteln
                 '**************************************
@@ -140,7 +139,7 @@ Partial Module sqlClientModule
                         ' fetched back in as another ticket edit.
                         If (check4MailLoop(email)) Then
 
-                            Call WriteLog("INFO - <sendEmailForExistTicket>: To-Email-Adresse vom Supporter '" & supportName.ToString & "'<" & email.ToString & "> und die Email-Adreese vom POP3-User sind identisch!")
+                            Call WriteLog("INFO - <sendEmailForExistTicket>: To-Email-Adresse vom Supporter '" & supportName & "'<" & email & "> und die Email-Adreese vom POP3-User sind identisch!")
                             Call WriteLog("INFO - <sendEmailForExistTicket>: Um Mail-Loop zu vermeiden wird keine Email an diesen Supporter verschickt. Bitte ändern Sie die Email-Adresse vom Supporter!")
 
                         Else
@@ -156,7 +155,7 @@ Partial Module sqlClientModule
                                 ' SendEmail throws, the outer Catch ends the whole run. Recipients
                                 ' already mailed stay mailed, and this one is neither stored nor
                                 ' recorded.
-                                Call mailClientModule.SendEmail(email, supportName, pattern, mailBodyAllgemein, Nothing, Nothing)
+                                Call mailClientModule.SendEmail(email, supportName, mailSubject, mailBodyAllgemein, Nothing, Nothing)
 
                                 'Store Mailing to DB
                                 StoreSendingMailForEvent(ticketEventID1, email, supportName, "Supporter")
@@ -226,7 +225,7 @@ Partial Module sqlClientModule
                                     If Not checkDoubleEntry(CheckNullString(sqlReader2.Item("email")), CheckNullString(sqlReader2.Item("name")), toMailAddress, False) Then
 
                                         Call mailClientModule.SendEmail(CheckNullString(sqlReader2.Item("email")), _
-                                                               CheckNullString(sqlReader2.Item("name")), pattern, mailBodyAllgemein, Nothing, Nothing)
+                                                               CheckNullString(sqlReader2.Item("name")), mailSubject, mailBodyAllgemein, Nothing, Nothing)
 
                                         'Store Mailing to DB
                                         StoreSendingMailForEvent(ticketEventID1, CheckNullString(sqlReader2.Item("email")), CheckNullString(sqlReader2.Item("name")), "Group")
@@ -284,7 +283,7 @@ Partial Module sqlClientModule
                               "INNER JOIN hm_Users U ON U.user_id = UG.user_id" & " " &
                               "WHERE" & " " &
                               "(U.sendEmail = 1) AND (U.block = 0) AND (GR.right_id = 26) AND (CatA.id = " & CStr(categoryID1) & " OR" & " " &
-                              "CatA.id = " & CStr(categoryID3) & ")"
+                              "CatA.id = " & CStr(categoryID2) & ")"
 
                         sqlComm3 = New OleDb.OleDbCommand(sql, sqlConn)
 
@@ -304,7 +303,7 @@ Partial Module sqlClientModule
                                     Call WriteLog("Verschicke Email an Supporter(über Kategorie): [" & CheckNullString(sqlReader3.Item("email")) & "]...")
 
                                     Call mailClientModule.SendEmail(CheckNullString(sqlReader3.Item("email")), _
-                                                                CheckNullString(sqlReader3.Item("name")), pattern, mailBodyAllgemein, Nothing, Nothing)
+                                                                CheckNullString(sqlReader3.Item("name")), mailSubject, mailBodyAllgemein, Nothing, Nothing)
 
                                     'Store Mailing to DB
                                     StoreSendingMailForEvent(ticketEventID1, CheckNullString(sqlReader3.Item("email")), CheckNullString(sqlReader3.Item("name")), "Category")
@@ -364,7 +363,7 @@ Partial Module sqlClientModule
                                             If Not checkDoubleEntry(CheckNullString(sqlReader4.Item("email")), CheckNullString(sqlReader4.Item("name")), toMailAddress, False) Then
 
                                                 Call mailClientModule.SendEmail(CheckNullString(sqlReader4.Item("email")), _
-                                                                            CheckNullString(sqlReader4.Item("name")), pattern, mailBodyAllgemein, Nothing, Nothing)
+                                                                            CheckNullString(sqlReader4.Item("name")), mailSubject, mailBodyAllgemein, Nothing, Nothing)
 
                                                 'Store Mailing to DB
                                                 StoreSendingMailForEvent(ticketEventID1, CheckNullString(sqlReader4.Item("email")), CheckNullString(sqlReader4.Item("name")), "all")
@@ -457,18 +456,18 @@ Partial Module sqlClientModule
 
             mySqlCommand = New OleDb.OleDbCommand(mySqlInsert, sqlConn)
             mySqlCommand.Parameters.AddWithValue("?", TicketEventID)
-            mySqlCommand.Parameters.AddWithValue("?", eMailAddress.ToString)
-            mySqlCommand.Parameters.AddWithValue("?", Name.ToString)
+            mySqlCommand.Parameters.AddWithValue("?", eMailAddress)
+            mySqlCommand.Parameters.AddWithValue("?", Name)
             mySqlCommand.Parameters.AddWithValue("?", Source.ToString)
             count = mySqlCommand.ExecuteNonQuery()
             mySqlCommand.Dispose()
 
             'Store Sending email for ticketevents(Supporters)
             '*************************************************
-            If (Source.ToString = "all" Or Source.ToString = "Category") Then Source = "Supporter"
+            If (Source = "all" Or Source = "Category") Then Source = "Supporter"
             ' "all" and "Category" are stored as "Supporter" in hm_MailsSendTo. "Group" is not in
             ' this list, so group mails only get the hm_MailToFromTicketEvent row.
-            If (Source.ToString = "Supporter" Or Source.ToString = "Contact" Or Source.ToString = "SenderCC" Or Source.ToString = "SenderFrom" Or Source.ToString = "Interest") Then
+            If (Source = "Supporter" Or Source = "Contact" Or Source = "SenderCC" Or Source = "SenderFrom" Or Source = "Interest") Then
                 Dim DBNowCommand As String
                 ' The date function is written into the SQL text rather than passed as a
                 ' parameter. CreateDate therefore comes from the database server's clock.
@@ -483,10 +482,10 @@ Partial Module sqlClientModule
                 " VALUES (?, 'Ein neues Ticketevent wurde erstellt', ?, ?, " & DBNowCommand & ")"
 
                 mySqlCommand = New OleDb.OleDbCommand(mySqlInsert, sqlConn)
-                mySqlCommand.Parameters.AddWithValue("?", eMailAddress.ToString)
+                mySqlCommand.Parameters.AddWithValue("?", eMailAddress)
                 ' TicketEventID is passed as a string here but as an integer in the first insert.
                 mySqlCommand.Parameters.AddWithValue("?", TicketEventID.ToString)
-                mySqlCommand.Parameters.AddWithValue("?", Source.ToString)
+                mySqlCommand.Parameters.AddWithValue("?", Source)
                 count = mySqlCommand.ExecuteNonQuery()
                 mySqlCommand.Dispose()
             End If

@@ -6,7 +6,6 @@ Imports Microsoft.VisualBasic
 
 Partial Module sqlClientModule
     Public Function SendEmail2SupporterNewVersion(ByVal Ticket As newTicketClass, ByVal Supporters As Hashtable, ByVal isNewTicket As Boolean, ByVal T2TMail As Boolean) As Boolean
-        Dim result As Boolean
         Dim SupporterEmailBody As String = ""
         Dim SupporterEmailSubject As String = ""
         ' The event ID is read once, before any mail is sent. Every recipient below is recorded
@@ -203,9 +202,9 @@ Partial Module sqlClientModule
 
                             ' Keeps the SentToType of the entry when it is a User with a non-empty
                             ' value. Otherwise the recipient is recorded as "Supporter".
-                            Dim ScObj As User = TryCast(Supporter.Value, User)
-                            If ScObj IsNot Nothing AndAlso Not String.IsNullOrEmpty(ScObj.SentToType) Then
-                                SupportUser.SentToType = ScObj.SentToType
+                            Dim SupporterAsUser As User = TryCast(Supporter.Value, User)
+                            If SupporterAsUser IsNot Nothing AndAlso Not String.IsNullOrEmpty(SupporterAsUser.SentToType) Then
+                                SupportUser.SentToType = SupporterAsUser.SentToType
                             Else
                                 SupportUser.SentToType = "Supporter"
                             End If
@@ -213,7 +212,7 @@ Partial Module sqlClientModule
                             ' A supporter whose address matches the mail-loop check is skipped.
                             ' That supporter is not recorded for the event.
                             If helpFunctions.check4MailLoop(SupportUser.Email) Then
-                                WriteLog("INFO - <SendEmail2SupporterNewVersion>: To-Email-Adresse vom Supporter '" & SupportUser.Name.ToString & "'<" & SupportUser.Email.ToString & "> und die Email-Adreese vom POP3-User sind identisch!")
+                                WriteLog("INFO - <SendEmail2SupporterNewVersion>: To-Email-Adresse vom Supporter '" & SupportUser.Name & "'<" & SupportUser.Email & "> und die Email-Adreese vom POP3-User sind identisch!")
                                 WriteLog("INFO - <SendEmail2SupporterNewVersion>: Um Mail-Loop zu vermeiden wird keine Email an Supporter verschickt. Bitte ändern Sie die Email-Adresse vom Supporter!")
                             Else
                                 ' The subject is built only once, from the first supporter who
@@ -224,7 +223,7 @@ Partial Module sqlClientModule
                                 End If
                                 mailClientModule.SendEmail(SupportUser.Email, SupportUser.Name, SupporterEmailSubject, SupporterEmailBody, Nothing, Nothing)
 
-                                If DEBUG_MODE Then WriteLog("INFO - <SendEmail2SupporterNewVersion>: Benachrichtigung an '" & SupportUser.Name.ToString & "'<" & SupportUser.Email.ToString & "> wurde versendet")
+                                If DEBUG_MODE Then WriteLog("INFO - <SendEmail2SupporterNewVersion>: Benachrichtigung an '" & SupportUser.Name & "'<" & SupportUser.Email & "> wurde versendet")
 
                                 '###########################################################
                                 ' Jetzt wird im Event gespeichert, an welche Adresse die Mail gesendet wurde.
@@ -246,9 +245,7 @@ Partial Module sqlClientModule
             allReceiverSentMailSuccess = False
         End Try
 
-        result = allReceiverSentMailSuccess
-
-        Return result
+        Return allReceiverSentMailSuccess
     End Function
 
     Public Function GetInfo2SupporterID(ByVal userID As Integer) As String

@@ -45,7 +45,7 @@ Partial Module sqlClientModule
         Dim DEBUG_LOCAL As Boolean = True
         Dim mySQLCommand As OleDbCommand = New OleDbCommand
         Dim objSQLReader As OleDbDataReader
-        Dim myBackArr(300, 2) As String
+        Dim myBackArr(MAX_SUPPORTER_NUMBER, 2) As String
         Dim myBackArrIdx As Integer = 0
         Try
             Dim SQLString As String = ""
@@ -102,7 +102,7 @@ Partial Module sqlClientModule
             End If
 
             mySQLCommand = New OleDbCommand(SQLString, sqlConn)
-            If DEBUG_MODE Then WriteLog("DEBUG - <GetSupporterArray>: SQL: " & SQLString.ToString)
+            If DEBUG_MODE Then WriteLog("DEBUG - <GetSupporterArray>: SQL: " & SQLString)
             objSQLReader = mySQLCommand.ExecuteReader()
             If objSQLReader.HasRows Then
                 While (objSQLReader.Read())
@@ -114,7 +114,7 @@ Partial Module sqlClientModule
                         myBackArr(myBackArrIdx, 2) = objSQLReader("language_type").ToString
                         ' DEBUG_LOCAL is always True here, so every supporter is logged whatever
                         ' DEBUG_MODE is.
-                        If DEBUG_MODE Or DEBUG_LOCAL Then WriteLog("DEBUG - <GetSupporterArray>: " & myBackArrIdx.ToString & "ter Supporter: " & myBackArr(myBackArrIdx, 1).ToString & "<" & myBackArr(myBackArrIdx, 0).ToString & ">")
+                        If DEBUG_MODE Or DEBUG_LOCAL Then WriteLog("DEBUG - <GetSupporterArray>: " & myBackArrIdx.ToString & "ter Supporter: " & myBackArr(myBackArrIdx, 1) & "<" & myBackArr(myBackArrIdx, 0) & ">")
                         myBackArrIdx += 1
                     End If
                 End While
@@ -148,7 +148,7 @@ Partial Module sqlClientModule
                 " ORDER BY name"
 
             mySQLCommand = New OleDbCommand(SQLString, sqlConn)
-            If DEBUG_MODE Then WriteLog("DEBUG - <GetSupporterForGroup>: SQL: " & SQLString.ToString)
+            If DEBUG_MODE Then WriteLog("DEBUG - <GetSupporterForGroup>: SQL: " & SQLString)
 
             objSQLReader = mySQLCommand.ExecuteReader()
             If objSQLReader.HasRows Then
@@ -214,7 +214,7 @@ Partial Module sqlClientModule
 
             mySQLCommand = New OleDbCommand(SQLString, sqlConn)
 
-            If DEBUG_MODE Then WriteLog("DEBUG - <GetSupporterForCategories>: SQL: " & SQLString.ToString)
+            If DEBUG_MODE Then WriteLog("DEBUG - <GetSupporterForCategories>: SQL: " & SQLString)
 
             objSQLReader = mySQLCommand.ExecuteReader()
             If objSQLReader.HasRows Then
@@ -275,7 +275,7 @@ Partial Module sqlClientModule
                 " ORDER BY name"
             mySQLCommand = New OleDbCommand(SQLString, sqlConn)
 
-            If DEBUG_MODE Then WriteLog("DEBUG - <GetSupporterForUserIDs>: SQL: " & SQLString.ToString)
+            If DEBUG_MODE Then WriteLog("DEBUG - <GetSupporterForUserIDs>: SQL: " & SQLString)
 
             objSQLReader = mySQLCommand.ExecuteReader()
             If objSQLReader.HasRows Then
@@ -330,7 +330,7 @@ Partial Module sqlClientModule
                 " ORDER BY EventDate DESC "
             mySQLCommand = New OleDbCommand(SQLString, sqlConn)
 
-            If DEBUG_MODE Then WriteLog("DEBUG - <GetUserForPreLastTicketevent>: SQL: " & SQLString.ToString)
+            If DEBUG_MODE Then WriteLog("DEBUG - <GetUserForPreLastTicketevent>: SQL: " & SQLString)
 
             objSQLReader = mySQLCommand.ExecuteReader()
             If objSQLReader.HasRows Then
