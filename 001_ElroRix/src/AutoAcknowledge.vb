@@ -108,7 +108,7 @@ FROM
 	) AS tmpTable
         ON hm_Ticket.ID = tmpTable.TicketID
 WHERE
-    hm_Ticket.ID = {1}", 1, Tickets(index, 0).ToString))
+    hm_Ticket.ID = {1}", DEF_USER_ID, Tickets(index, 0).ToString))
 
                                     If SQLFlag = True Then
 
@@ -120,7 +120,7 @@ WHERE
 
                                         ' The event is booked on the requesting user from column
                                         ' 3, while creator and updater are fixed to user 1.
-                                        SQLFlag = ExecuteSQLCMD("INSERT INTO hm_TicketEvent (TicketStatusID, TicketID, UserID, CreateDate, UpdateDate, EventDate, CreateUserID, UpdateUserID, EventDescr, Invoiced) VALUES (5, " & Tickets(index, 0).ToString & ", " & Tickets(index, 3).ToString & ", GETDATE(), GETDATE(), GETDATE(), " & 1 & "," & 1 & ", 'Änderung des Fälligkeitstermins wurde automatisch angenommen.', 0)")
+                                        SQLFlag = ExecuteSQLCMD("INSERT INTO hm_TicketEvent (TicketStatusID, TicketID, UserID, CreateDate, UpdateDate, EventDate, CreateUserID, UpdateUserID, EventDescr, Invoiced) VALUES (5, " & Tickets(index, 0).ToString & ", " & Tickets(index, 3).ToString & ", GETDATE(), GETDATE(), GETDATE(), " & DEF_USER_ID & "," & DEF_USER_ID & ", 'Änderung des Fälligkeitstermins wurde automatisch angenommen.', 0)")
 
                                         If SQLFlag = True Then
 
@@ -264,7 +264,7 @@ WHERE
 
                                 Dim tcktEventDate As String = getGermanyTime(Now)
 
-                                SQLFlag = ExecuteSQLCMD("INSERT INTO hm_TicketEvent (TicketStatusID, TicketID, UserID, CreateDate, UpdateDate, CreateUserID, UpdateUserID, EventDescr, Invoiced) VALUES (5, " & Tickets(index, 7).ToString & ", " & 1 & ", GETDATE(), GETDATE(), " & 1 & "," & 1 & ", 'Der Fälligkeitstermins wurde automatisch um 3 Tage erhöht, da noch eine Entscheidung aussteht.', 0)")
+                                SQLFlag = ExecuteSQLCMD("INSERT INTO hm_TicketEvent (TicketStatusID, TicketID, UserID, CreateDate, UpdateDate, CreateUserID, UpdateUserID, EventDescr, Invoiced) VALUES (5, " & Tickets(index, 7).ToString & ", " & DEF_USER_ID & ", GETDATE(), GETDATE(), " & DEF_USER_ID & "," & DEF_USER_ID & ", 'Der Fälligkeitstermins wurde automatisch um 3 Tage erhöht, da noch eine Entscheidung aussteht.', 0)")
 
                                 If SQLFlag Then
                                     WriteLog("Ein Ticketevent wurde für TicketID [" + Tickets(index, 7).ToString + "] eingetragen.")
@@ -302,15 +302,15 @@ WHERE
     Private Function IsTimeForAction(ByVal eventCreateDate As String) As Boolean
 
         Dim timeForAction As Boolean = False
-        Dim eventCreateDate2 As Date
+        Dim parsedCreateDate As Date
         Dim timeForAccept As Date
 
         Try
 
             If eventCreateDate <> "" Then
 
-                eventCreateDate2 = CDate(eventCreateDate)
-                timeForAccept = eventCreateDate2.AddDays(4)
+                parsedCreateDate = CDate(eventCreateDate)
+                timeForAccept = parsedCreateDate.AddDays(DEF_DAYS_TO_ACCEPT)
 
                 If System.DateTime.Compare(Now, timeForAccept) >= 0 Then
                     timeForAction = True
@@ -333,20 +333,20 @@ WHERE
     Private Function GetNewDesireDate(ByVal newDesireDate As String) As String
 
         Dim result As String = ""
-        Dim dd1 As DateTime
-        Dim now2 As DateTime
+        Dim desireDate As DateTime
+        Dim currentTime As DateTime
 
         Try
 
             If newDesireDate <> "" Then
 
-                dd1 = CDate(newDesireDate)
-                now2 = Now
+                desireDate = CDate(newDesireDate)
+                currentTime = Now
 
-                If now2 >= dd1 Then
-                    result = now2.AddDays(2).ToString()
+                If currentTime >= desireDate Then
+                    result = currentTime.AddDays(DEF_DAYS_TO_DESIRE).ToString()
                 Else
-                    result = dd1.ToString()
+                    result = desireDate.ToString()
                 End If
 
             End If
@@ -366,7 +366,7 @@ WHERE
     Private Function GetNewDesireDatePerSQL(ByVal TicketID As String) As String
 
         Dim SQLOleCmd As OleDb.OleDbCommand = New OleDb.OleDbCommand
-        Dim SQLSQLReader As OleDb.OleDbDataReader = Nothing
+        Dim SQLOleReader As OleDb.OleDbDataReader = Nothing
 
         Dim SQLCMD As String
         Dim newDesireDate As DateTime
@@ -383,24 +383,24 @@ WHERE
 		WHERE hm_Ticket.ID = {0}", TicketID)
 
             SQLOleCmd = New OleDb.OleDbCommand(SQLCMD, sqlConn)
-            SQLSQLReader = SQLOleCmd.ExecuteReader()
+            SQLOleReader = SQLOleCmd.ExecuteReader()
 
             ' If several change requests exist for the ticket, the value of the last row read
             ' wins.
-            While SQLSQLReader.Read
-                If Not IsDBNull(SQLSQLReader("NewTicketDate")) Then
-                    newDesireDate = CDate(SQLSQLReader("NewTicketDate")) 'Spalte NewTicketDate
+            While SQLOleReader.Read
+                If Not IsDBNull(SQLOleReader("NewTicketDate")) Then
+                    newDesireDate = CDate(SQLOleReader("NewTicketDate")) 'Spalte NewTicketDate
                 End If
 
             End While
 
-            SQLSQLReader.Close()
+            SQLOleReader.Close()
             SQLOleCmd.Dispose()
 
         Catch e As Exception
             WriteLog("Fehler in - <" + System.Reflection.MethodBase.GetCurrentMethod().Name + "> " + e.Message)
             SQLOleCmd.Dispose()
-            If Not SQLSQLReader Is Nothing Then SQLSQLReader.Close()
+            If Not SQLOleReader Is Nothing Then SQLOleReader.Close()
         End Try
 
         ' A DateTime left at its default means that no row, a NULL value or an error occurred. The
@@ -418,9 +418,8 @@ WHERE
     ''' </summary>
     Public Function GetTickets2Accept() As Array
 
-        Dim result As Array
-        Dim SQLSQLCmd As OleDb.OleDbCommand = New OleDb.OleDbCommand
-        Dim SQLSQLReader As OleDb.OleDbDataReader
+        Dim SQLOleCmd As OleDb.OleDbCommand = New OleDb.OleDbCommand
+        Dim SQLOleReader As OleDb.OleDbDataReader
         Dim SQLCmd As String
 
         ' Holds at most 301 rows, indexes 0 to 300. A further row throws inside the read loop,
@@ -447,28 +446,28 @@ WHERE
             ' date change request or has a decider entry with a due date at most 180 minutes from
             ' now, overdue included. TimeForAction is 1 once CreateDate plus DEF_DAYS_TO_ACCEPT
             ' has passed: a request created Monday 10:00 qualifies from Friday 10:00.
-            SQLSQLCmd = New OleDb.OleDbCommand(SQLCmd, sqlConn)
+            SQLOleCmd = New OleDb.OleDbCommand(SQLCmd, sqlConn)
 
-            SQLSQLReader = SQLSQLCmd.ExecuteReader()
+            SQLOleReader = SQLOleCmd.ExecuteReader()
 
-            While SQLSQLReader.Read
+            While SQLOleReader.Read
 
                 ' Decider rows without a change request have a null TicketID, so either ID is
                 ' enough to keep the row. Column order: 0 TicketID, 1 DesireDate, 2 OnHold, 3
                 ' UserID, 4 TicketDesireDate, 5 ContactID, 6 TicketDescr, 7 DTicketID, 8
                 ' CreateDate, 9 TimeForAction.
-                If Not IsDBNull(SQLSQLReader("TicketID")) Or Not IsDBNull(SQLSQLReader("DTicketID")) Then
+                If Not IsDBNull(SQLOleReader("TicketID")) Or Not IsDBNull(SQLOleReader("DTicketID")) Then
 
-                    Tickets(ind, 0) = CheckNullNumber(SQLSQLReader("TicketID")).ToString 'Spalte TicketID
-                    Tickets(ind, 1) = CheckNullString(SQLSQLReader("DesireDate")) 'Spalte DesireDate
-                    Tickets(ind, 2) = CheckNullString(SQLSQLReader("OnHold")) 'Spalte OnHold
-                    Tickets(ind, 3) = CheckNullNumber(SQLSQLReader("UserID")).ToString 'Spalte UserID
-                    Tickets(ind, 4) = CheckNullString(SQLSQLReader("TicketDesireDate")).ToString 'Spalte TicketDesireDate
-                    Tickets(ind, 5) = CheckNullNumber(SQLSQLReader("ContactID")).ToString 'Spalte ContactID
-                    Tickets(ind, 6) = CheckNullString(SQLSQLReader("TicketDescr")).ToString 'Spalte TicketDescr
-                    Tickets(ind, 7) = CheckNullNumber(SQLSQLReader("DTicketID")).ToString 'Spalte DTicketID
-                    Tickets(ind, 8) = CheckNullString(SQLSQLReader("CreateDate")) 'Spalte CreateDate
-                    Tickets(ind, 9) = CheckNullString(SQLSQLReader("TimeForAction")) 'Spalte TimeForAction
+                    Tickets(ind, 0) = CheckNullNumber(SQLOleReader("TicketID")).ToString 'Spalte TicketID
+                    Tickets(ind, 1) = CheckNullString(SQLOleReader("DesireDate")) 'Spalte DesireDate
+                    Tickets(ind, 2) = CheckNullString(SQLOleReader("OnHold")) 'Spalte OnHold
+                    Tickets(ind, 3) = CheckNullNumber(SQLOleReader("UserID")).ToString 'Spalte UserID
+                    Tickets(ind, 4) = CheckNullString(SQLOleReader("TicketDesireDate")) 'Spalte TicketDesireDate
+                    Tickets(ind, 5) = CheckNullNumber(SQLOleReader("ContactID")).ToString 'Spalte ContactID
+                    Tickets(ind, 6) = CheckNullString(SQLOleReader("TicketDescr")) 'Spalte TicketDescr
+                    Tickets(ind, 7) = CheckNullNumber(SQLOleReader("DTicketID")).ToString 'Spalte DTicketID
+                    Tickets(ind, 8) = CheckNullString(SQLOleReader("CreateDate")) 'Spalte CreateDate
+                    Tickets(ind, 9) = CheckNullString(SQLOleReader("TimeForAction")) 'Spalte TimeForAction
                     ind = ind + 1
 
                 End If
@@ -476,13 +475,13 @@ WHERE
 
             End While
 
-            SQLSQLReader.Close()
-            SQLSQLCmd.Dispose()
+            SQLOleReader.Close()
+            SQLOleCmd.Dispose()
 
         Catch ex As Exception
             WriteLog("Fehler in <GetTickets2Accept>: " & ex.Message)
-            SQLSQLCmd.Dispose()
-            If SQLSQLReader IsNot Nothing Then SQLSQLReader.Close()
+            SQLOleCmd.Dispose()
+            If SQLOleReader IsNot Nothing Then SQLOleReader.Close()
         End Try
 
         ' Left unchanged when nothing was read, so the caller's reset value decides the empty
@@ -491,9 +490,7 @@ WHERE
             INDEX_REAL = ind - 1
         End If
 
-        result = Tickets
-
-        Return result
+        Return Tickets
 
     End Function
 
@@ -502,7 +499,6 @@ WHERE
     ''' Returns False when the ticket is missing, the due date is NULL or the query fails.
     ''' </summary>
     Public Function checkIfDeciderTicketDesireDateDiffToNowIsSmaller3(ByVal TicketID As Integer) As Boolean
-        Dim result As Boolean
         Dim SQLOleCmd As OleDb.OleDbCommand = New OleDb.OleDbCommand
         Dim SQLOleReader As OleDb.OleDbDataReader = Nothing
         Dim SQLCMD As String
@@ -532,9 +528,7 @@ WHERE
             If SQLOleReader IsNot Nothing Then SQLOleReader.Close()
         End Try
 
-        result = tmpResult
-
-        Return result
+        Return tmpResult
     End Function
 
     Public Function UpdateDesireDateForDeciderTicketfor3Days(ByVal TicketID As Integer) As Boolean
@@ -546,7 +540,7 @@ WHERE
             WriteLog("INFO - <" & System.Reflection.MethodBase.GetCurrentMethod().Name & "> Starte UPDATE für Entscheidert-TicketID=[" & TicketID.ToString & "] ...")
             ' Besides moving the due date by 3 days, this sets status 5 and clears the escalation
             ' exactly as the acceptance UPDATE does.
-            result = ExecuteSQLCMD("UPDATE hm_Ticket SET TicketStatusID = 5, EscalationLevel = NULL, EscalationDate = NULL, EscalationType = 11, TicketDesireDate = DATEADD(day, 3, TicketDesireDate), UpdateDate= GetDate(), UpdateUserID = " & 1 & " WHERE ID = " & TicketID)
+            result = ExecuteSQLCMD("UPDATE hm_Ticket SET TicketStatusID = 5, EscalationLevel = NULL, EscalationDate = NULL, EscalationType = 11, TicketDesireDate = DATEADD(day, 3, TicketDesireDate), UpdateDate= GetDate(), UpdateUserID = " & DEF_USER_ID & " WHERE ID = " & TicketID)
 
         Catch e As Exception
             WriteLog("Fehler in <UpdateDesireDateForDeciderTicketfor3Days>: " & e.Message)

@@ -47,11 +47,11 @@ Public Class newTicketClass
     ''' The bounds are 25 and 1, which gives 26 rows of two columns each, with indexes 0 to 25 and 0
     ''' to 1.
     ''' </summary>
-    Public RecipientsArray(25, 1) As String
+    Public RecipientsArray(MAX_MAILRECIPIENTS_NUMBER, 1) As String
     ''' <summary>
     ''' Same shape as RecipientsArray: 26 rows of two columns.
     ''' </summary>
-    Public CCsArray(25, 1) As String
+    Public CCsArray(MAX_MAILRECIPIENTS_NUMBER, 1) As String
     Public addMailAsDokument As Boolean
     Public ActivityID As Integer = 0
     Public TicketTypeID As Integer = 0
@@ -943,8 +943,7 @@ Public Class newTicketClass
         Dim LocationDataCmd As New OleDbCommand
         Dim LocationDataReader As OleDbDataReader
         Dim SqlStr As String
-        ' The flag is held as the text "False" or "True" and converted back with CBool on return.
-        Dim setData = CStr(False)
+        Dim setData As Boolean = False
 
         ' Nothing is read unless ASSETDESK is on and the contact ID is positive, and the method
         ' then returns False. The fields are never reset, so values from an earlier call remain.
@@ -1000,7 +999,7 @@ Public Class newTicketClass
 
                 ' This is reached only when every read above succeeded, and it is the only way the
                 ' method returns True.
-                setData = CStr(True)
+                setData = True
                 ' In debug mode the full SQL text, including the contact ID, goes to the log.
                 If DEBUG_MODE Then WriteLog("DEBUG - <setLocationDataForContact> SQL:  " & SqlStr)
                 If DEBUG_MODE Then WriteLog("DEBUG - <setLocationDataForContact> Standortdaten für Kontakt wurden gesetzt: RoomID [" & ContactRoomID & "] FloorID [" & ContactFloorID & "] BuildingID [" & ContactBuildingID & "] LocationID [" & ContactLocationID & "] ContactLocationStructureID [" & ContactLocationStructureID & "] ContactLogGroupID [" & ContactLogGroupID & "] ")
@@ -1012,7 +1011,7 @@ Public Class newTicketClass
                 LocationDataCmd.Dispose()
             End Try
         End If
-        Return CBool(setData)
+        Return setData
     End Function
 
     ''' <summary>
