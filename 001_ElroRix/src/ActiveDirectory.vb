@@ -733,7 +733,7 @@ Module ActiveDirectory
         Dim sqlCmd As New OleDbCommand
         Dim sqlrd As OleDbDataReader
         Dim returnServerList As New Hashtable
-        Dim tmpLDAPServers As New Hashtable
+        Dim tmpLDAPServer As New Hashtable
         Try
             strSQL = "SELECT Server, Domain, BaseDN, LDAPType, Filter, LDAPUser, LDAPPassword, Port FROM hm_AuthLDAP "
             CreateSQLConnection()
@@ -743,22 +743,22 @@ Module ActiveDirectory
             If sqlrd.HasRows Then
                 While sqlrd.Read()
                     If checkNullString(sqlrd("Server")) <> "" Then
-                        tmpLDAPServers = New Hashtable
-                        tmpLDAPServers.Add("Server", checkNullString(sqlrd("Server")))
-                        tmpLDAPServers.Add("Domain", checkNullString(sqlrd("Domain")))
-                        tmpLDAPServers.Add("BaseDN", checkNullString(sqlrd("BaseDN")))
-                        tmpLDAPServers.Add("LDAPType", checkNullString(sqlrd("LDAPType")))
-                        tmpLDAPServers.Add("Filter", checkNullString(sqlrd("Filter")))
-                        tmpLDAPServers.Add("LDAPUser", checkNullString(sqlrd("LDAPUser")))
+                        tmpLDAPServer = New Hashtable
+                        tmpLDAPServer.Add("Server", checkNullString(sqlrd("Server")))
+                        tmpLDAPServer.Add("Domain", checkNullString(sqlrd("Domain")))
+                        tmpLDAPServer.Add("BaseDN", checkNullString(sqlrd("BaseDN")))
+                        tmpLDAPServer.Add("LDAPType", checkNullString(sqlrd("LDAPType")))
+                        tmpLDAPServer.Add("Filter", checkNullString(sqlrd("Filter")))
+                        tmpLDAPServer.Add("LDAPUser", checkNullString(sqlrd("LDAPUser")))
                         Dim encodedBytes() As Byte = Convert.FromBase64String(checkNullString(sqlrd("LDAPPassword")))
-                        tmpLDAPServers.Add("LDAPPassword", System.Text.Encoding.ASCII.GetString(encodedBytes))
-                        tmpLDAPServers.Add("Port", checkNullString(sqlrd("Port")))
+                        tmpLDAPServer.Add("LDAPPassword", System.Text.Encoding.ASCII.GetString(encodedBytes))
+                        tmpLDAPServer.Add("Port", checkNullString(sqlrd("Port")))
                         Dim ServerName As String = checkNullString(sqlrd("Server")) + checkNullString(sqlrd("BaseDN") & checkNullString(sqlrd("Filter")))
                         If Not returnServerList.ContainsKey(ServerName) Then
-                            returnServerList.Add(ServerName, tmpLDAPServers)
-                            If DEBUG_MODE Then WriteLog(" DEBUG - <getLDAPServers> LDAP-Server  [" & tmpLDAPServers("Server") & "] in Liste aufgenommen", True)
+                            returnServerList.Add(ServerName, tmpLDAPServer)
+                            If DEBUG_MODE Then WriteLog(" DEBUG - <getLDAPServers> LDAP-Server  [" & tmpLDAPServer("Server") & "] in Liste aufgenommen", True)
                         Else
-                            If DEBUG_MODE Then WriteLog(" DEBUG - <getLDAPServers> LDAP-Server  [" & tmpLDAPServers("Server") & "] schon vorhanden, nicht mit in Liste aufgenommen", True)
+                            If DEBUG_MODE Then WriteLog(" DEBUG - <getLDAPServers> LDAP-Server  [" & tmpLDAPServer("Server") & "] schon vorhanden, nicht mit in Liste aufgenommen", True)
                         End If
                     End If
                 End While
@@ -787,20 +787,20 @@ Module ActiveDirectory
         Return ldap
     End Function
     Public Function ListAllLDAPUsers() As Hashtable
-        Dim LDAPList As DirectoryEntry
+        Dim searchRoot As DirectoryEntry
         Dim searcher As DirectorySearcher
         Dim returnList As New Hashtable
-        Dim tmpLDAPServers As New Hashtable
+        Dim tmpLDAPServer As New Hashtable
         Dim UserData As New UserData
         Try
             For Each ladpentry As DictionaryEntry In getLDAPServers()
-                tmpLDAPServers = ladpentry.Value
+                tmpLDAPServer = ladpentry.Value
                 Try
-                    LDAPList = GetDirectoryEntry(tmpLDAPServers("Server"), tmpLDAPServers("BaseDN"), tmpLDAPServers("LDAPUser"), tmpLDAPServers("LDAPPassword"), tmpLDAPServers("Port"))
-                    If DEBUG_MODE Then WriteLog(" DEBUG - <ListAllLDAPUsers> Lese Verzeichnis [" & tmpLDAPServers("Server") & "] BaseDN [" & tmpLDAPServers("BaseDN") & "]", True)
-                    searcher = New DirectorySearcher(LDAPList)
+                    searchRoot = GetDirectoryEntry(tmpLDAPServer("Server"), tmpLDAPServer("BaseDN"), tmpLDAPServer("LDAPUser"), tmpLDAPServer("LDAPPassword"), tmpLDAPServer("Port"))
+                    If DEBUG_MODE Then WriteLog(" DEBUG - <ListAllLDAPUsers> Lese Verzeichnis [" & tmpLDAPServer("Server") & "] BaseDN [" & tmpLDAPServer("BaseDN") & "]", True)
+                    searcher = New DirectorySearcher(searchRoot)
                     searcher.PageSize = 500
-                    searcher.Filter = BuildLDAPSearchFilter(tmpLDAPServers("LDAPType"), tmpLDAPServers("Filter"))
+                    searcher.Filter = BuildLDAPSearchFilter(tmpLDAPServer("LDAPType"), tmpLDAPServer("Filter"))
 
                     searcher.PropertiesToLoad.Add("sn")
                     searcher.PropertiesToLoad.Add("givenname")
@@ -835,7 +835,7 @@ Module ActiveDirectory
 
                     Dim ADUsers As SearchResultCollection
                     ADUsers = searcher.FindAll()
-                    WriteLog(" INFO - <ActiveDirectory - ListAllLDAPUsers> [" & ADUsers.Count & "] Benutzer gefunden (Server [" & tmpLDAPServers("Server") & "], BaseDN [" & tmpLDAPServers("BaseDN") & "])", True)
+                    WriteLog(" INFO - <ActiveDirectory - ListAllLDAPUsers> [" & ADUsers.Count & "] Benutzer gefunden (Server [" & tmpLDAPServer("Server") & "], BaseDN [" & tmpLDAPServer("BaseDN") & "])", True)
 
                     Dim sr As System.DirectoryServices.SearchResult
                     For Each sr In ADUsers
@@ -849,7 +849,7 @@ Module ActiveDirectory
                         UserData.eMail = checkNothingString(sr.GetDirectoryEntry().Properties("mail").Value)
                         If UserData.Name <> "" And UserData.eMail <> "" Then
                             If ADIDENTIFIER = "samAccountName" Then
-                                UserData.Username = checkNothingString(sr.GetDirectoryEntry().Properties("samaccountname").Value) + "@" & tmpLDAPServers("Domain")
+                                UserData.Username = checkNothingString(sr.GetDirectoryEntry().Properties("samaccountname").Value) + "@" & tmpLDAPServer("Domain")
                             Else
                                 UserData.Username = checkNothingString(sr.GetDirectoryEntry().Properties("userprincipalname").Value)
                             End If
@@ -897,7 +897,7 @@ Module ActiveDirectory
                         End If
                     Next
                 Catch ex As Exception
-                    WriteLog("Fehler beim Lesen des LDAP-Servers [" & tmpLDAPServers("Server") & "], BaseDN [" & tmpLDAPServers("BaseDN") & "], Filter [" & tmpLDAPServers("Filter") & "]: " & ex.Message.Trim & " - Dieser Eintrag wird übersprungen, die übrigen LDAP-Server werden weiter gelesen. <ActiveDirectory - ListAllLDAPUsers>")
+                    WriteLog("Fehler beim Lesen des LDAP-Servers [" & tmpLDAPServer("Server") & "], BaseDN [" & tmpLDAPServer("BaseDN") & "], Filter [" & tmpLDAPServer("Filter") & "]: " & ex.Message.Trim & " - Dieser Eintrag wird übersprungen, die übrigen LDAP-Server werden weiter gelesen. <ActiveDirectory - ListAllLDAPUsers>")
                 End Try
             Next
         Catch ex As Exception
@@ -936,12 +936,12 @@ Module ActiveDirectory
         Dim sqlrd As OleDbDataReader
         Dim returnList As New Hashtable
         Dim UserData As UserData
-        Dim TSQLDate As String
+        Dim DBDate As String
 
         If DB_TYPE = "oci8" Then
-            TSQLDate = "SYSDATE"
+            DBDate = "SYSDATE"
         Else
-            TSQLDate = "GETDATE()"
+            DBDate = "GETDATE()"
         End If
         Try
             CreateSQLConnection()
@@ -968,7 +968,7 @@ Module ActiveDirectory
             Else
                 'Nur Mitarbeiter laden, deren Austrittsdatum noch erreicht werden muss...
                 'Und deren Benutzer noch nicht im Brivafen ist, deren Kontakt noch nicht verknüpft ist
-                strSQL = strSQL + " WHERE (DateOut is NULL OR  DateOut  > " + TSQLDate + ") AND (Employee.Username IS NOT NULL AND Employee.Username <> '') " +
+                strSQL = strSQL + " WHERE (DateOut is NULL OR  DateOut  > " + DBDate + ") AND (Employee.Username IS NOT NULL AND Employee.Username <> '') " +
                     " AND (CON.contact_id IS NULL OR CON.contact_id = 0 OR U.user_id IS NULL OR U.user_id = 0)"
             End If
             sqlCmd = New OleDbCommand(strSQL, sqlConn)

@@ -8,15 +8,14 @@ Module Template2TicketModule
     Sub CreateTicketsFromTemplates()
 
         Dim i As Integer
-        Dim templates As String(,) = New String(MAX_TEMPLATES_NUMBER, 30) {}
+        Dim templates As String(,) = New String(MAX_TEMPLATES_NUMBER, MAX_COLUMNS_NUMBER) {}
         Dim RepeatMode As Integer
         Dim createTicket As Boolean
 
         Dim nowForCreation As DateTime
 
         'Class für die Übergabe der neuen Ticketdaten
-        Dim me_newTickets As newTicketClass() = New newTicketClass(1000) {}
-        Dim me_newTicket As newTicketClass
+        Dim newTickets As newTicketClass() = New newTicketClass(1000) {}
 
         'Die Ermittlung der Ticketdaten
         Dim index_newTickets As Integer
@@ -115,7 +114,7 @@ Module Template2TicketModule
                             newTicket.IncidentUrgencyID = Val(templates(i, 29))
                             newTicket.MandantenID = Val(templates(i, MAX_COLUMNS_NUMBER))
 
-                            me_newTickets(index_newTickets) = newTicket
+                            newTickets(index_newTickets) = newTicket
                             WriteLog(" INFO - Ein Ticket aus der Vorlage [" & templates(i, 1).ToString & "(TemplateID: " & templates(i, 0).ToString & " )] soll erstellt werden.")
                             index_newTickets = index_newTickets + 1
                         End If
@@ -128,10 +127,10 @@ Module Template2TicketModule
 
                     For i = 0 To (index_newTickets - 1)
 
-                        If createHMTicketFromTemplate(me_newTickets(i)) Then
+                        If createHMTicketFromTemplate(newTickets(i)) Then
                             WriteLog(" INFO - Das Ticket wurde erfolgreich aus dem Template erstellt.")
 
-                            UpdateLastCreation(me_newTickets(i).TicketTemplateID)
+                            UpdateLastCreation(newTickets(i).TicketTemplateID)
                         Else
                             WriteLog("Fehler in <CreateTicketsFromTemplates>: - Das Ticket wurde nicht erstellt.")
                         End If
@@ -439,7 +438,7 @@ Module Template2TicketModule
     End Function
 
     Function GetListOfTemplates() As Array
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As New OleDb.OleDbCommand
         Dim resultSet As OleDb.OleDbDataReader
         Dim templates As String(,)
@@ -457,25 +456,25 @@ Module Template2TicketModule
                     If DEBUG_MODE Then
                         WriteLog(" DEBUG <GetListOfTemplates> Abfrage mit Oracle MIT FormularWizard")
                     End If
-                    retCode = "SELECT hm_TicketTemplate.*, ROUND(((hm_TicketTemplate.LastCreation + hm_TicketTemplate.RepeatDays) - SYSDATE ) * 24 * 60 * 60, 3) AS NextCreation, hm_Contacts.name ContactName, hm_Contacts.email ContactEmail, ROUND((hm_TicketTemplate.OneTimePoint - SYSDATE) * 24 * 60) AS NextCreationOneTime, ROUND((hm_TicketTemplate.LastCreation + 1 - SYSDATE) * 24 * 60) AS NextCreationDay, ROUND((hm_TicketTemplate.LastCreation + 7 - SYSDATE) * 24 * 60) AS NextCreationWeek, ROUND((ADD_MONTHS(hm_TicketTemplate.LastCreation, 1) - SYSDATE) * 24 * 60) AS NextCreationMonth, ROUND((ADD_MONTHS(hm_TicketTemplate.LastCreation, 12) - SYSDATE) * 24 * 60) AS NextCreationYear, CF.FormID  FROM hm_TicketTemplate LEFT JOIN hm_CategoryForms CF ON CF.TicketTemplateID = hm_TicketTemplate.TicketTemplateID LEFT JOIN hm_Contacts ON hm_Contacts.contact_id = hm_TicketTemplate.ContactID WHERE  isActive = 1 AND RepeatMode > 0"
+                    strSQL = "SELECT hm_TicketTemplate.*, ROUND(((hm_TicketTemplate.LastCreation + hm_TicketTemplate.RepeatDays) - SYSDATE ) * 24 * 60 * 60, 3) AS NextCreation, hm_Contacts.name ContactName, hm_Contacts.email ContactEmail, ROUND((hm_TicketTemplate.OneTimePoint - SYSDATE) * 24 * 60) AS NextCreationOneTime, ROUND((hm_TicketTemplate.LastCreation + 1 - SYSDATE) * 24 * 60) AS NextCreationDay, ROUND((hm_TicketTemplate.LastCreation + 7 - SYSDATE) * 24 * 60) AS NextCreationWeek, ROUND((ADD_MONTHS(hm_TicketTemplate.LastCreation, 1) - SYSDATE) * 24 * 60) AS NextCreationMonth, ROUND((ADD_MONTHS(hm_TicketTemplate.LastCreation, 12) - SYSDATE) * 24 * 60) AS NextCreationYear, CF.FormID  FROM hm_TicketTemplate LEFT JOIN hm_CategoryForms CF ON CF.TicketTemplateID = hm_TicketTemplate.TicketTemplateID LEFT JOIN hm_Contacts ON hm_Contacts.contact_id = hm_TicketTemplate.ContactID WHERE  isActive = 1 AND RepeatMode > 0"
                 Else
-                    retCode = "SELECT CF.FormID, hm_TicketTemplate.*, hm_Contacts.name ContactName, hm_Contacts.email ContactEmail, (DATEDiff(mi, GetDate(), hm_TicketTemplate.OneTimePoint )) AS  NextCreationOneTime, (DATEDiff(mi, GetDate(), DateAdd(d, hm_TicketTemplate.RepeatDays, hm_TicketTemplate.LastCreation)) ) AS  NextCreation, ( DATEDiff(mi, GetDate(), DateAdd(day, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationDay, ( DATEDiff(mi, GetDate(), DateAdd(week, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationWeek,  ( DATEDiff(mi, GetDate(), DateAdd(month, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationMonth, ( DATEDiff(mi, GetDate(), DateAdd(year, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationYear FROM hm_TicketTemplate LEFT JOIN hm_CategoryForms CF ON CF.TicketTemplateID = hm_TicketTemplate.TicketTemplateID LEFT JOIN hm_Contacts ON hm_Contacts.contact_id = hm_TicketTemplate.ContactID WHERE isActive = 1 AND RepeatMode > 0"
+                    strSQL = "SELECT CF.FormID, hm_TicketTemplate.*, hm_Contacts.name ContactName, hm_Contacts.email ContactEmail, (DATEDiff(mi, GetDate(), hm_TicketTemplate.OneTimePoint )) AS  NextCreationOneTime, (DATEDiff(mi, GetDate(), DateAdd(d, hm_TicketTemplate.RepeatDays, hm_TicketTemplate.LastCreation)) ) AS  NextCreation, ( DATEDiff(mi, GetDate(), DateAdd(day, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationDay, ( DATEDiff(mi, GetDate(), DateAdd(week, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationWeek,  ( DATEDiff(mi, GetDate(), DateAdd(month, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationMonth, ( DATEDiff(mi, GetDate(), DateAdd(year, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationYear FROM hm_TicketTemplate LEFT JOIN hm_CategoryForms CF ON CF.TicketTemplateID = hm_TicketTemplate.TicketTemplateID LEFT JOIN hm_Contacts ON hm_Contacts.contact_id = hm_TicketTemplate.ContactID WHERE isActive = 1 AND RepeatMode > 0"
                 End If
             Else
                 If DB_TYPE = "oci8" Then
                     If DEBUG_MODE Then
                         WriteLog(" DEBUG <GetListOfTemplates> Abfrage mit Oracle OHNE FormularWizard")
                     End If
-                    retCode = "SELECT hm_TicketTemplate.*,ROUND(((hm_TicketTemplate.LastCreation + hm_TicketTemplate.RepeatDays) - SYSDATE ) * 24 * 60 * 60, 3) AS NextCreation, hm_Contacts.name ContactName, hm_Contacts.email ContactEmail, ROUND((hm_TicketTemplate.OneTimePoint - SYSDATE) * 24 * 60) AS NextCreationOneTime, ROUND((hm_TicketTemplate.LastCreation + 1 - SYSDATE) * 24 * 60) AS NextCreationDay, ROUND((hm_TicketTemplate.LastCreation + 7 - SYSDATE) * 24 * 60) AS NextCreationWeek, ROUND((ADD_MONTHS(hm_TicketTemplate.LastCreation, 1) - SYSDATE) * 24 * 60) AS NextCreationMonth, ROUND((ADD_MONTHS(hm_TicketTemplate.LastCreation, 12) - SYSDATE) * 24 * 60) AS NextCreationYear FROM hm_TicketTemplate LEFT JOIN hm_Contacts ON hm_Contacts.contact_id = hm_TicketTemplate.ContactID WHERE  isActive = 1 AND RepeatMode > 0"
+                    strSQL = "SELECT hm_TicketTemplate.*,ROUND(((hm_TicketTemplate.LastCreation + hm_TicketTemplate.RepeatDays) - SYSDATE ) * 24 * 60 * 60, 3) AS NextCreation, hm_Contacts.name ContactName, hm_Contacts.email ContactEmail, ROUND((hm_TicketTemplate.OneTimePoint - SYSDATE) * 24 * 60) AS NextCreationOneTime, ROUND((hm_TicketTemplate.LastCreation + 1 - SYSDATE) * 24 * 60) AS NextCreationDay, ROUND((hm_TicketTemplate.LastCreation + 7 - SYSDATE) * 24 * 60) AS NextCreationWeek, ROUND((ADD_MONTHS(hm_TicketTemplate.LastCreation, 1) - SYSDATE) * 24 * 60) AS NextCreationMonth, ROUND((ADD_MONTHS(hm_TicketTemplate.LastCreation, 12) - SYSDATE) * 24 * 60) AS NextCreationYear FROM hm_TicketTemplate LEFT JOIN hm_Contacts ON hm_Contacts.contact_id = hm_TicketTemplate.ContactID WHERE  isActive = 1 AND RepeatMode > 0"
                 Else
-                    retCode = "SELECT hm_TicketTemplate.*, hm_Contacts.name ContactName, hm_Contacts.email ContactEmail, (DATEDiff(mi, GetDate(), hm_TicketTemplate.OneTimePoint )) AS  NextCreationOneTime, (DATEDiff(mi, GetDate(), DateAdd(d, hm_TicketTemplate.RepeatDays, hm_TicketTemplate.LastCreation)) ) AS  NextCreation, ( DATEDiff(mi, GetDate(), DateAdd(day, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationDay, ( DATEDiff(mi, GetDate(), DateAdd(week, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationWeek, ( DATEDiff(mi, GetDate(), DateAdd(month, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationMonth, ( DATEDiff(mi, GetDate(), DateAdd(year, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationYear FROM hm_TicketTemplate LEFT JOIN hm_Contacts ON hm_Contacts.contact_id = hm_TicketTemplate.ContactID WHERE  isActive = 1 AND RepeatMode > 0"
+                    strSQL = "SELECT hm_TicketTemplate.*, hm_Contacts.name ContactName, hm_Contacts.email ContactEmail, (DATEDiff(mi, GetDate(), hm_TicketTemplate.OneTimePoint )) AS  NextCreationOneTime, (DATEDiff(mi, GetDate(), DateAdd(d, hm_TicketTemplate.RepeatDays, hm_TicketTemplate.LastCreation)) ) AS  NextCreation, ( DATEDiff(mi, GetDate(), DateAdd(day, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationDay, ( DATEDiff(mi, GetDate(), DateAdd(week, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationWeek, ( DATEDiff(mi, GetDate(), DateAdd(month, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationMonth, ( DATEDiff(mi, GetDate(), DateAdd(year, 1, hm_TicketTemplate.LastCreation)) ) AS  NextCreationYear FROM hm_TicketTemplate LEFT JOIN hm_Contacts ON hm_Contacts.contact_id = hm_TicketTemplate.ContactID WHERE  isActive = 1 AND RepeatMode > 0"
                 End If
             End If
 
             If DEBUG_MODE Then
-                WriteLog(" DEBUG <GetListOfTemplates> CMD:[" & retCode & "]")
+                WriteLog(" DEBUG <GetListOfTemplates> CMD:[" & strSQL & "]")
             End If
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
 
             If resultSet.HasRows Then
@@ -562,17 +561,17 @@ Module Template2TicketModule
         Dim resultSet As OleDb.OleDbDataReader
         Dim formWizzardTables As Boolean
 
-        Dim retCode As String
+        Dim strSQL As String
 
         Try
 
-            retCode = "SELECT TicketTemplateID FROM hm_CategoryForms WHERE Deleted = 0"
+            strSQL = "SELECT TicketTemplateID FROM hm_CategoryForms WHERE Deleted = 0"
 
             If DEBUG_MODE Then
-                WriteLog(" DEBUG <exisitFormWizardTables> SQL: [" & retCode & "]")
+                WriteLog(" DEBUG <exisitFormWizardTables> SQL: [" & strSQL & "]")
             End If
 
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader(System.Data.CommandBehavior.SingleRow)
             resultSet.Read()
 
@@ -598,7 +597,7 @@ Module Template2TicketModule
 
     Function createHMTicketFromTemplate(ByVal newTicket As ElroRix.newTicketClass) As Boolean
 
-        Dim retCode As String
+        Dim strSQL As String
         Dim newTicketID As Integer
         Dim newTickets As String(,) = New String(MAX_TEMPLATES_NUMBER, 2) {}
         Dim returnValue As Boolean
@@ -612,19 +611,19 @@ Module Template2TicketModule
         Try
 
             If DB_TYPE = "oci8" Then
-                retCode = "INSERT INTO hm_Ticket (ContactID, TicketDesireDate, OnHold, TicketDescr,TicketPrioID, TicketStatusID, TicketReferenzID, CategoryID1,CategoryID2, CreateDate, CreateUserID, UpdateDate, UpdateUserID,Expense, Published, UniqID, EditDate, TypeID, CreatedFromTemplateID, isProblem) VALUES (" & newTicket.ticketContactID.ToString & ", TO_DATE('" & newTicket.ticketDesireDate & "', 'DD.MM.YYYY HH24:MI:SS'), NULL, '" & newTicket.ticketShortText & "', " & newTicket.ticketPrioID.ToString & ", " & 17 & ", NULL, " & newTicket.ticketCategory1ID.ToString & ", " & newTicket.ticketCategory2ID.ToString & ", SYSDATE, " & newTicket.ticketCreateUserID.ToString & ", SYSDATE, " & newTicket.ticketCreateUserID.ToString & ", " & 0 & ", " & 1 & ", '" & newTicket.ticketUniqID & "', SYSDATE , " & newTicket.TicketTypeID.ToString & ", " & newTicket.TicketTemplateID.ToString & ", " & newTicket.isProblem & ")"
+                strSQL = "INSERT INTO hm_Ticket (ContactID, TicketDesireDate, OnHold, TicketDescr,TicketPrioID, TicketStatusID, TicketReferenzID, CategoryID1,CategoryID2, CreateDate, CreateUserID, UpdateDate, UpdateUserID,Expense, Published, UniqID, EditDate, TypeID, CreatedFromTemplateID, isProblem) VALUES (" & newTicket.ticketContactID.ToString & ", TO_DATE('" & newTicket.ticketDesireDate & "', 'DD.MM.YYYY HH24:MI:SS'), NULL, '" & newTicket.ticketShortText & "', " & newTicket.ticketPrioID.ToString & ", " & DEF_STATUS_ID & ", NULL, " & newTicket.ticketCategory1ID.ToString & ", " & newTicket.ticketCategory2ID.ToString & ", SYSDATE, " & newTicket.ticketCreateUserID.ToString & ", SYSDATE, " & newTicket.ticketCreateUserID.ToString & ", " & DEF_EXPENSE & ", " & DEF_PUBLISHED & ", '" & newTicket.ticketUniqID & "', SYSDATE , " & newTicket.TicketTypeID.ToString & ", " & newTicket.TicketTemplateID.ToString & ", " & newTicket.isProblem & ")"
             Else
-                retCode = "INSERT INTO hm_Ticket (ContactID, TicketDesireDate, OnHold, TicketDescr,TicketPrioID, TicketStatusID, TicketReferenzID, CategoryID1,CategoryID2, CreateDate, CreateUserID, UpdateDate, UpdateUserID,Expense, Published, UniqID, EditDate, TypeID, CreatedFromTemplateID, isProblem, IncidentImpactID,IncidentUrgencyID) VALUES (" & newTicket.ticketContactID.ToString & ", Convert (datetime,  '" & newTicket.ticketDesireDate & "', 104) , NULL, '" & newTicket.ticketShortText & "', " & newTicket.ticketPrioID.ToString & ", " & 17 & ", NULL, " & newTicket.ticketCategory1ID.ToString & ", " & newTicket.ticketCategory2ID.ToString & ", getdate(), " & newTicket.ticketCreateUserID.ToString & ", getdate(), " & newTicket.ticketCreateUserID.ToString & ", " & 0 & ", " & 1 & ", '" & newTicket.ticketUniqID & "', getdate(), " & newTicket.TicketTypeID.ToString & ", " & newTicket.TicketTemplateID.ToString & ", " & newTicket.isProblem & ", " & newTicket.IncidentImpactID.ToString & ", " & newTicket.IncidentUrgencyID.ToString & " )"
+                strSQL = "INSERT INTO hm_Ticket (ContactID, TicketDesireDate, OnHold, TicketDescr,TicketPrioID, TicketStatusID, TicketReferenzID, CategoryID1,CategoryID2, CreateDate, CreateUserID, UpdateDate, UpdateUserID,Expense, Published, UniqID, EditDate, TypeID, CreatedFromTemplateID, isProblem, IncidentImpactID,IncidentUrgencyID) VALUES (" & newTicket.ticketContactID.ToString & ", Convert (datetime,  '" & newTicket.ticketDesireDate & "', 104) , NULL, '" & newTicket.ticketShortText & "', " & newTicket.ticketPrioID.ToString & ", " & DEF_STATUS_ID & ", NULL, " & newTicket.ticketCategory1ID.ToString & ", " & newTicket.ticketCategory2ID.ToString & ", getdate(), " & newTicket.ticketCreateUserID.ToString & ", getdate(), " & newTicket.ticketCreateUserID.ToString & ", " & DEF_EXPENSE & ", " & DEF_PUBLISHED & ", '" & newTicket.ticketUniqID & "', getdate(), " & newTicket.TicketTypeID.ToString & ", " & newTicket.TicketTemplateID.ToString & ", " & newTicket.isProblem & ", " & newTicket.IncidentImpactID.ToString & ", " & newTicket.IncidentUrgencyID.ToString & " )"
             End If
 
             WriteLog(" INFO - Starte INSERT in hm_Ticket für Vorlage [" & newTicket.ticketShortText & "]...")
 
             If DEBUG_MODE Then
-                WriteLog(" DEBUG INSERT CMD:[" & retCode & "]")
+                WriteLog(" DEBUG INSERT CMD:[" & strSQL & "]")
             End If
 
             'Look for the created Ticket and save the value
-            If ExecuteSQLCMD(retCode) Then
+            If ExecuteSQLCMD(strSQL) Then
 
                 WriteLog(" INFO - INSERT ohne Fehler abgeschlossen. Ermittele TicketID ...")
 
@@ -675,8 +674,8 @@ Module Template2TicketModule
                     If InsertTicketIntoHistoryTbl(newTicketID, newTicket.ticketLongText, True, 0, newTicket.ticketCategory1ID, newTicket.ticketCategory2ID, newTicket.ticketIFrameID, 1, "") Then
                         'Wird das Ticket aus einem TicketTemplate erzeugt, muss das dazugehörige Formular zugeordnet werden
                         If newTicket.FormularID > 0 Then
-                            retCode = "INSERT INTO hm_TicketForm (TicketID, FormID) VALUES (" & newTicket.ticketID.ToString & ", " & newTicket.FormularID.ToString & ")"
-                            If Not ExecuteSQLCMD(retCode) Then
+                            strSQL = "INSERT INTO hm_TicketForm (TicketID, FormID) VALUES (" & newTicket.ticketID.ToString & ", " & newTicket.FormularID.ToString & ")"
+                            If Not ExecuteSQLCMD(strSQL) Then
                                 WriteLog(" FEHLER - Das Vorlagenformular für das Ticket [#" & newTicket.ticketID.ToString & "] (ID [" & newTicket.FormularID.ToString & "] ) konnte nicht angelegt werden")
                             End If
                         End If
@@ -819,7 +818,7 @@ Module Template2TicketModule
         '
         ' Der Supporter des gesetzten Ticketz/templates initialisiert
         '
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As New OleDb.OleDbCommand
         Dim resultSet As OleDb.OleDbDataReader
         Dim supporter As String(,)
@@ -829,8 +828,8 @@ Module Template2TicketModule
 
         Try
 
-            retCode = "SELECT DISTINCT U.name, U.email FROM hm_Categories CatA INNER JOIN hm_Categories CatB ON CatA.root_id = CatB.root_id INNER JOIN hm_GroupCategory GC ON GC.category_id = CatB.id INNER JOIN hm_GroupRights GR ON GR.group_id = GC.group_id INNER JOIN hm_UserGroups UG ON UG.group_id = GR.group_id INNER JOIN hm_Users U ON U.user_id = UG.user_id WHERE (U.sendEmail = 1) AND (U.block = 0) AND (GR.right_id = 26) AND (CatA.id = " & cat1 & " OR CatA.id = " & cat2 & ")"
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            strSQL = "SELECT DISTINCT U.name, U.email FROM hm_Categories CatA INNER JOIN hm_Categories CatB ON CatA.root_id = CatB.root_id INNER JOIN hm_GroupCategory GC ON GC.category_id = CatB.id INNER JOIN hm_GroupRights GR ON GR.group_id = GC.group_id INNER JOIN hm_UserGroups UG ON UG.group_id = GR.group_id INNER JOIN hm_Users U ON U.user_id = UG.user_id WHERE (U.sendEmail = 1) AND (U.block = 0) AND (GR.right_id = 26) AND (CatA.id = " & cat1 & " OR CatA.id = " & cat2 & ")"
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
 
             While resultSet.Read()
@@ -857,7 +856,7 @@ Module Template2TicketModule
         '
         ' Der Supporter des gesetzten Ticketz/templates initialisiert
         '
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As New OleDb.OleDbCommand
         Dim resultSet As OleDb.OleDbDataReader
         Dim supporter As String(,)
@@ -867,8 +866,8 @@ Module Template2TicketModule
 
         Try
 
-            retCode = "SELECT hm_Users.name, hm_Users.email FROM hm_Rights INNER JOIN hm_GroupRights INNER JOIN hm_UserGroups INNER JOIN hm_Users ON hm_UserGroups.user_id = hm_Users.user_id ON hm_GroupRights.group_id = hm_UserGroups.group_id ON hm_Rights.RightID = hm_GroupRights.right_id WHERE (hm_GroupRights.right_id = 26 AND hm_Users.sendemail = 1)"
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            strSQL = "SELECT hm_Users.name, hm_Users.email FROM hm_Rights INNER JOIN hm_GroupRights INNER JOIN hm_UserGroups INNER JOIN hm_Users ON hm_UserGroups.user_id = hm_Users.user_id ON hm_GroupRights.group_id = hm_UserGroups.group_id ON hm_Rights.RightID = hm_GroupRights.right_id WHERE (hm_GroupRights.right_id = 26 AND hm_Users.sendemail = 1)"
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
 
             While resultSet.Read()
@@ -895,7 +894,7 @@ Module Template2TicketModule
         '
         ' Der Supporter des gesetzten Ticketz/templates initialisiert
         '
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As New OleDb.OleDbCommand
         Dim resultSet As OleDb.OleDbDataReader
         Dim ReturnValue As Boolean
@@ -904,9 +903,9 @@ Module Template2TicketModule
         ' At first, copy all Groups from the template to ticket
         '
         Try
-            retCode = "SELECT GroupID FROM  hm_TicketTemplateGroup WHERE TicketTemplateID = " & TicketTemplateID
+            strSQL = "SELECT GroupID FROM  hm_TicketTemplateGroup WHERE TicketTemplateID = " & TicketTemplateID
 
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
 
             While resultSet.Read()
@@ -921,8 +920,8 @@ Module Template2TicketModule
             '
             ' At second, copy the Supporter, if set to the Ticket
             '
-            retCode = "SELECT UserID FROM  hm_TicketTemplateSupporter WHERE TicketTemplateID = " & TicketTemplateID
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            strSQL = "SELECT UserID FROM  hm_TicketTemplateSupporter WHERE TicketTemplateID = " & TicketTemplateID
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
 
             While resultSet.Read()
@@ -946,7 +945,7 @@ Module Template2TicketModule
     End Function
 
     Function addTemplateAssetsToTicket(ByVal TicketTemplateID As Integer, ByVal TicketID As Integer) As Boolean
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As New OleDb.OleDbCommand
         Dim resultSet As OleDb.OleDbDataReader
         Dim ReturnValue As Boolean
@@ -955,9 +954,9 @@ Module Template2TicketModule
         ' At first, copy all Assets from the template to ticket
         '
         Try
-            retCode = "SELECT DeviceID FROM hm_TicketTemplateAssets WHERE TicketTemplateID = " & TicketTemplateID
+            strSQL = "SELECT DeviceID FROM hm_TicketTemplateAssets WHERE TicketTemplateID = " & TicketTemplateID
 
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
 
             While resultSet.Read()
@@ -983,7 +982,7 @@ Module Template2TicketModule
 
     Function addMandantToTicketbyContactID(ByVal TicketID As Integer, ByVal ContactID As Integer) As Boolean
 
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As New OleDb.OleDbCommand
         Dim resultSet As OleDb.OleDbDataReader
         Dim ReturnValue As Boolean
@@ -995,9 +994,9 @@ Module Template2TicketModule
             '
             ' At first, look for the Mandant of the Contakt
             '
-            retCode = "SELECT MandantenID FROM  hm_Contacts WHERE contact_id = " & ContactID.ToString
+            strSQL = "SELECT MandantenID FROM  hm_Contacts WHERE contact_id = " & ContactID.ToString
 
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader(System.Data.CommandBehavior.SingleRow)
             resultSet.Read()
             If Not IsDBNull(resultSet.Item("MandantenID")) Then
@@ -1018,7 +1017,7 @@ Module Template2TicketModule
     End Function
 
     Function AddInterestUsersAndGroupsToTicket(ByVal TicketTemplateID As Integer, ByVal TicketID As Integer) As Boolean
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As New OleDb.OleDbCommand
         Dim resultSet As OleDb.OleDbDataReader
         Dim ReturnValue As Boolean
@@ -1027,9 +1026,9 @@ Module Template2TicketModule
         ' At first, copy all Users from the template to ticket
         '
         Try
-            retCode = "SELECT UserID FROM hm_InterestTemplate WHERE TicketTemplateID = " & TicketTemplateID.ToString
+            strSQL = "SELECT UserID FROM hm_InterestTemplate WHERE TicketTemplateID = " & TicketTemplateID.ToString
 
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
 
             If resultSet.HasRows Then
@@ -1046,8 +1045,8 @@ Module Template2TicketModule
             '
             ' At second, copy the Groups, if set to the Ticket
             '
-            retCode = "SELECT GroupID FROM hm_InterestTemplateGroup WHERE TicketTemplateID = " & TicketTemplateID.ToString
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            strSQL = "SELECT GroupID FROM hm_InterestTemplateGroup WHERE TicketTemplateID = " & TicketTemplateID.ToString
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
 
             If resultSet.HasRows Then
@@ -1073,7 +1072,7 @@ Module Template2TicketModule
     End Function
 
     Function AddTemplateAttachmentsToTicket(ByVal TicketTemplateID As Integer, ByVal TicketID As Integer) As Boolean
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As New OleDb.OleDbCommand
         Dim resultSet As OleDb.OleDbDataReader
         Dim uploadedbyUserID As Integer
@@ -1085,9 +1084,9 @@ Module Template2TicketModule
         ' Copy all Attachments from the template to ticket
         '
         Try
-            retCode = "SELECT Filename, ChangedFileName FROM hm_TicketTemplateAttachment LEFT JOIN hm_Attachment ON hm_Attachment.AttachmentID = hm_TicketTemplateAttachment.AttachmentID WHERE TicketTemplateID =  " & TicketTemplateID.ToString
+            strSQL = "SELECT Filename, ChangedFileName FROM hm_TicketTemplateAttachment LEFT JOIN hm_Attachment ON hm_Attachment.AttachmentID = hm_TicketTemplateAttachment.AttachmentID WHERE TicketTemplateID =  " & TicketTemplateID.ToString
 
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
 
             If resultSet.HasRows Then
@@ -1113,14 +1112,14 @@ Module Template2TicketModule
     End Function
 
     Function CopyTemplateValuesToTicket(ByVal TicketID As Integer, ByVal TicketTemplateID As Integer) As Boolean
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As OleDb.OleDbCommand = Nothing
         Dim resultSet As OleDb.OleDbDataReader = Nothing
         Dim colNames As New List(Of String)
 
         Try
-            retCode = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = 'hm_DefFieldValueTemplate'"
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            strSQL = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = 'hm_DefFieldValueTemplate'"
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             resultSet = sqlcmd.ExecuteReader()
             While resultSet.Read()
                 Dim colName As String = resultSet.Item("COLUMN_NAME").ToString
@@ -1135,8 +1134,8 @@ Module Template2TicketModule
             End If
 
             ' Prüfen ob Einträge in hm_DefFieldValueTemplate vorhanden sind
-            retCode = "SELECT COUNT(*) AS cnt FROM hm_DefFieldValueTemplate WHERE TicketTemplateID = " & TicketTemplateID.ToString
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            strSQL = "SELECT COUNT(*) AS cnt FROM hm_DefFieldValueTemplate WHERE TicketTemplateID = " & TicketTemplateID.ToString
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             Dim result As Integer = Convert.ToInt32(sqlcmd.ExecuteScalar())
             sqlcmd.Dispose()
             If result = 0 Then
@@ -1145,10 +1144,10 @@ Module Template2TicketModule
 
             ' Insert
             Dim colList As String = String.Join(", ", colNames)
-            retCode = "INSERT INTO hm_DefFieldValue (TicketID, " & colList & ") " &
+            strSQL = "INSERT INTO hm_DefFieldValue (TicketID, " & colList & ") " &
                           "SELECT " & TicketID.ToString & ", " & colList & " " &
                           "FROM hm_DefFieldValueTemplate WHERE TicketTemplateID = " & TicketTemplateID.ToString
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             sqlcmd.ExecuteNonQuery()
             sqlcmd.Dispose()
 
@@ -1167,14 +1166,14 @@ Module Template2TicketModule
         ' In hm_UserDefFieldValueTemplate steht die UserDefFieldValueID (Fremdschluessel zu hm_UserDefFiledValue).
         ' Es werden alle TemplateID-Eintraege fuer das Ticket neu angelegt.
         '
-        Dim retCode As String
+        Dim strSQL As String
         Dim sqlcmd As OleDb.OleDbCommand = Nothing
         Dim resultSet As OleDb.OleDbDataReader = Nothing
 
         Try
             ' Pruefen ob Eintraege in hm_UserDefFieldValueTemplate vorhanden sind
-            retCode = "SELECT COUNT(*) AS cnt FROM hm_UserDefFieldValueTemplate WHERE TemplateID = " & TemplateID.ToString
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            strSQL = "SELECT COUNT(*) AS cnt FROM hm_UserDefFieldValueTemplate WHERE TemplateID = " & TemplateID.ToString
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             Dim result As Integer = Convert.ToInt32(sqlcmd.ExecuteScalar())
             sqlcmd.Dispose()
             If result = 0 Then
@@ -1182,10 +1181,10 @@ Module Template2TicketModule
             End If
 
             ' Insert: Alle UserDefFieldValueID (Fremdschluessel) aus hm_UserDefFieldValueTemplate uebernehmen
-            retCode = "INSERT INTO hm_UserDefFieldValueTicket (UserDefFieldValueID, TicketID) " &
+            strSQL = "INSERT INTO hm_UserDefFieldValueTicket (UserDefFieldValueID, TicketID) " &
                           "SELECT UserDefFieldValueID, " & TicketID.ToString & " " &
                           "FROM hm_UserDefFieldValueTemplate WHERE TemplateID = " & TemplateID.ToString
-            sqlcmd = New OleDb.OleDbCommand(retCode, sqlConn)
+            sqlcmd = New OleDb.OleDbCommand(strSQL, sqlConn)
             sqlcmd.ExecuteNonQuery()
             sqlcmd.Dispose()
 
