@@ -246,43 +246,43 @@ Module MainModule
 
         If SERVICE_ACTIVE Then
 
-            For Each Consumer As MailAccount In MAILACCOUNTS
+            For Each CurrentMailAccount As MailAccount In MAILACCOUNTS
 
-                If Consumer Is Nothing Then
+                If CurrentMailAccount Is Nothing Then
                     Exit For
                 End If
 
-                POP3_SRV = Consumer.MailServer
-                POP3_USR = Consumer.MailUser
-                POP3_PWD = Consumer.MailPassword
-                DEFAULT_CAT = Consumer.CategoryID
-                DEFAULT_GROUP = Consumer.GroupID
-                DEFAULT_SUPPORTER = Consumer.SupporterID
-                DEFAULT_CONTACT = Consumer.ContactID
-                POP3_LEAVE_MSG = Consumer.LeaveMessages
-                TICKETTYPEID = Consumer.TicketTypeID
-                MANDANTENID = Consumer.MandantenID
-                M2T_REPLYTPL4TICKETEDITONLY = Consumer.ReplyTpl4TicketEditOnly
-                OAUTH_CLIENTID = Consumer.ClientID
-                OAUTH_TENANTID = Consumer.TenantID
-                If Consumer.replyname <> "" Then
-                    SMTP_FROM_NAME = Consumer.replyname
-                    POP3_USR_NAME = Consumer.replyname
+                POP3_SRV = CurrentMailAccount.MailServer
+                POP3_USR = CurrentMailAccount.MailUser
+                POP3_PWD = CurrentMailAccount.MailPassword
+                DEFAULT_CAT = CurrentMailAccount.CategoryID
+                DEFAULT_GROUP = CurrentMailAccount.GroupID
+                DEFAULT_SUPPORTER = CurrentMailAccount.SupporterID
+                DEFAULT_CONTACT = CurrentMailAccount.ContactID
+                POP3_LEAVE_MSG = CurrentMailAccount.LeaveMessages
+                TICKETTYPEID = CurrentMailAccount.TicketTypeID
+                MANDANTENID = CurrentMailAccount.MandantenID
+                M2T_REPLYTPL4TICKETEDITONLY = CurrentMailAccount.ReplyTpl4TicketEditOnly
+                OAUTH_CLIENTID = CurrentMailAccount.ClientID
+                OAUTH_TENANTID = CurrentMailAccount.TenantID
+                If CurrentMailAccount.replyname <> "" Then
+                    SMTP_FROM_NAME = CurrentMailAccount.replyname
+                    POP3_USR_NAME = CurrentMailAccount.replyname
                 End If
-                If Consumer.replyaddress <> "" Then
-                    SMTP_FROM = Consumer.replyaddress
-                    POP3_USR_EMAIL = Consumer.replyaddress
+                If CurrentMailAccount.replyaddress <> "" Then
+                    SMTP_FROM = CurrentMailAccount.replyaddress
+                    POP3_USR_EMAIL = CurrentMailAccount.replyaddress
                 End If
-                MAILDOMAIN = Consumer.MailDomain
-                POP3_SECURE_CONNECTION = Consumer.SecureConnection
-                REPLAY_TO_SENDER_ACTIVE = Consumer.ResponseToSender
-                M2T_REPLYMAILTEMPLATEID = Consumer.replymailtemplateid
-                CATFORSENDER = Consumer.CatForSender
-                CHECKAUTOREPLYS = Consumer.checkAutoReplys
-                USEIFRAME = Consumer.UseIFrame
-                M2T_TICKETEDITONLY = Consumer.TicketEditOnly
-                M2T_SUBJECTFILTER = Consumer.subjectfilter
-                MAILDOMAIN_KEEPINBOX = Consumer.MaildomainKeepInbox
+                MAILDOMAIN = CurrentMailAccount.MailDomain
+                POP3_SECURE_CONNECTION = CurrentMailAccount.SecureConnection
+                REPLAY_TO_SENDER_ACTIVE = CurrentMailAccount.ResponseToSender
+                M2T_REPLYMAILTEMPLATEID = CurrentMailAccount.replymailtemplateid
+                CATFORSENDER = CurrentMailAccount.CatForSender
+                CHECKAUTOREPLYS = CurrentMailAccount.checkAutoReplys
+                USEIFRAME = CurrentMailAccount.UseIFrame
+                M2T_TICKETEDITONLY = CurrentMailAccount.TicketEditOnly
+                M2T_SUBJECTFILTER = CurrentMailAccount.subjectfilter
+                MAILDOMAIN_KEEPINBOX = CurrentMailAccount.MaildomainKeepInbox
 
                 If Not ISRUNNING Then
                     If CONNECTIONTYPE = "IMAP" Then
@@ -525,7 +525,7 @@ Module MainModule
         ' gleichzeitig im HM Service anlegen...
         Dim newHmTicket As New newTicketClass
 
-        Dim responseToTicketID As Integer, blnResult As Boolean
+        Dim importedTicketID As Integer, blnResult As Boolean
 
 
         MessageID = email.MessageID
@@ -547,12 +547,12 @@ Module MainModule
         '---------------------------------------
         ' Wurde diese Mail schon importiert?
         '---------------------------------------
-        responseToTicketID = GetMsgIDFromDB(CleanFileName(MessageID))
+        importedTicketID = GetMsgIDFromDB(CleanFileName(MessageID))
 
         Dim ThirdPartySystemID As String = ""
 
-        If responseToTicketID > 0 Then
-            WriteLog(" INFO - Diese Email wurde schon importiert! TicketID=[" & responseToTicketID.ToString & "].", True)
+        If importedTicketID > 0 Then
+            WriteLog(" INFO - Diese Email wurde schon importiert! TicketID=[" & importedTicketID.ToString & "].", True)
             DiscardMail(Mail, email, MessageID, False)
             Return True
         End If
@@ -560,7 +560,7 @@ Module MainModule
         '---------------------------------------
         'Ist die DB da?
         '---------------------------------------
-        If responseToTicketID = -1 Then
+        If importedTicketID = -1 Then
             WriteLog(" WARN - Es gab Probleme bei der Verbindung zur DB. Um Emails trotzdem zu sichern, wird weiteres Bearbeiten übersprungen.")
 
             Return False
@@ -647,7 +647,7 @@ Module MainModule
         End If
 
         Dim regex As New Regex("#created by ([\w].*)\n")
-        Dim m As Match = regex.Match(CStr(email.GetBodyAsText()))
+        Dim m As Match = regex.Match(email.GetBodyAsText())
         If (m.Groups(1).Value <> "") Then
             newHmTicket.ticketRealContactEmail = Trim(m.Groups(1).Value)
             newHmTicket.ticketRealContactEmail = newHmTicket.ticketRealContactEmail.Replace(vbCr, "")
@@ -1002,10 +1002,10 @@ Module MainModule
                 TicketLongText = FormatPlainText(email.Text)
             End If
         ElseIf email.Html.Trim <> "" Then
-            TicketLongText = StripTags(CStr(email.GetBodyAsText())).Trim
+            TicketLongText = StripTags(email.GetBodyAsText()).Trim
 
             If TicketLongText = "" Then
-                TicketLongText = CStr(email.GetBodyAsText()).Trim
+                TicketLongText = email.GetBodyAsText().Trim
             End If
             If TicketLongText = "" Then
                 ' Wenn das Versenden mit einer Signatur gepaart mit Bildern alles verstopft, 
@@ -1355,47 +1355,47 @@ Module MainModule
 
     Sub generateTokensForMailaddresses()
         fillMaillAccountsArray(True)
-        For Each Consumer As MailAccount In MAILACCOUNTS
+        For Each CurrentMailAccount As MailAccount In MAILACCOUNTS
 
-            If Consumer Is Nothing Then
+            If CurrentMailAccount Is Nothing Then
                 Exit For
             End If
 
-            POP3_SRV = Consumer.MailServer
-            POP3_USR = Consumer.MailUser
-            POP3_PWD = Consumer.MailPassword
-            DEFAULT_CAT = Consumer.CategoryID
-            DEFAULT_GROUP = Consumer.GroupID
-            DEFAULT_SUPPORTER = Consumer.SupporterID
-            DEFAULT_CONTACT = Consumer.ContactID
-            POP3_LEAVE_MSG = Consumer.LeaveMessages
-            TICKETTYPEID = Consumer.TicketTypeID
-            MANDANTENID = Consumer.MandantenID
-            M2T_REPLYTPL4TICKETEDITONLY = Consumer.ReplyTpl4TicketEditOnly
-            OAUTH_CLIENTID = Consumer.ClientID
-            OAUTH_TENANTID = Consumer.TenantID
-            If Consumer.replyname <> "" Then
-                SMTP_FROM_NAME = Consumer.replyname
-                POP3_USR_NAME = Consumer.replyname
+            POP3_SRV = CurrentMailAccount.MailServer
+            POP3_USR = CurrentMailAccount.MailUser
+            POP3_PWD = CurrentMailAccount.MailPassword
+            DEFAULT_CAT = CurrentMailAccount.CategoryID
+            DEFAULT_GROUP = CurrentMailAccount.GroupID
+            DEFAULT_SUPPORTER = CurrentMailAccount.SupporterID
+            DEFAULT_CONTACT = CurrentMailAccount.ContactID
+            POP3_LEAVE_MSG = CurrentMailAccount.LeaveMessages
+            TICKETTYPEID = CurrentMailAccount.TicketTypeID
+            MANDANTENID = CurrentMailAccount.MandantenID
+            M2T_REPLYTPL4TICKETEDITONLY = CurrentMailAccount.ReplyTpl4TicketEditOnly
+            OAUTH_CLIENTID = CurrentMailAccount.ClientID
+            OAUTH_TENANTID = CurrentMailAccount.TenantID
+            If CurrentMailAccount.replyname <> "" Then
+                SMTP_FROM_NAME = CurrentMailAccount.replyname
+                POP3_USR_NAME = CurrentMailAccount.replyname
             End If
-            If Consumer.replyaddress <> "" Then
-                SMTP_FROM = Consumer.replyaddress
-                POP3_USR_EMAIL = Consumer.replyaddress
+            If CurrentMailAccount.replyaddress <> "" Then
+                SMTP_FROM = CurrentMailAccount.replyaddress
+                POP3_USR_EMAIL = CurrentMailAccount.replyaddress
             End If
-            MAILDOMAIN = Consumer.MailDomain
-            POP3_SECURE_CONNECTION = Consumer.SecureConnection
-            REPLAY_TO_SENDER_ACTIVE = Consumer.ResponseToSender
-            M2T_REPLYMAILTEMPLATEID = Consumer.replymailtemplateid
-            CATFORSENDER = Consumer.CatForSender
-            CHECKAUTOREPLYS = Consumer.checkAutoReplys
-            USEIFRAME = Consumer.UseIFrame
-            M2T_TICKETEDITONLY = Consumer.TicketEditOnly
-            M2T_SUBJECTFILTER = Consumer.subjectfilter
+            MAILDOMAIN = CurrentMailAccount.MailDomain
+            POP3_SECURE_CONNECTION = CurrentMailAccount.SecureConnection
+            REPLAY_TO_SENDER_ACTIVE = CurrentMailAccount.ResponseToSender
+            M2T_REPLYMAILTEMPLATEID = CurrentMailAccount.replymailtemplateid
+            CATFORSENDER = CurrentMailAccount.CatForSender
+            CHECKAUTOREPLYS = CurrentMailAccount.checkAutoReplys
+            USEIFRAME = CurrentMailAccount.UseIFrame
+            M2T_TICKETEDITONLY = CurrentMailAccount.TicketEditOnly
+            M2T_SUBJECTFILTER = CurrentMailAccount.subjectfilter
 
             If POP3_SECURE_CONNECTION = "MSOfficeOAuth" Then
 
-                OAUTH_CLIENTID = Consumer.ClientID
-                OAUTH_TENANTID = Consumer.TenantID
+                OAUTH_CLIENTID = CurrentMailAccount.ClientID
+                OAUTH_TENANTID = CurrentMailAccount.TenantID
 
                 WriteLog(" -> ClientID:" + vbTab + "[" + OAUTH_CLIENTID + "]")
                 WriteLog(" -> TenantID:" + vbTab + "[" + OAUTH_TENANTID + "]")

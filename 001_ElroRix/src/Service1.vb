@@ -103,8 +103,7 @@ Public Class Service1
                 MANDANTENID = CurrentMailAccount.MandantenID
                 M2T_REPLYTPL4TICKETEDITONLY = CurrentMailAccount.ReplyTpl4TicketEditOnly
                 MAILDOMAIN_KEEPINBOX = CurrentMailAccount.MaildomainKeepInbox
-                Dim LogString As String = " INFO - Postfach mit folgenden Parametern wird geprüft: "
-                helpFunctions.WriteLog(LogString)
+                helpFunctions.WriteLog(" INFO - Postfach mit folgenden Parametern wird geprüft: ")
                 helpFunctions.WriteLog(" -> POP3_SRV:" & vbTab & vbTab & vbTab & "[" & POP3_SRV & "]")
                 helpFunctions.WriteLog(" -> POP3_USR:" & vbTab & vbTab & vbTab & "[" & POP3_USR & "]")
                 ' OAuth accounts log client and tenant instead of the password length.

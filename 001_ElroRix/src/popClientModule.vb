@@ -271,7 +271,7 @@ Module popClientModule
                 Dim folders As List(Of FolderInfo) = imapClient.GetFolders()
 
                 ' find the folder in the list of folders
-                Dim targetFolder As FolderInfo = folders.Find(Function(column) column.Name = IMAPFOLDER)
+                Dim targetFolder As FolderInfo = folders.Find(Function(folder) folder.Name = IMAPFOLDER)
                 If targetFolder Is Nothing Then
                     imapClient.CreateFolder(IMAPFOLDER)
                     ' reload the list of folders
@@ -279,7 +279,7 @@ Module popClientModule
                 End If
                 ' The lookup is repeated after creation, so IMAPFOLDER_EXISTS follows the server's
                 ' folder list rather than CreateFolder merely not throwing.
-                targetFolder = folders.Find(Function(column) column.Name = IMAPFOLDER)
+                targetFolder = folders.Find(Function(folder) folder.Name = IMAPFOLDER)
                 If targetFolder Is Nothing Then
                     IMAPFOLDER_EXISTS = False
                     If DEBUG_MODE = True Then WriteLog(" INFO - <Connect2IMAPSrv> Verzeichnis [" & IMAPFOLDER & "] fuer verarbeitet Mails konnte nicht erstellt werden (existiert nicht) ", True)
