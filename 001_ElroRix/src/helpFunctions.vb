@@ -19,7 +19,7 @@ Module helpFunctions
             Dim strHM_ConfigDir As String = getPHPConfigName()
             Dim strHM_Config As String
             Dim tmpPHPConfig As StreamReader
-            Dim tmpCodeFin As String
+            Dim tmpLine As String
             If strHM_ConfigDir <> "" Then
                 If Not strHM_ConfigDir.EndsWith("\") Then
                     strHM_ConfigDir = strHM_ConfigDir + "\"
@@ -31,10 +31,10 @@ Module helpFunctions
                     tmpPHPConfig = New StreamReader(strHM_Config)
                     publicConfig = New Hashtable
                     Do
-                        tmpCodeFin = tmpPHPConfig.ReadLine()
-                        If Not tmpCodeFin Is Nothing Then
-                            If tmpCodeFin.StartsWith("define") Then
-                                Dim tmpConfigString As String = tmpCodeFin.Substring(tmpCodeFin.IndexOf("(") + 1, tmpCodeFin.LastIndexOf(")") - tmpCodeFin.IndexOf("(") - 1)
+                        tmpLine = tmpPHPConfig.ReadLine()
+                        If Not tmpLine Is Nothing Then
+                            If tmpLine.StartsWith("define") Then
+                                Dim tmpConfigString As String = tmpLine.Substring(tmpLine.IndexOf("(") + 1, tmpLine.LastIndexOf(")") - tmpLine.IndexOf("(") - 1)
                                 tmpConfigString = tmpConfigString.Replace("'", "").Replace(", ", ",")
                                 Dim tmpKomma As Integer = tmpConfigString.IndexOf(",")
                                 Dim tmpKeyName As String = tmpConfigString.Substring(0, Math.Max(tmpKomma, 0))
@@ -50,7 +50,7 @@ Module helpFunctions
                                 End If
                             End If
                         End If
-                    Loop Until tmpCodeFin Is Nothing
+                    Loop Until tmpLine Is Nothing
                     tmpPHPConfig.Close()
                     If DEBUG_MODE Then WriteLog(" INFO - <readConfig> HM-Konfiguration aus [" + strHM_Config + "] gelesen, HM-Service Konfiguration wird gesetzt...", True)
                     checkVersion()
@@ -350,10 +350,10 @@ Module helpFunctions
                 Else
                     'Richtige E-Mailadresse erstellen und dann zurückgeben
                     If Not POP3_USR = "" Then
-                        Dim settingsArray As String() = SMTP_FROM.Split("@"c)
-                        If settingsArray.Length > 1 Then
-                            If settingsArray(1) <> Nothing Then
-                                POP3_USR_REAL_EMAIL = POP3_USR & "@" & settingsArray(1)
+                        Dim fromArray As String() = SMTP_FROM.Split("@"c)
+                        If fromArray.Length > 1 Then
+                            If fromArray(1) <> Nothing Then
+                                POP3_USR_REAL_EMAIL = POP3_USR & "@" & fromArray(1)
                             Else
                                 POP3_USR_REAL_EMAIL = SMTP_FROM
                             End If
@@ -824,7 +824,7 @@ Module helpFunctions
         Dim tmpString As String
         Dim emptyCount As Integer = 0
         retString = ""
-        Dim _strArray As String() = _retTmp.Split(Convert.ToChar(13))
+        Dim _strArray As String() = _retTmp.Split(ControlChars.Cr)
         For Each tmpString In _strArray
 
             tmpString = Regex.Replace(tmpString, "^\x09", " ----- ")
@@ -1057,16 +1057,16 @@ Module helpFunctions
     End Function
 
     Private Function MD5FileHash(ByVal sFile As String) As String
-        Dim md5MD5CryptoServiceProvider As New MD5CryptoServiceProvider
+        Dim md5Provider As New MD5CryptoServiceProvider
 
         ' Zugriffswert einstellen, Wert in Bytes
         Const cnsBufferValue As Integer = 8192
 
         Dim fsInput As New FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.Read, cnsBufferValue)
         'Den Hashwert aus dem Stream berechnen
-        md5MD5CryptoServiceProvider.ComputeHash(fsInput)
+        md5Provider.ComputeHash(fsInput)
         fsInput.Close()
-        Return Replace(BitConverter.ToString(md5MD5CryptoServiceProvider.Hash), "-", "")
+        Return Replace(BitConverter.ToString(md5Provider.Hash), "-", "")
     End Function
 
     Public Function generateFileName() As String
@@ -1450,11 +1450,11 @@ Module helpFunctions
             Try
                 Select Case ss(2)
                     Case "Q"
-                        If DEBUG_MODE Then WriteLog("AutoEncoding [QuotedPrintable]: " + s.ToString, True)
+                        If DEBUG_MODE Then WriteLog("AutoEncoding [QuotedPrintable]: " + s, True)
                         AutoEncoding = EncodingQPString(ss(3), System.Text.Encoding.GetEncoding(ss(1)))
                         Exit Function
                     Case "B"
-                        If DEBUG_MODE Then WriteLog("AutoEncoding [Base64String]: " + s.ToString, True)
+                        If DEBUG_MODE Then WriteLog("AutoEncoding [Base64String]: " + s, True)
                         AutoEncoding = EncodingBase64String(ss(3), System.Text.Encoding.GetEncoding(ss(1)))
                         Exit Function
                 End Select
@@ -1589,8 +1589,7 @@ Module helpFunctions
         Try
             Dim bytes As Byte() = Convert.FromBase64String(base64String)
             Dim windows1252Encoding As Encoding = Encoding.GetEncoding("Windows-1252")
-            Dim ansiString As String = windows1252Encoding.GetString(bytes)
-            Return ansiString
+            Return windows1252Encoding.GetString(bytes)
         Catch ex As Exception
             Return $"Fehler: {ex.Message}"
         End Try

@@ -172,7 +172,7 @@ Module mailClientModule
             Next
         End If
 
-        Dim imapMail = builder.Create()
+        Dim email = builder.Create()
         Using smtp = New Limilabs.Client.SMTP.Smtp()
 
             smtp.SSLConfiguration.EnabledSslProtocols = SslProtocols.Tls12
@@ -184,7 +184,7 @@ Module mailClientModule
             ' Login with OAUTH2
             smtp.LoginOAUTH2(accountEmail, token)
 
-            smtp.SendMessage(imapMail)
+            smtp.SendMessage(email)
             smtp.Close()
             Return True
         End Using
@@ -220,7 +220,7 @@ Module mailClientModule
 
             ' Email des Absenders == POP3-Mailaccount
             If check4MailLoop(newTicket.ticketContactEmail) Then
-                WriteLog("INFO - <SendEmail2Contact>: To-Email-Adresse vom Kontakt <" & newTicket.ticketContactEmail.ToString() & "> und die Email-Adreese vom POP3-User sind identisch!")
+                WriteLog("INFO - <SendEmail2Contact>: To-Email-Adresse vom Kontakt <" & newTicket.ticketContactEmail & "> und die Email-Adreese vom POP3-User sind identisch!")
                 WriteLog("INFO - <SendEmail2Contact>: Um Mail-Loop zu vermeiden wird keine Email an Kontakt verschickt. Bitte ändern Sie die Email-Adresse vom Kontakt!")
             Else
 
@@ -230,16 +230,16 @@ Module mailClientModule
                     Dim email As String = newTicket.ticketContactEmail
                     Dim name As String = newTicket.ticketContactName
 
-                    Dim FailedSendEvent_Subject As String = ""
+                    Dim Body As String = ""
                     Dim MailReplyName As String = ""
                     If isNewTicket Then
-                        FailedSendEvent_Subject = getReplyContent("ServiceOpen", newTicket.MandantenID)(1)
+                        Body = getReplyContent("ServiceOpen", newTicket.MandantenID)(1)
                         MailReplyName = "ServiceOpen"
                     Else
                         If newTicket.ticketStatus = "3" Then
                             ' Ticket ist erneut öffnnet worden
                             Subject = getReplyContent("ContactReopen", newTicket.MandantenID)(0)
-                            FailedSendEvent_Subject = getReplyContent("ContactReopen", newTicket.MandantenID)(1)
+                            Body = getReplyContent("ContactReopen", newTicket.MandantenID)(1)
                             MailReplyName = "ContactReopen"
 
                             newTicket.loadTicketData()
@@ -263,12 +263,12 @@ Module mailClientModule
                                 Subject = Subject.Replace("[%TicketTypeName%]", newTicket.TicketTypeName)
                             End If
                         Else
-                            FailedSendEvent_Subject = getReplyContent("ServiceEdit", newTicket.MandantenID)(1)
+                            Body = getReplyContent("ServiceEdit", newTicket.MandantenID)(1)
                             MailReplyName = "ServiceEdit"
                         End If
                     End If
 
-                    If FailedSendEvent_Subject <> "" Then
+                    If Body <> "" Then
                         Try
                             newTicket.ticketLongText = newTicket.ticketLongText.Replace("[iframe=" & newTicket.ticketIFrameID & "]", "")
                             newTicket.ticketLongText = newTicket.ticketLongText.Replace("[/iframe]", "")
@@ -277,75 +277,75 @@ Module mailClientModule
 
                             Dim msymbon As String = "[% "
                             Dim msymboff As String = " %]"
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace(msymbon, "[%")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace(msymboff, "%]")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("')%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%$user->gettext('", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%$", "[%")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketID%]", newTicket.ticketID.ToString())
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Status%]", newTicket.ticketStatusText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Title%]", newTicket.ticketShortText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ticketShortText%]", newTicket.ticketShortText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Description%]", newTicket.ticketLongText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ticketLongText%]", newTicket.ticketLongText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%CreateDate%]", newTicket.ticketCreateDate)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%DesireDate%]", newTicket.ticketDesireDate)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactMail%]", newTicket.ticketContactEmail)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactName%]", newTicket.ticketContactName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%LastEvent%]", newTicket.LastEventDescription)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Priority%]", newTicket.ticketPrioText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketURL%]", HTTPURL & SSO_OR_INDEX & "?module=ticket&event=show&id=" & newTicket.ticketID.ToString())
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Category1%]", newTicket.Category1Name)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Category2%]", newTicket.Category2Name)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%CreateBy%]", newTicket.CreateUserName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UpdateDate%]", newTicket.UpdateDate)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UpdateBy%]", newTicket.UpdateUserName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketExpense%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%SupporterName%]", newTicket.SupporterName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%SupporterEMail%]", newTicket.SupporterEMail)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%SupporterGroup%]", newTicket.GroupName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ImportantContact%]", newTicket.ImportantContact)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactCompany%]", newTicket.ContactCompany)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactStreet%]", newTicket.ContactStreet)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactZip%]", newTicket.ContactZip)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactCity%]", newTicket.ContactCity)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactPhone%]", newTicket.ContactPhone)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactPrename%]", newTicket.ContactPrename)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactSurname%]", newTicket.ContactSurname)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactSalutation%]", newTicket.ContactSalutation)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketTypeName%]", newTicket.TicketTypeName)
+                            Body = Body.Replace(msymbon, "[%")
+                            Body = Body.Replace(msymboff, "%]")
+                            Body = Body.Replace("')%]", "")
+                            Body = Body.Replace("[%$user->gettext('", "")
+                            Body = Body.Replace("[%$", "[%")
+                            Body = Body.Replace("[%TicketID%]", newTicket.ticketID.ToString())
+                            Body = Body.Replace("[%Status%]", newTicket.ticketStatusText)
+                            Body = Body.Replace("[%Title%]", newTicket.ticketShortText)
+                            Body = Body.Replace("[%ticketShortText%]", newTicket.ticketShortText)
+                            Body = Body.Replace("[%Description%]", newTicket.ticketLongText)
+                            Body = Body.Replace("[%ticketLongText%]", newTicket.ticketLongText)
+                            Body = Body.Replace("[%CreateDate%]", newTicket.ticketCreateDate)
+                            Body = Body.Replace("[%DesireDate%]", newTicket.ticketDesireDate)
+                            Body = Body.Replace("[%ContactMail%]", newTicket.ticketContactEmail)
+                            Body = Body.Replace("[%ContactName%]", newTicket.ticketContactName)
+                            Body = Body.Replace("[%LastEvent%]", newTicket.LastEventDescription)
+                            Body = Body.Replace("[%Priority%]", newTicket.ticketPrioText)
+                            Body = Body.Replace("[%TicketURL%]", HTTPURL & SSO_OR_INDEX & "?module=ticket&event=show&id=" & newTicket.ticketID.ToString())
+                            Body = Body.Replace("[%Category1%]", newTicket.Category1Name)
+                            Body = Body.Replace("[%Category2%]", newTicket.Category2Name)
+                            Body = Body.Replace("[%CreateBy%]", newTicket.CreateUserName)
+                            Body = Body.Replace("[%UpdateDate%]", newTicket.UpdateDate)
+                            Body = Body.Replace("[%UpdateBy%]", newTicket.UpdateUserName)
+                            Body = Body.Replace("[%TicketExpense%]", "")
+                            Body = Body.Replace("[%SupporterName%]", newTicket.SupporterName)
+                            Body = Body.Replace("[%SupporterEMail%]", newTicket.SupporterEMail)
+                            Body = Body.Replace("[%SupporterGroup%]", newTicket.GroupName)
+                            Body = Body.Replace("[%ImportantContact%]", newTicket.ImportantContact)
+                            Body = Body.Replace("[%ContactCompany%]", newTicket.ContactCompany)
+                            Body = Body.Replace("[%ContactStreet%]", newTicket.ContactStreet)
+                            Body = Body.Replace("[%ContactZip%]", newTicket.ContactZip)
+                            Body = Body.Replace("[%ContactCity%]", newTicket.ContactCity)
+                            Body = Body.Replace("[%ContactPhone%]", newTicket.ContactPhone)
+                            Body = Body.Replace("[%ContactPrename%]", newTicket.ContactPrename)
+                            Body = Body.Replace("[%ContactSurname%]", newTicket.ContactSurname)
+                            Body = Body.Replace("[%ContactSalutation%]", newTicket.ContactSalutation)
+                            Body = Body.Replace("[%TicketTypeName%]", newTicket.TicketTypeName)
 
                             ' Userdaten leeren
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserName%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserMail%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserCompany%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserStreet%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserZip%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserCity%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserPhone%]", "")
+                            Body = Body.Replace("[%UserName%]", "")
+                            Body = Body.Replace("[%UserMail%]", "")
+                            Body = Body.Replace("[%UserCompany%]", "")
+                            Body = Body.Replace("[%UserStreet%]", "")
+                            Body = Body.Replace("[%UserZip%]", "")
+                            Body = Body.Replace("[%UserCity%]", "")
+                            Body = Body.Replace("[%UserPhone%]", "")
 
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[", "&#91;")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("]", "&#93;")
+                            Body = Body.Replace("[", "&#91;")
+                            Body = Body.Replace("]", "&#93;")
 
                         Catch ex As Exception
                             WriteLog("Fehler in <SendEmail2Contact>: Verarbeitung des Templates [" & MailReplyName & "] schlug fehl: " & ex.Message)
                             WriteLog("Es wird das Standardtemplate verwendet.")
                             If T2TMail Then
-                                FailedSendEvent_Subject = GenerateBodyForTemplate2Ticket(True, newTicket, isNewTicket)
+                                Body = GenerateBodyForTemplate2Ticket(True, newTicket, isNewTicket)
                             Else
-                                FailedSendEvent_Subject = GenerateBody(True, newTicket, isNewTicket)
+                                Body = GenerateBody(True, newTicket, isNewTicket)
                             End If
                         End Try
 
                     Else
                         If T2TMail Then
-                            FailedSendEvent_Subject = GenerateBodyForTemplate2Ticket(True, newTicket, isNewTicket)
+                            Body = GenerateBodyForTemplate2Ticket(True, newTicket, isNewTicket)
                         Else
-                            FailedSendEvent_Subject = GenerateBody(True, newTicket, isNewTicket)
+                            Body = GenerateBody(True, newTicket, isNewTicket)
                         End If
                     End If
 
-                    bResult = SendEmail(email, name, Subject, FailedSendEvent_Subject, TicketAttachmentsFilenames)
+                    bResult = SendEmail(email, name, Subject, Body, TicketAttachmentsFilenames)
 
                     StoreSendingMailForEvent(EventID, newTicket.ticketContactEmail, newTicket.ticketContactName, "Contact")
 
@@ -483,7 +483,7 @@ Module mailClientModule
 
             Dim Subject As String = ""
             Dim Body As String = ""
-            Dim DefaultFailedSendEvent_Subject As String = getReplaySubject()
+            Dim DefaultSubject As String = getReplaySubject()
 
             If (MailReply4TicketEditOnly) Then
                 ' Antwortmail, bei der der Sender keine Berechtigung hat
@@ -509,7 +509,7 @@ Module mailClientModule
 
 
             If Subject = "" Then
-                Subject = DefaultFailedSendEvent_Subject & " (#" & newTicket.ticketID.ToString() & ") - " & newTicket.ticketShortText
+                Subject = DefaultSubject & " (#" & newTicket.ticketID.ToString() & ") - " & newTicket.ticketShortText
             Else
                 Dim msymbon As String = "[% "
                 Dim msymboff As String = " %]"
@@ -548,11 +548,11 @@ Module mailClientModule
                 End If
 
 
-                Dim FailedSendEvent_Body_pattern As String = ""
+                Dim Body_pattern As String = ""
                 If (MailReply4TicketEditOnly) Then
-                    FailedSendEvent_Body_pattern = getReplyContent("MailReply4TicketEditOnly", newTicket.MandantenID)(1)
+                    Body_pattern = getReplyContent("MailReply4TicketEditOnly", newTicket.MandantenID)(1)
                 Else
-                    FailedSendEvent_Body_pattern = getReplyContent("MailReply", newTicket.MandantenID)(1)
+                    Body_pattern = getReplyContent("MailReply", newTicket.MandantenID)(1)
                 End If
 
                 Try
@@ -564,88 +564,88 @@ Module mailClientModule
                         newTicket.LastEventDescription = newTicket.LastEventDescription.Replace("[/iframe]", "")
                     End If
 
-                    If FailedSendEvent_Body_pattern <> "" Then
+                    If Body_pattern <> "" Then
                         Dim msymbon As String = "[% "
                         Dim msymboff As String = " %]"
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace(msymbon, "[%")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace(msymboff, "%]")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%TicketID%]", newTicket.ticketID.ToString())
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%Status%]", newTicket.ticketStatusText)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%Title%]", newTicket.ticketShortText)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%Description%]", newTicket.LastEventDescription)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%CreateDate%]", newTicket.ticketCreateDate)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%DesireDate%]", newTicket.ticketDesireDate)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactMail%]", newTicket.ticketContactEmail)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactName%]", newTicket.ticketContactName)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%LastEvent%]", newTicket.LastEventDescription)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%Priority%]", newTicket.ticketPrioText)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%TicketURL%]", HTTPURL & SSO_OR_INDEX & "?module=ticket&event=show&id=" & newTicket.ticketID.ToString())
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%Category1%]", newTicket.Category1Name)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%Category2%]", newTicket.Category2Name)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%CreateBy%]", newTicket.CreateUserName)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%UpdateDate%]", newTicket.UpdateDate)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%UpdateBy%]", newTicket.UpdateUserName)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%TicketExpense%]", "")
+                        Body_pattern = Body_pattern.Replace(msymbon, "[%")
+                        Body_pattern = Body_pattern.Replace(msymboff, "%]")
+                        Body_pattern = Body_pattern.Replace("[%TicketID%]", newTicket.ticketID.ToString())
+                        Body_pattern = Body_pattern.Replace("[%Status%]", newTicket.ticketStatusText)
+                        Body_pattern = Body_pattern.Replace("[%Title%]", newTicket.ticketShortText)
+                        Body_pattern = Body_pattern.Replace("[%Description%]", newTicket.LastEventDescription)
+                        Body_pattern = Body_pattern.Replace("[%CreateDate%]", newTicket.ticketCreateDate)
+                        Body_pattern = Body_pattern.Replace("[%DesireDate%]", newTicket.ticketDesireDate)
+                        Body_pattern = Body_pattern.Replace("[%ContactMail%]", newTicket.ticketContactEmail)
+                        Body_pattern = Body_pattern.Replace("[%ContactName%]", newTicket.ticketContactName)
+                        Body_pattern = Body_pattern.Replace("[%LastEvent%]", newTicket.LastEventDescription)
+                        Body_pattern = Body_pattern.Replace("[%Priority%]", newTicket.ticketPrioText)
+                        Body_pattern = Body_pattern.Replace("[%TicketURL%]", HTTPURL & SSO_OR_INDEX & "?module=ticket&event=show&id=" & newTicket.ticketID.ToString())
+                        Body_pattern = Body_pattern.Replace("[%Category1%]", newTicket.Category1Name)
+                        Body_pattern = Body_pattern.Replace("[%Category2%]", newTicket.Category2Name)
+                        Body_pattern = Body_pattern.Replace("[%CreateBy%]", newTicket.CreateUserName)
+                        Body_pattern = Body_pattern.Replace("[%UpdateDate%]", newTicket.UpdateDate)
+                        Body_pattern = Body_pattern.Replace("[%UpdateBy%]", newTicket.UpdateUserName)
+                        Body_pattern = Body_pattern.Replace("[%TicketExpense%]", "")
                         ' Supporter-Daten
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%SupporterName%]", newTicket.SupporterName)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%SupporterEMail%]", newTicket.SupporterEMail)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%SupporterGroup%]", newTicket.GroupName)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ImportantContact%]", newTicket.ImportantContact)
+                        Body_pattern = Body_pattern.Replace("[%SupporterName%]", newTicket.SupporterName)
+                        Body_pattern = Body_pattern.Replace("[%SupporterEMail%]", newTicket.SupporterEMail)
+                        Body_pattern = Body_pattern.Replace("[%SupporterGroup%]", newTicket.GroupName)
+                        Body_pattern = Body_pattern.Replace("[%ImportantContact%]", newTicket.ImportantContact)
                         ' Kontakt-Daten
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactCompany%]", newTicket.ContactCompany)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactStreet%]", newTicket.ContactStreet)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactZip%]", newTicket.ContactZip)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactCity%]", newTicket.ContactCity)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactPhone%]", newTicket.ContactPhone)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactPrename%]", newTicket.ContactPrename)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactSurname%]", newTicket.ContactSurname)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%ContactSalutation%]", newTicket.ContactSalutation)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%TicketTypeName%]", newTicket.TicketTypeName)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%UserName%]", "")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%UserMail%]", "")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%UserCompany%]", "")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%UserStreet%]", "")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%UserZip%]", "")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%UserCity%]", "")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%UserPhone%]", "")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%TicketReference%]", "")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%Ticketevents%]", "")
+                        Body_pattern = Body_pattern.Replace("[%ContactCompany%]", newTicket.ContactCompany)
+                        Body_pattern = Body_pattern.Replace("[%ContactStreet%]", newTicket.ContactStreet)
+                        Body_pattern = Body_pattern.Replace("[%ContactZip%]", newTicket.ContactZip)
+                        Body_pattern = Body_pattern.Replace("[%ContactCity%]", newTicket.ContactCity)
+                        Body_pattern = Body_pattern.Replace("[%ContactPhone%]", newTicket.ContactPhone)
+                        Body_pattern = Body_pattern.Replace("[%ContactPrename%]", newTicket.ContactPrename)
+                        Body_pattern = Body_pattern.Replace("[%ContactSurname%]", newTicket.ContactSurname)
+                        Body_pattern = Body_pattern.Replace("[%ContactSalutation%]", newTicket.ContactSalutation)
+                        Body_pattern = Body_pattern.Replace("[%TicketTypeName%]", newTicket.TicketTypeName)
+                        Body_pattern = Body_pattern.Replace("[%UserName%]", "")
+                        Body_pattern = Body_pattern.Replace("[%UserMail%]", "")
+                        Body_pattern = Body_pattern.Replace("[%UserCompany%]", "")
+                        Body_pattern = Body_pattern.Replace("[%UserStreet%]", "")
+                        Body_pattern = Body_pattern.Replace("[%UserZip%]", "")
+                        Body_pattern = Body_pattern.Replace("[%UserCity%]", "")
+                        Body_pattern = Body_pattern.Replace("[%UserPhone%]", "")
+                        Body_pattern = Body_pattern.Replace("[%TicketReference%]", "")
+                        Body_pattern = Body_pattern.Replace("[%Ticketevents%]", "")
 
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%", "[")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("%]", "]")
+                        Body_pattern = Body_pattern.Replace("[%", "[")
+                        Body_pattern = Body_pattern.Replace("%]", "]")
 
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[TicketID]", newTicket.ticketID.ToString())
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[ticketID]", newTicket.ticketID.ToString())
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[Status]", newTicket.ticketStatusText)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[ticketShortText]", newTicket.ticketShortText)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[Title]", newTicket.ticketShortText)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[Description]", newTicket.ticketLongText)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[ticketLongText]", newTicket.ticketLongText)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[CreateDate]", newTicket.ticketCreateDate)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[DesireDate]", newTicket.ticketDesireDate)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[ticketDesireDate]", newTicket.ticketDesireDate)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[ContactMail]", newTicket.ticketContactEmail)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[ticketContactEmail]", newTicket.ticketContactEmail)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[ContactName]", newTicket.ticketContactName)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[ticketContactName]", newTicket.ticketContactName)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[LastEvent]", newTicket.LastEventDescription)
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[TicketURL]", HTTPURL & SSO_OR_INDEX & "?module=ticket&event=show&id=" & newTicket.ticketID.ToString())
+                        Body_pattern = Body_pattern.Replace("[TicketID]", newTicket.ticketID.ToString())
+                        Body_pattern = Body_pattern.Replace("[ticketID]", newTicket.ticketID.ToString())
+                        Body_pattern = Body_pattern.Replace("[Status]", newTicket.ticketStatusText)
+                        Body_pattern = Body_pattern.Replace("[ticketShortText]", newTicket.ticketShortText)
+                        Body_pattern = Body_pattern.Replace("[Title]", newTicket.ticketShortText)
+                        Body_pattern = Body_pattern.Replace("[Description]", newTicket.ticketLongText)
+                        Body_pattern = Body_pattern.Replace("[ticketLongText]", newTicket.ticketLongText)
+                        Body_pattern = Body_pattern.Replace("[CreateDate]", newTicket.ticketCreateDate)
+                        Body_pattern = Body_pattern.Replace("[DesireDate]", newTicket.ticketDesireDate)
+                        Body_pattern = Body_pattern.Replace("[ticketDesireDate]", newTicket.ticketDesireDate)
+                        Body_pattern = Body_pattern.Replace("[ContactMail]", newTicket.ticketContactEmail)
+                        Body_pattern = Body_pattern.Replace("[ticketContactEmail]", newTicket.ticketContactEmail)
+                        Body_pattern = Body_pattern.Replace("[ContactName]", newTicket.ticketContactName)
+                        Body_pattern = Body_pattern.Replace("[ticketContactName]", newTicket.ticketContactName)
+                        Body_pattern = Body_pattern.Replace("[LastEvent]", newTicket.LastEventDescription)
+                        Body_pattern = Body_pattern.Replace("[TicketURL]", HTTPURL & SSO_OR_INDEX & "?module=ticket&event=show&id=" & newTicket.ticketID.ToString())
 
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[", "&#91;")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("]", "&#93;")
+                        Body_pattern = Body_pattern.Replace("[", "&#91;")
+                        Body_pattern = Body_pattern.Replace("]", "&#93;")
 
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[% ", "[%")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace(" %]", "%]")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("[%", "[")
-                        FailedSendEvent_Body_pattern = FailedSendEvent_Body_pattern.Replace("%]", "]")
+                        Body_pattern = Body_pattern.Replace("[% ", "[%")
+                        Body_pattern = Body_pattern.Replace(" %]", "%]")
+                        Body_pattern = Body_pattern.Replace("[%", "[")
+                        Body_pattern = Body_pattern.Replace("%]", "]")
                     End If
 
                     Dim content As String = ""
 
                     ' Mailformat mit TDS
-                    If FailedSendEvent_Body_pattern <> "" Then
+                    If Body_pattern <> "" Then
 
-                        content = Template.Create(FailedSendEvent_Body_pattern) _
+                        content = Template.Create(Body_pattern) _
                             .DataFrom(newTicket) _
                             .AddKey("TicketID", newTicket.ticketID.ToString()) _
                             .AddKey("ticketID", newTicket.ticketID.ToString()) _
@@ -697,7 +697,7 @@ Module mailClientModule
 
                     If SMTPAUTH Then
 
-                        If FailedSendEvent_Body_pattern <> "" Then
+                        If Body_pattern <> "" Then
                             WriteLog(" <SendEmail2Recipients >: Fall 1 mit SMTPAuth und Mailcontent", True)
                         Else
                             WriteLog(" <SendEmail2Recipients >: Fall 2 mit SMTPAuth, ohne Mailcontent", True)
@@ -705,7 +705,7 @@ Module mailClientModule
 
                     Else
 
-                        If FailedSendEvent_Body_pattern <> "" Then
+                        If Body_pattern <> "" Then
                             WriteLog(" <SendEmail2Recipients >: Fall 3 Ohne SMTPAuth, mit Mailcontent", True)
                         Else
                             WriteLog(" <SendEmail2Recipients >: Fall 4 ohne SMTPAuth, ohne Mailcontent", True)
@@ -721,7 +721,7 @@ Module mailClientModule
                 newTicket.ticketLongText = bodyString
 
             Else
-                WriteLog(" <SendEmail2Recipient>:M2T-Vorlage nicht gefunden im Pfad: [" & PHPFileName.ToString & "]. Verwende Standardtemplate.", True)
+                WriteLog(" <SendEmail2Recipient>:M2T-Vorlage nicht gefunden im Pfad: [" & PHPFileName & "]. Verwende Standardtemplate.", True)
                 Body = GenerateBodyForResponse(False, newTicket, True)
 
                 bResult = SendEmail(mailAddrToMail, mailAddrToName, Subject, Body)
@@ -771,20 +771,20 @@ Module mailClientModule
                 If MailboxMail <> "" And MailboxName <> "" Then
                     ' Email vom Supporter != POP3-Mailaccount
                     If check4MailLoop(MailboxMail) Then
-                        WriteLog("INFO - <SendEmail2Supporter>: To-Email-Adresse vom Supporter '" & MailboxName.ToString() & "'<" & MailboxMail.ToString() & "> und die Email-Adreese vom POP3-User sind identisch!")
+                        WriteLog("INFO - <SendEmail2Supporter>: To-Email-Adresse vom Supporter '" & MailboxName & "'<" & MailboxMail & "> und die Email-Adreese vom POP3-User sind identisch!")
                         WriteLog("INFO - <SendEmail2Supporter>: Um Mail-Loop zu vermeiden wird keine Email an Supporter verschickt. Bitte ändern Sie die Email-Adresse vom Supporter!")
                     Else
                         Dim Subject As String = GenerateSubject(False, newTicket.ticketID, newTicket.ticketShortText, isNewTicket, supporterArray(i, 2), newTicket)
-                        Dim FailedSendEvent_Subject As String = ""
+                        Dim Body As String = ""
                         If isNewTicket Then
-                            FailedSendEvent_Subject = getReplyContent("ServiceOpen", newTicket.MandantenID)(1)
+                            Body = getReplyContent("ServiceOpen", newTicket.MandantenID)(1)
 
                         Else
 
                             If newTicket.ticketStatus = "3" Then
                                 ' Ticket ist erneut offen
                                 Subject = getReplyContent("SupportReopen", newTicket.MandantenID)(0)
-                                FailedSendEvent_Subject = getReplyContent("SupportReopen", newTicket.MandantenID)(1)
+                                Body = getReplyContent("SupportReopen", newTicket.MandantenID)(1)
 
                                 newTicket.loadTicketData()
 
@@ -808,13 +808,13 @@ Module mailClientModule
                                 End If
 
                             Else
-                                FailedSendEvent_Subject = getReplyContent("ServiceEdit", newTicket.MandantenID)(1)
+                                Body = getReplyContent("ServiceEdit", newTicket.MandantenID)(1)
                             End If
 
                         End If
 
                         ' Mailbody bilden
-                        If FailedSendEvent_Subject <> "" Then
+                        If Body <> "" Then
                             newTicket.ticketLongText = newTicket.ticketLongText.Replace("[iframe=" & newTicket.ticketIFrameID & "]", "")
                             newTicket.ticketLongText = newTicket.ticketLongText.Replace("[/iframe]", "")
                             newTicket.LastEventDescription = newTicket.LastEventDescription.Replace("[iframe=" & newTicket.ticketIFrameID & "]", "")
@@ -822,70 +822,70 @@ Module mailClientModule
 
                             Dim msymbon As String = "[% "
                             Dim msymboff As String = " %]"
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace(msymbon, "[%")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace(msymboff, "%]")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("')%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%$user->gettext('", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%$", "[%")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketID%]", newTicket.ticketID.ToString())
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Status%]", newTicket.ticketStatusText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Title%]", newTicket.ticketShortText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Description%]", newTicket.ticketLongText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%CreateDate%]", newTicket.ticketCreateDate)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%DesireDate%]", newTicket.ticketDesireDate)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactMail%]", newTicket.ticketContactEmail)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactName%]", newTicket.ticketContactName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%LastEvent%]", newTicket.LastEventDescription)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Priority%]", newTicket.ticketPrioText)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketURL%]", HTTPURL & SSO_OR_INDEX & "?module=ticket&event=show&id=" & newTicket.ticketID.ToString())
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Category1%]", newTicket.Category1Name)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Category2%]", newTicket.Category2Name)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%CreateBy%]", newTicket.CreateUserName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UpdateDate%]", newTicket.UpdateDate)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UpdateBy%]", newTicket.UpdateUserName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketExpense%]", "")
+                            Body = Body.Replace(msymbon, "[%")
+                            Body = Body.Replace(msymboff, "%]")
+                            Body = Body.Replace("')%]", "")
+                            Body = Body.Replace("[%$user->gettext('", "")
+                            Body = Body.Replace("[%$", "[%")
+                            Body = Body.Replace("[%TicketID%]", newTicket.ticketID.ToString())
+                            Body = Body.Replace("[%Status%]", newTicket.ticketStatusText)
+                            Body = Body.Replace("[%Title%]", newTicket.ticketShortText)
+                            Body = Body.Replace("[%Description%]", newTicket.ticketLongText)
+                            Body = Body.Replace("[%CreateDate%]", newTicket.ticketCreateDate)
+                            Body = Body.Replace("[%DesireDate%]", newTicket.ticketDesireDate)
+                            Body = Body.Replace("[%ContactMail%]", newTicket.ticketContactEmail)
+                            Body = Body.Replace("[%ContactName%]", newTicket.ticketContactName)
+                            Body = Body.Replace("[%LastEvent%]", newTicket.LastEventDescription)
+                            Body = Body.Replace("[%Priority%]", newTicket.ticketPrioText)
+                            Body = Body.Replace("[%TicketURL%]", HTTPURL & SSO_OR_INDEX & "?module=ticket&event=show&id=" & newTicket.ticketID.ToString())
+                            Body = Body.Replace("[%Category1%]", newTicket.Category1Name)
+                            Body = Body.Replace("[%Category2%]", newTicket.Category2Name)
+                            Body = Body.Replace("[%CreateBy%]", newTicket.CreateUserName)
+                            Body = Body.Replace("[%UpdateDate%]", newTicket.UpdateDate)
+                            Body = Body.Replace("[%UpdateBy%]", newTicket.UpdateUserName)
+                            Body = Body.Replace("[%TicketExpense%]", "")
                             ' Supporter-Daten
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%SupporterName%]", newTicket.SupporterName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%SupporterEMail%]", newTicket.SupporterEMail)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%SupporterGroup%]", newTicket.GroupName)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ImportantContact%]", newTicket.ImportantContact)
+                            Body = Body.Replace("[%SupporterName%]", newTicket.SupporterName)
+                            Body = Body.Replace("[%SupporterEMail%]", newTicket.SupporterEMail)
+                            Body = Body.Replace("[%SupporterGroup%]", newTicket.GroupName)
+                            Body = Body.Replace("[%ImportantContact%]", newTicket.ImportantContact)
                             ' Kontakt-Daten
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactCompany%]", newTicket.ContactCompany)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactStreet%]", newTicket.ContactStreet)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactZip%]", newTicket.ContactZip)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactCity%]", newTicket.ContactCity)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactPhone%]", newTicket.ContactPhone)
+                            Body = Body.Replace("[%ContactCompany%]", newTicket.ContactCompany)
+                            Body = Body.Replace("[%ContactStreet%]", newTicket.ContactStreet)
+                            Body = Body.Replace("[%ContactZip%]", newTicket.ContactZip)
+                            Body = Body.Replace("[%ContactCity%]", newTicket.ContactCity)
+                            Body = Body.Replace("[%ContactPhone%]", newTicket.ContactPhone)
                             ' Userdaten leeren
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserName%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserMail%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserCompany%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserStreet%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserZip%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserCity%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%UserPhone%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketReference%]", "")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%Ticketevents%]", "")
+                            Body = Body.Replace("[%UserName%]", "")
+                            Body = Body.Replace("[%UserMail%]", "")
+                            Body = Body.Replace("[%UserCompany%]", "")
+                            Body = Body.Replace("[%UserStreet%]", "")
+                            Body = Body.Replace("[%UserZip%]", "")
+                            Body = Body.Replace("[%UserCity%]", "")
+                            Body = Body.Replace("[%UserPhone%]", "")
+                            Body = Body.Replace("[%TicketReference%]", "")
+                            Body = Body.Replace("[%Ticketevents%]", "")
 
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactPrename%]", newTicket.ContactPrename)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactSurname%]", newTicket.ContactSurname)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%ContactSalutation%]", newTicket.ContactSalutation)
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[%TicketTypeName%]", newTicket.TicketTypeName)
+                            Body = Body.Replace("[%ContactPrename%]", newTicket.ContactPrename)
+                            Body = Body.Replace("[%ContactSurname%]", newTicket.ContactSurname)
+                            Body = Body.Replace("[%ContactSalutation%]", newTicket.ContactSalutation)
+                            Body = Body.Replace("[%TicketTypeName%]", newTicket.TicketTypeName)
 
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("[", "&#91;")
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace("]", "&#93;")
+                            Body = Body.Replace("[", "&#91;")
+                            Body = Body.Replace("]", "&#93;")
 
-                            FailedSendEvent_Subject = FailedSendEvent_Subject.Replace(vbNewLine, "<br/>")
+                            Body = Body.Replace(vbNewLine, "<br/>")
                         ElseIf (T2TMail) Then
-                            FailedSendEvent_Subject = GenerateBodyForTemplate2Ticket(False, newTicket, isNewTicket)
+                            Body = GenerateBodyForTemplate2Ticket(False, newTicket, isNewTicket)
                         Else
-                            FailedSendEvent_Subject = GenerateBody(False, newTicket, isNewTicket)
+                            Body = GenerateBody(False, newTicket, isNewTicket)
                         End If
 
                         ' Mail versenden
-                        bResult = SendEmail(MailboxMail, MailboxName, Subject, FailedSendEvent_Subject, TicketAttachmentsFilenames)
+                        bResult = SendEmail(MailboxMail, MailboxName, Subject, Body, TicketAttachmentsFilenames)
                         If Not bResult Then bFailed = True
                         If DEBUG_MODE And bResult Then
-                            WriteLog("INFO - <SendEmail2Supporter>: Benachrichtigung an '" & MailboxName.ToString() & "'<" & MailboxMail.ToString() & "> wurde versendet")
+                            WriteLog("INFO - <SendEmail2Supporter>: Benachrichtigung an '" & MailboxName & "'<" & MailboxMail & "> wurde versendet")
                         End If
 
                         StoreSendingMailForEvent(EventID, MailboxMail, MailboxName, "Supporter")
@@ -914,9 +914,7 @@ Module mailClientModule
             shArray = Ticket.getSupportRecipientsForUpdatedTicket()
         End If
 
-        Dim bRet As Boolean = SendEmail2SupporterNewVersion(Ticket, shArray, createTicket, False)
-
-        Return bRet
+        Return SendEmail2SupporterNewVersion(Ticket, shArray, createTicket, False)
 
     End Function
 
@@ -962,7 +960,7 @@ Module mailClientModule
 
         ' Email des Supporters != POP3-Mailaccount
         If check4MailLoop(FAILED_SMTP_TO) Then
-            WriteLog("INFO - <SendEmail2Admin>: To-Email-Adresse vom Service-Admin '" & SMTP_FROM_NAME.ToString() & "'<" & FAILED_SMTP_TO.ToString() & "> und die Email-Adreese vom POP3-User sind identisch!")
+            WriteLog("INFO - <SendEmail2Admin>: To-Email-Adresse vom Service-Admin '" & SMTP_FROM_NAME.ToString() & "'<" & FAILED_SMTP_TO & "> und die Email-Adreese vom POP3-User sind identisch!")
             WriteLog("INFO - <SendEmail2Admin>: Um Mail-Loop zu vermeiden wird keine Email an diesen Supporter verschickt. Bitte ändern Sie die Email-Adresse vom Service-Admin in der Service-Ini-Datei!")
             Exit Function
         End If
@@ -1016,7 +1014,7 @@ Module mailClientModule
 
         ' Email des Supporters != POP3-Mailaccount
         If check4MailLoop(FAILED_SMTP_TO) Then
-            WriteLog("INFO - <SendEmail2AdminError>: To-Email-Adresse vom Service-Admin '" & SMTP_FROM_NAME.ToString() & "'<" & FAILED_SMTP_TO.ToString() & "> und die Email-Adreese vom POP3-User sind identisch!")
+            WriteLog("INFO - <SendEmail2AdminError>: To-Email-Adresse vom Service-Admin '" & SMTP_FROM_NAME.ToString() & "'<" & FAILED_SMTP_TO & "> und die Email-Adreese vom POP3-User sind identisch!")
             WriteLog("INFO - <SendEmail2AdminError>: Um Mail-Loop zu vermeiden wird keine Email an diesen Supporter verschickt. Bitte ändern Sie die Email-Adresse vom Service-Admin in der Service-Ini-Datei!")
             Exit Function
         End If
