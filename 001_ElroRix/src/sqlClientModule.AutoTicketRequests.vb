@@ -25,7 +25,7 @@ Partial Module sqlClientModule
 				' Both settings are process-wide on ServicePointManager and apply to every later
 				' HTTPS request of the service, not just this one. Setting SecurityProtocol to
 				' Tls12 alone leaves only TLS 1.2 enabled.
-				ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+				ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificates
 				ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 				If DEBUG_MODE Then WriteLog("DEBUG - <autoTicketCloseActionRESTRequest>: Request URL: " & HTTPURL & "index.php?module=ticketlist&event=closeTicketService&ruid=" & serviceAccountRUID)
 
@@ -83,7 +83,7 @@ Partial Module sqlClientModule
 			' Same flow as autoTicketCloseActionRESTRequest, only the event is checkCalls.
 			Dim serviceAccountRUID As String = getServiceUserRUID()
 			If serviceAccountRUID <> "" Then
-				ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+				ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificates
 				ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 				If DEBUG_MODE Then WriteLog("DEBUG - <autoTicketCheckGATickets>: Request URL: " & HTTPURL & "index.php?module=ticket&event=checkCalls&ruid=" & serviceAccountRUID)
 
@@ -133,7 +133,7 @@ Partial Module sqlClientModule
 			' checkTicketReminder.
 			Dim serviceAccountRUID As String = getServiceUserRUID()
 			If serviceAccountRUID <> "" Then
-				ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+				ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificates
 				ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 				If DEBUG_MODE Then WriteLog("DEBUG - <autoTicketReminderCheck>: Request URL: " & HTTPURL & "index.php?module=ticket&event=checkTicketReminder&ruid=" & serviceAccountRUID)
 
@@ -183,7 +183,7 @@ Partial Module sqlClientModule
 			' auto_import.
 			Dim serviceAccountRUID As String = getServiceUserRUID()
 			If serviceAccountRUID <> "" Then
-				ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+				ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificates
 				ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 				If DEBUG_MODE Then WriteLog("DEBUG - <autoAzureImport>: Request URL: " & HTTPURL & "index.php?module=azure&event=auto_import&ruid=" & serviceAccountRUID)
 
@@ -227,7 +227,7 @@ Partial Module sqlClientModule
 	''' <summary>
 	''' Akzeptiert Zertifikate, welche die Standardprüfung des Systems (Kette, Gültigkeit, Hostname) bestehen.
 	''' </summary>
-	Public Function AcceptAllCertifications(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
+	Public Function AcceptValidCertificates(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
 		' Returns True only when the system check reports no errors, so an untrusted chain, an
 		' expired certificate or a host-name mismatch makes the request fail with an exception.
 		Return sslPolicyErrors = SslPolicyErrors.None
