@@ -31,7 +31,7 @@ Public Class ServiceTests
         Sql("INSERT INTO hm_TicketListCache (Timestamp) VALUES (@p0), (@p1)", unixNow - 90000, unixNow - 3600)
         Dim service = StartService()
         RunRound(service)
-        Assert.Equal(CLng(unixNow - 3600), CLng(Sql("SELECT Timestamp FROM hm_TicketListCache")))
+        Assert.Equal(unixNow - 3600, CLng(Sql("SELECT Timestamp FROM hm_TicketListCache")))
         Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM hm_TicketListCache")))
     End Sub
 

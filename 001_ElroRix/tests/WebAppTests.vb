@@ -8,7 +8,7 @@ Public Class WebAppTests
     <Fact>
     Public Sub RoundSendsEveryTriggerWithTheSystemAccountsRuidAndNoneWithoutIt()
         ' A path of this test's own under the stand-in's prefix tells its requests from other test runs'.
-        Dim tag As String = "/j2-" & Guid.NewGuid().ToString("N") & "/"
+        Dim tag As String = "/webapptests-" & Guid.NewGuid().ToString("N") & "/"
         Dim ruid As String = Guid.NewGuid().ToString("N")
         Configure("HTTPURL", "http://127.0.0.1:8080" & tag, "AUTOAZUREIMPORT", "1")
         Dim record As String = "/var/tmp/elrorix/webapp.log"

@@ -19,7 +19,7 @@ Module WebApp
             End Using
             File.AppendAllText(args(1), context.Request.HttpMethod & " " & context.Request.Url.PathAndQuery & vbTab & body & vbLf)
             Dim answer As Byte() = Text.Encoding.UTF8.GetBytes("OK")
-            context.Response.StatusCode = 200
+            context.Response.StatusCode = HttpStatusCode.OK
             context.Response.OutputStream.Write(answer, 0, answer.Length)
             context.Response.Close()
         Loop
