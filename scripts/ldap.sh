@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts the LDAP stand-in for the directory sync: its own slapd on 127.0.0.1:3890 with config and
 # database under /var/tmp/elrorix/ldap, suffix dc=elrorix,dc=test, the core/cosine/inetorgperson schemas plus
-# 001_ElroRix/ldap/ad.schema, loaded with 001_ElroRix/ldap/people.ldif. Every run stops the slapd of a previous
+# ElroRix/ldap/ad.schema, loaded with ElroRix/ldap/people.ldif. Every run stops the slapd of a previous
 # run, wipes its database and loads the LDIF anew, so tests start from a known state. Waits until slapd answers.
 #
 # hm_AuthLDAP values for this directory (Mono's DirectoryEntry takes the port from the LDAP path only, i.e. from
@@ -59,7 +59,7 @@ cat >"$dir/slapd.conf" <<EOF
 include $dir/schema/core.schema
 include $dir/schema/cosine.schema
 include /etc/ldap/schema/inetorgperson.schema
-include $here/001_ElroRix/ldap/ad.schema
+include $here/ElroRix/ldap/ad.schema
 pidfile $dir/slapd.pid
 argsfile $dir/slapd.args
 modulepath /usr/lib/ldap
@@ -80,7 +80,7 @@ access to attrs=userPassword by self write by anonymous auth by * none
 access to * by users read by anonymous auth by * none
 EOF
 slaptest -Q -u -f "$dir/slapd.conf"
-slapadd -q -f "$dir/slapd.conf" -l "$here/001_ElroRix/ldap/people.ldif"
+slapadd -q -f "$dir/slapd.conf" -l "$here/ElroRix/ldap/people.ldif"
 
 # Start in the background, in a session of its own (slapd -d stays in the foreground and logs to $dir/slapd.log)
 setsid slapd -f "$dir/slapd.conf" -h "$url/" -d 256 </dev/null >"$dir/slapd.log" 2>&1 &

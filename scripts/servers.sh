@@ -4,7 +4,7 @@
 # stand-in, the mail servers and slapd.
 set -e
 here=$(cd "$(dirname "$0")/.." && pwd)
-conf="$here/001_ElroRix/config/configuration.php"
+conf="$here/ElroRix/config/configuration.php"
 setting() { sed -n "s/^define('$1', *'\(.*\)');/\1/p" "$conf"; }
 run=/var/tmp/elrorix
 mkdir -p "$run"
@@ -28,7 +28,7 @@ CREATE USER IF NOT EXISTS '$user'@'localhost' IDENTIFIED BY '$pass';
 GRANT ALL ON $name.* TO '$user'@'127.0.0.1';
 GRANT ALL ON $name.* TO '$user'@'localhost';
 SQL
-mariadb --socket="$run/mariadb.sock" "$name" < "$here/001_ElroRix/db/schema.sql"
+mariadb --socket="$run/mariadb.sock" "$name" < "$here/ElroRix/db/schema.sql"
 
 # The web application's stand-in at HTTPURL (stubs/WebApp), recording into $run/webapp.log
 if ! pgrep -f WebApp.exe >/dev/null; then

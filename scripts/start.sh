@@ -5,8 +5,8 @@ set -e
 here=$(cd "$(dirname "$0")/.." && pwd)
 bash "$here/scripts/install.sh"
 bash "$here/scripts/servers.sh"
-dotnet build "$here/001_ElroRix/src/ElroRix.vbproj" -c Release
-bin="$here/001_ElroRix/src/bin/Release/net48"
+dotnet build "$here/ElroRix/src/ElroRix.vbproj" -c Release
+bin="$here/ElroRix/src/bin/Release/net48"
 mkdir -p "$bin/config/upload"
 # mono-service makes the folder of -d the service's BaseDirectory without the trailing slash that
 # Windows gives it; the code appends "elrorix.ini" and "Attachments" to it, so those names are linked

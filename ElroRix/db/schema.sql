@@ -2,7 +2,7 @@
 --
 -- The service talks T-SQL to SQL Server through OLE DB; here stubs/OleDb hands that SQL to
 -- MariaDB. Only what the service's SQL and its readers name is here (non-Oracle branches of
--- 001_ElroRix/src); the web application's other tables and columns are left out.
+-- ElroRix/src); the web application's other tables and columns are left out.
 --
 -- Needs: MariaDB 10.10 or later (utf8mb4_uca1400_as_ci, the nearest to SQL Server's
 -- Latin1_General_CI_AS), a server initialised with lower_case_table_names=1 (the code writes
