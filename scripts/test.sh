@@ -12,6 +12,6 @@ runner=$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2
 cd "$here/ElroRix/tests/bin/Release/net48"
 cp "$runner"/* .
 mono xunit.console.exe ElroRix.Tests.dll -parallel none -noappdomain
-dotnet build "$here/002_Office365TokenGenerator/tests/Office365TokenGenerator.Tests.csproj" -c Release
-cd "$here/002_Office365TokenGenerator/tests/bin/Release/net48"
+dotnet build "$here/Office365TokenGenerator/tests/Office365TokenGenerator.Tests.csproj" -c Release
+cd "$here/Office365TokenGenerator/tests/bin/Release/net48"
 xvfb-run -a mono "$runner/xunit.console.exe" Office365TokenGenerator.Tests.dll
