@@ -30,7 +30,7 @@ Partial Module sqlClientModule
         Dim ContactName As String
         Dim ContactMail As String
         Dim AutoNoteMessage As String = ""
-        Dim tmp_ContactMailActive As String = CStr(0)
+        Dim contactMailActive As Integer = 0
 
         Expense = 0
 
@@ -251,34 +251,34 @@ Partial Module sqlClientModule
                                 newTicket.ticketContactEmail = ContactDataArray(1)
                                 newTicket.ticketContactLang = ContactDataArray(2)
 
-                                tmp_ContactMailActive = CStr(0)
+                                contactMailActive = 0
                                 ' The contact is notified only when the fourth field is 1. A
                                 ' missing field causes an exception that skips all notifications.
                                 If ContactDataArray(3) = 1 Then
-                                    tmp_ContactMailActive = CStr(1)
+                                    contactMailActive = 1
                                 End If
 
                             Else
                                 WriteLog(" FEHLER - Es konnten keine Infos(Name+Email) zum Kontakt zum Ticket mit ID=[" & CStr(lngTN) & "] ermittelt werden!")
                                 WriteLog(" FEHLER - Es wird kein Kontakt per Email informiert!")
-                                tmp_ContactMailActive = CStr(0)
+                                contactMailActive = 0
                             End If
                             '----------------------------------------------
                             'Nachricht an den Kontakt senden:
                             If ContactDataStr <> "" And MAIL_CONTACT_ACTIVE And MAIL_CONTACT_EDIT_ACTIVE Then
                                 If DEFAULTINTERN Then
                                     WriteLog(" INFO - Die Bearbeitung wurde als Interne Notiz angelegt, der Kontakt wird nicht informiert.")
-                                    tmp_ContactMailActive = CStr(0)
+                                    contactMailActive = 0
                                 End If
 
                                 ' When the contact wrote the mail, no separate copy is sent back
                                 ' to them.
                                 If newTicket.ticketRealContactEmail = newTicket.ticketContactEmail Then
                                     WriteLog(" INFO - Die Mailadresse des Absenders entspricht der des Kontakts: Keine Benachrichtigung an Kontakt extra versenden.")
-                                    tmp_ContactMailActive = CStr(0)
+                                    contactMailActive = 0
                                 End If
 
-                                If CDbl(tmp_ContactMailActive) = 1 Then
+                                If contactMailActive = 1 Then
                                     WriteLog(" INFO - Als Kontakt wird benachrichtigt:[" & newTicket.ticketContactName & ", <" & newTicket.ticketContactEmail & ">]")
                                     If SendEmail2Contact(newTicket, False, False) = True Then
                                         WriteLog(" INFO - Kontakt wurde erfolgreich per Email benachrichtigt.")

@@ -29,7 +29,7 @@ Partial Module sqlClientModule
         Dim revSupporterInfoStr As String
         Dim revSupporter() As String
         Dim contactInfoStr As String
-        Dim contactMailActive As String
+        Dim contactMailActive As Integer
         Try
             ContactID = GetContactID(newTicket.ticketContactEmail, newTicket.ticketContactName)
             newTicket.ticketContactID = ContactID
